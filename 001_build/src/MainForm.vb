@@ -1,0 +1,6 @@
+''' <summary>
+''' load rasp poezd in calculator
+''' </summary>
+Public Class MainForm
+    
+End Class
