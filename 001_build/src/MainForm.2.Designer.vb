@@ -13,6 +13,7 @@ Partial Class MainForm
             MyBase.Dispose(disposing)
         End Try
     End Sub
+    Private components As System.ComponentModel.IContainer
     Private Sub InitializeComponent()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(MainForm))
         Me.view = New viewer_controls.bitmap_view()

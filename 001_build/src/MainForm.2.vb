@@ -133,7 +133,7 @@ Public Class MainForm
         ' Several files form their own queue, which replaces any current one. A single file is
         ' opened inside the existing queue, or a new folder queue is created for it.
         If files.Count > 1 Then
-            MainForm.init_files.AddRange(files)
+            If files IsNot MainForm.init_files Then MainForm.init_files.AddRange(files)
             ququ = New viewer_core.queue_some_files(MainForm.init_files)
             MainForm.init_files.Clear()
             open(ququ.current_item.top)
