@@ -81,10 +81,10 @@ Public Class MainForm
     Private Sub one_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         If WindowState = System.Windows.Forms.FormWindowState.Normal Then
             app.wview_c_app.settings.window_normal_location = Bounds.Location
-            app.wview_c_app.settings.window_normal_size = core.extensions._size.multiply(core.extensions._size.divide(Bounds.Size, current_scale), core.extensions.GraphicsExtensions.scale_to_system_dpi)
+            app.wview_c_app.settings.window_normal_size = core.extensions._size.multiply(core.extensions._size.divide(Bounds.Size, current_scale), core.extensions._gfx.scale_to_system_dpi)
         Else
             app.wview_c_app.settings.window_normal_location = RestoreBounds.Location
-            app.wview_c_app.settings.window_normal_size = core.extensions._size.multiply(core.extensions._size.divide(RestoreBounds.Size, current_scale), core.extensions.GraphicsExtensions.scale_to_system_dpi)
+            app.wview_c_app.settings.window_normal_size = core.extensions._size.multiply(core.extensions._size.divide(RestoreBounds.Size, current_scale), core.extensions._gfx.scale_to_system_dpi)
 
         End If
         ' Settings are saved before the slide show stops and the core unloads, so the placement
@@ -528,10 +528,10 @@ Public Class MainForm
     ''' onward for the names.
     ''' </summary>
     Public Sub action_image_undo()
-        If viewer_core.ios.shell.last_operation Is Nothing Then
+        If viewer_core.ios.shell.get_last_operation() Is Nothing Then
             Return
         End If
-        Dim act = viewer_core.ios.shell.last_operation
+        Dim act = viewer_core.ios.shell.get_last_operation()
         ' An upper bound of Count gives Count + 1 elements, one extra for the count.
         Dim files(act.source.Count) As Object
         files(0) = act.source.Count
@@ -539,9 +539,9 @@ Public Class MainForm
             files(i) = core.IOF.common.path.get_file_name(act.source(i - 1))
         Next
         Select Case act.operation
-            Case viewer_core.ios.shell.operation.operation_type.copy : show_message(String.Format(core.globals.resources.get_text("undo_copy_message"), files), 1000)
-            Case viewer_core.ios.shell.operation.operation_type.delete_to_recycle_bin : show_message(String.Format(core.globals.resources.get_text("undo_delete_to_recycle_bin"), files), 1000)
-            Case viewer_core.ios.shell.operation.operation_type.move : show_message(String.Format(core.globals.resources.get_text("undo_move_files"), files), 1000)
+            Case viewer_core.ios.shell.ab.operation_type.copy : show_message(String.Format(core.globals.resources.get_text("undo_copy_message"), files), 1000)
+            Case viewer_core.ios.shell.ab.operation_type.delete_to_recycle_bin : show_message(String.Format(core.globals.resources.get_text("undo_delete_to_recycle_bin"), files), 1000)
+            Case viewer_core.ios.shell.ab.operation_type.move : show_message(String.Format(core.globals.resources.get_text("undo_move_files"), files), 1000)
         End Select
         If Not act.undo Then
             MsgBox("Почему то не получилось отменить последнее действие", MsgBoxStyle.Critical)
@@ -705,7 +705,7 @@ Public Class MainForm
     Public Sub show_top_message(ByVal text As String, Optional ByVal pause_time As Integer = 3000)
         If String.IsNullOrWhiteSpace(text) Then Return
         Static tr As New core.render.simple_text_rectangle(DefaultFont, Color.FromArgb(&H80101010), Color.FromArgb(&HFFFFFFFF))
-        tr.font = core.extensions.GraphicsExtensions.scale(viewer_controls.viewer_controls_globals.inter_font(20.0F), current_scale.Width)
+        tr.font = core.extensions._gfx.scale(viewer_controls.viewer_controls_globals.inter_font(20.0F), current_scale.Width)
         Dim im As Image = tr.render(view.Size, text)
         view.overlay_replace(im, ContentAlignment.TopCenter, pause_time)
     End Sub
@@ -717,7 +717,7 @@ Public Class MainForm
     Public Sub show_message(ByVal text As String, Optional ByVal pause_time As Integer = 1000)
         If Not String.IsNullOrWhiteSpace(text) Then
             Static tr As New core.render.simple_text_rectangle(DefaultFont, Color.FromArgb(&H80101010), Color.FromArgb(&HFFFFFFFF))
-            tr.font = core.extensions.GraphicsExtensions.scale(viewer_controls.viewer_controls_globals.inter_font(28.0F), current_scale.Width)
+            tr.font = core.extensions._gfx.scale(viewer_controls.viewer_controls_globals.inter_font(28.0F), current_scale.Width)
             previous_msg_overlay = tr.render(view.Size, text)
             view.overlay_replace(previous_msg_overlay, ContentAlignment.MiddleCenter, pause_time)
         ElseIf Not previous_msg_overlay Is Nothing Then

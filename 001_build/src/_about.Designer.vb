@@ -38,7 +38,7 @@ Partial Class _about
         Me.OKButton.AutoSize = True
         Me.OKButton.BackColor = System.Drawing.Color.FromArgb(CType(CType(31, Byte), Integer), CType(CType(31, Byte), Integer), CType(CType(31, Byte), Integer))
         Me.OKButton.content_padding = New System.Windows.Forms.Padding(25, 8, 25, 8)
-        Me.OKButton.dialog_result = System.Windows.Forms.DialogResult.Cancel
+        Me.OKButton.DialogResult = System.Windows.Forms.DialogResult.Cancel
         Me.flow_panel.Setflow_right_align(Me.OKButton, True)
         Me.OKButton.image_color_overlay = False
         Me.OKButton.Location = New System.Drawing.Point(572, 122)

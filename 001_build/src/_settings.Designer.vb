@@ -56,7 +56,7 @@ Partial Class _settings
         Me.close.AutoSize = True
         Me.close.BackColor = System.Drawing.SystemColors.ControlLight
         Me.close.content_padding = New System.Windows.Forms.Padding(15, 10, 15, 10)
-        Me.close.dialog_result = System.Windows.Forms.DialogResult.OK
+        Me.close.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.Panel_toolbar1.Setflow_right_align(Me.close, True)
         Me.close.image_color_overlay = False
         Me.close.Location = New System.Drawing.Point(739, 6)
@@ -207,7 +207,7 @@ Partial Class _settings
         Me.slide_show_loop.auto_click_check = True
         Me.slide_show_loop.AutoSize = True
         Me.slide_show_loop.can_be_checked = True
-        Me.slide_show_loop.check_style = core.controls.button.check_text.check_visible_style.check
+        Me.slide_show_loop.check_style = core.controls.button.check_text.check_visible_style.check_box
         Me.slide_show_loop.color_scale = 0!
         Me.slide_show_loop.content_align = System.Drawing.ContentAlignment.MiddleLeft
         Me.slide_show_loop.content_padding = New System.Windows.Forms.Padding(8)
@@ -225,7 +225,7 @@ Partial Class _settings
         Me.slide_show_random.auto_click_check = True
         Me.slide_show_random.AutoSize = True
         Me.slide_show_random.can_be_checked = True
-        Me.slide_show_random.check_style = core.controls.button.check_text.check_visible_style.check
+        Me.slide_show_random.check_style = core.controls.button.check_text.check_visible_style.check_box
         Me.slide_show_random.color_scale = 0!
         Me.slide_show_random.content_align = System.Drawing.ContentAlignment.MiddleLeft
         Me.slide_show_random.content_padding = New System.Windows.Forms.Padding(8)

@@ -103,7 +103,7 @@ Public Class resources_manager
         Return added_elem
     End Function
 
-    Default Public ReadOnly Property text(ByVal name As String) As String
+    Default Public ReadOnly Property get_text(ByVal name As String) As String
         Get
             Dim _text As String = Nothing
             If try_text(name, _text) Then

@@ -9,24 +9,24 @@ Public Class GFL
     Private Shared extensions() As String = Nothing
     Private Shared extension_to_name As Dictionary(Of String, String) = Nothing
 
-    Public ReadOnly Property name As String Implements viewer_core.plug_in.load_image_1.name
+    Public ReadOnly Property name As String Implements viewer_core.plug_in.load_image.name
         Get
             Return "GFL"
         End Get
     End Property
 
-    Public ReadOnly Property details_about As String Implements viewer_core.plug_in.load_image_1.details_about
+    Public ReadOnly Property details_about As String Implements viewer_core.plug_in.load_image.details_about
         Get
             Return "plugin based on GFL SDK 3.40 by XnSoft"
         End Get
     End Property
 
-    Public Function file_extensions() As String() Implements viewer_core.plug_in.load_image_1.file_extensions
+    Public Function file_extensions() As String() Implements viewer_core.plug_in.load_image.file_extensions
         If extensions Is Nothing Then extract_gfl_format_information()
         Return extensions
     End Function
 
-    Public Function file_extensions_names() As Dictionary(Of String, String) Implements viewer_core.plug_in.load_image_1.file_extensions_names
+    Public Function file_extensions_names() As Dictionary(Of String, String) Implements viewer_core.plug_in.load_image.file_extensions_names
         If extensions Is Nothing Then extract_gfl_format_information()
         Return extension_to_name
     End Function
@@ -88,7 +88,7 @@ Public Class GFL
 #End Region
 
 #Region "--- plug_in.load_image_2 interface ---"
-    Function load_image(ByVal file_name As String) As Object Implements viewer_core.plug_in.load_image_1.load_image
+    Function load_image(ByVal file_name As String) As Object Implements viewer_core.plug_in.load_image.load_image
         '1. Retrieve a pointer to information about the file.
         Dim GFL_FILE_INFO As New main.GFL_FILE_INFORMATION
 
@@ -197,7 +197,7 @@ Public Class GFL
         Return gr_buffer
     End Function
 
-    Sub open_settings() Implements viewer_core.plug_in.load_image_1.open_settings
+    Sub open_settings() Implements viewer_core.plug_in.load_image.open_settings
         Throw New NotImplementedException
     End Sub
 #End Region
@@ -293,7 +293,7 @@ Public Class GFL
         ' The entries form one contiguous native array, and each step moves ItemsList by the
         ' marshaled entry size. With a size of 16, entry 3 would be read at ItemsList + 32.
         ' When NumberOfItems is 0, the loop body never runs.
-        For i = 1 To exif.NumberOfItems
+        For i = 1UI To exif.NumberOfItems
             ' An entry that fails to marshal ends the loop. The entries read so far are kept,
             ' and the EXIF block is still freed.
             Try
@@ -311,7 +311,7 @@ Public Class GFL
         Return result
     End Function
 
-    Public Sub Dispose()
+    Public Sub Dispose() Implements IDisposable.Dispose
         main.unload_dll()
     End Sub
 

@@ -1879,7 +1879,7 @@ Partial Public Class fly_panel
         End Sub
 
         Private Sub Form_LocationChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.LocationChanged
-            set_form_bounds(Me)
+            Me.set_form_bounds()
         End Sub
 
 #End Region

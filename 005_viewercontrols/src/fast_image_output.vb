@@ -42,7 +42,7 @@ Friend Class fast_image_output : Inherits Control : Implements ISupportInitializ
         Set(value As Boolean)
             ' Touch registration is used only from Windows 8.1 on. Older systems get gesture
             ' tracking instead, and touch_enabled then stays False.
-            If os_type >= globals.OperatingSystem.windows8_1 Then
+            If os_type >= core.globals.windows_version.W8_1 Then
                 If value <> _touch_enable Then
                     If value Then
                         ' The flag changes only when the API call succeeds, so a failed
@@ -77,7 +77,7 @@ Friend Class fast_image_output : Inherits Control : Implements ISupportInitializ
             End If
         End Sub
         Public Function is_disposed() As Boolean
-            Return Not can_use(bitmap)
+            Return Not _gfx.can_use(bitmap)
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose

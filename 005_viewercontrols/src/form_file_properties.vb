@@ -67,7 +67,7 @@ Public Class form_file_properties
             End If
         End If
 
-        If file.Mode <= viewer_core.file.base_mode.tagged Then 'load small preview
+        If file.Mode <= viewer_core.file.file_view_mode.icon Then 'load small preview
             file.load_thumbnail()
         End If
 
@@ -78,7 +78,7 @@ Public Class form_file_properties
         If viewer_core.image.extension.can_use(b) Then
             small_preview.Image = b.copy_without_wpf.Bitmap
         Else
-            b = file.images.make_image_in_dimension(small_preview.Width, small_preview.Height, viewer_core.image.bitmap_resample_quality.fast)
+            b = file.images.make_image_in_dimension(small_preview.Width, small_preview.Height, viewer_core.image.bitmap_resample_quality.HighSpeed)
             small_preview.Image = b.copy_without_wpf.Bitmap
         End If
 

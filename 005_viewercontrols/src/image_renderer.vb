@@ -303,7 +303,7 @@ Friend Class image_renderer
 
 #Region "update"
     Public Sub clear()
-        try_dispose(animation_timer)
+        animation_timer.try_dispose()
         Dim img = _img
         If img IsNot Nothing Then
             ' The lock matches Monitor.TryEnter in animation_loop, so fields are not cleared
@@ -445,7 +445,7 @@ Friend Class image_renderer
                 If animation_counter Is Nothing Then
                     animation_counter = Stopwatch.StartNew
                     SizedImg = ImageToRender
-                    try_dispose(animation_timer)
+                    animation_timer.try_dispose()
 
                     ' The timer gets _img as its state. animation_loop compares it with the
                     ' current _img and stops itself once the image changes.
@@ -476,7 +476,7 @@ Friend Class image_renderer
                     If resize_block Or do_not_resize Then
                         SizedImg = ImageToRender.parent.get_image_smaller(szsz)
                     Else
-                        SizedImg = ImageToRender.parent.make_image(szsz, viewer_core.image.bitmap_resample_quality.middle)
+                        SizedImg = ImageToRender.parent.make_image(szsz, viewer_core.image.bitmap_resample_quality.Standart)
                         If SizedImg.can_use = False Then
                             SizedImg = ImageToRender.parent.get_image_smaller(szsz)
                         End If
@@ -513,7 +513,7 @@ Friend Class image_renderer
     End Sub
 
     Private Sub resize_front_image(new_size As s)
-        If resize_block = False AndAlso _stack IsNot Nothing Then _stack.make_image(new_size, viewer_core.image.bitmap_resample_quality.middle)
+        If resize_block = False AndAlso _stack IsNot Nothing Then _stack.make_image(new_size, viewer_core.image.bitmap_resample_quality.Standart)
     End Sub
 
     Friend Overridable Sub on_change_image(e As EventArgs)
@@ -651,7 +651,7 @@ Friend Class image_renderer
             End If
         Else
             ' The image was replaced or cleared, so this timer belongs to a stale image and stops.
-            try_dispose(animation_timer)
+            animation_timer.try_dispose()
             animation_counter = Nothing
         End If
     End Sub

@@ -246,13 +246,13 @@ Public Class list_view_checks_file_properties
           file.properties.clear()
           exif_internal.read_metadata(file)
         End If
-        For Each kvp As KeyValuePair(Of String, String) In file.properties.sort_by_key
+        For Each kvp As KeyValuePair(Of String, String) In file.properties.get_sort_by_key
           ' Keys starting with INVISIBLE_PREFIX are never listed.
           If Not kvp.Key.StartsWith(INVISIBLE_PREFIX) Then
             add(kvp.Key, kvp.Value)
           End If
         Next
-        For Each kvp As KeyValuePair(Of String, meta_images.image) In file.properties.meta_images.sort_by_length
+        For Each kvp As KeyValuePair(Of String, meta_images.image) In file.properties.meta_images.get_sort_by_length
           add(kvp.Key, kvp.Value).click_action = Sub(ii As list_view_checks.item) show_meta_image(ii, kvp.Key, kvp.Value)
         Next
 

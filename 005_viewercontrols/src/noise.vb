@@ -78,7 +78,7 @@ Public Class noise
     End Sub
 
     Public Overridable Function fill(ByVal image As Bitmap, fill_rect As Rectangle) As Boolean
-        Dim raw_data = get_native_data(image)
+        Dim raw_data = common.get_native_data(image)
         Dim img_rect As New Rectangle(Point.Empty, image.Size)
 
         ' The rectangle is clipped to the image first, so one partly outside paints only the
@@ -156,7 +156,7 @@ Public Class noise
     End Function
 
     Public Overridable Function print_exclude_rect(ByVal image As Bitmap, ByVal clip_rect As Rectangle) As Boolean
-        Dim header As raw_bitmap = get_native_data(image)
+        Dim header As raw_bitmap = common.get_native_data(image)
         ' A clip that covers the whole image leaves nothing to paint.
         If image.Size = clip_rect.Size AndAlso clip_rect.Location = Point.Empty Then Return False
 
@@ -367,7 +367,7 @@ Public Class square_noise
     End Sub
 
     Public Overrides Function fill(ByVal image As Bitmap, fill_rect As Rectangle) As Boolean
-        Dim raw_data = get_native_data(image)
+        Dim raw_data = common.get_native_data(image)
         Dim img_rect As New Rectangle(Point.Empty, image.Size)
 
         If Not fill_rect.IntersectsWith(img_rect) Then

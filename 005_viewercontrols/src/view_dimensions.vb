@@ -1,4 +1,4 @@
-Imports veg = core.extensions._graphics
+Imports veg = core.extensions._gfx
 Imports viewer_core.image
 
 Module view_dimensions

@@ -109,7 +109,7 @@ Friend Class camera_profile_editor
             For Each profile_node In camera_profile
                 'таги для коррекции заполняются только при наличии и одного и второго
                 'если значение при наличии только одного - ничего не коректируется а выдается как обычный параметр
-                If profile_node.Key.Split("<=>", 2, StringSplitOptions.RemoveEmptyEntries).Count = 2 Then
+                If profile_node.Key.Split({"<=>"}, 2, StringSplitOptions.RemoveEmptyEntries).Count = 2 Then
                     corrections.Items.Add(profile_node.Key)
                 Else
                     ' Listed as "key [=] value".
@@ -134,15 +134,15 @@ Friend Class camera_profile_editor
         Dim c As String
         ' If the key is no longer in the profile, the edit boxes stay empty.
         If Not camera_profile.TryGetValue(key_event, c) Then Exit Sub
-        Dim k = CStr(key_event).Split("<=>", 2, StringSplitOptions.RemoveEmptyEntries)
+        Dim k = CStr(key_event).Split({"<=>"}, 2, StringSplitOptions.RemoveEmptyEntries)
         If k.Count = 2 Then
             tag_cor.Text = k(0)
             val_cor.Text = k(1)
         End If
         ' Rule lines are paired by position with the line split below. Empty lines are dropped.
-        Dim repl = c.Split(vbCrLf, 100, StringSplitOptions.RemoveEmptyEntries)
+        Dim repl = c.Split({vbCrLf}, 100, StringSplitOptions.RemoveEmptyEntries)
         For Each r In repl
-            Dim v = r.Split("<=>", 2, StringSplitOptions.RemoveEmptyEntries)
+            Dim v = r.Split({"<=>"}, 2, StringSplitOptions.RemoveEmptyEntries)
             If v.Count = 2 Then
                 newtag_cor.Text.add_line(v(0))
                 newval_cor.Text.add_line(v(1))
@@ -155,8 +155,8 @@ Friend Class camera_profile_editor
         ' The key is rebuilt from the boxes. Editing the tag or value saves under a new key and
         ' leaves the old entry in place.
         Dim ke = tag_cor.Text & "<=>" & val_cor.Text
-        Dim repl = newtag_cor.Text.Split(vbCrLf, 100, StringSplitOptions.RemoveEmptyEntries)
-        Dim repv = newval_cor.Text.Split(vbCrLf, 100, StringSplitOptions.RemoveEmptyEntries)
+        Dim repl = newtag_cor.Text.Split({vbCrLf}, 100, StringSplitOptions.RemoveEmptyEntries)
+        Dim repv = newval_cor.Text.Split({vbCrLf}, 100, StringSplitOptions.RemoveEmptyEntries)
         ' Tags and values pair by index, so their counts must match. Otherwise nothing is saved.
         If repl.Count <> repv.Count Then
             MsgBox("has no correct tags and values count", MsgBoxStyle.Critical)

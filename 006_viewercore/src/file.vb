@@ -84,6 +84,9 @@ Public Class file
 
         enable_load_icon = 2097152
 
+        ''' <summary>Full load with no buffer checks, for a file no view holds.</summary>
+        without_hd = 0
+
         default_options = check_buffer_before_full_load Or check_buffer_after_full_load
     End Enum
 
@@ -250,7 +253,7 @@ load_other_method:
                 ' A current image that is larger on either side is resampled down to thumbnail
                 ' size.
                 If current_size.Width >= 384 OrElse current_size.Height >= 256 Then
-                    selected = images.make_image_in_dimension(384, 256, bitmap_resample_quality.HighQuality)
+                    selected = images.make_image_in_dimension(384, 256, image.bitmap_resample_quality.HighQuality)
                     Return selected.can_use
                 ElseIf originalWidth = current_size.Width AndAlso originalHeight = current_size.Height Then
                     Return True
@@ -277,7 +280,7 @@ load_other_method:
                 If current IsNot Nothing Then
                     Dim current_size As Size = current.size
                     If current_size.Width >= preview_hd_max OrElse current_size.Height >= preview_hd_max Then
-                        selected = images.make_image_in_dimension(preview_hd_max, preview_hd_max, bitmap_resample_quality.HighQuality)
+                        selected = images.make_image_in_dimension(preview_hd_max, preview_hd_max, image.bitmap_resample_quality.HighQuality)
                         Return selected.can_use
                     ElseIf originalWidth = current_size.Width AndAlso originalHeight = current_size.Height Then
                         Return True

@@ -194,7 +194,7 @@ Public Class file_properties
         value = Nothing
 
         position += step_position
-        For i = 1 To count
+        For i As UInteger = 1 To count
             If read_property_from_byte_array(data, position, key, value) Then
                 If key.StartsWith(byte_conversion_meta_image_pre_key) Then
                     Dim img = meta_images.create_image
@@ -245,7 +245,7 @@ Public Class file_properties
     Public Function contains_key(key As String) As Boolean
         Return props.ContainsKey(key)
     End Function
-    Public Function contains_key(key As String()) As Boolean
+    Public Function contains_key(ParamArray key As String()) As Boolean
         For Each k In key
             If Not props.ContainsKey(k) Then Return False
         Next
@@ -302,7 +302,7 @@ Public Class file_properties
     ''' Returns the value of the first key present. An empty array gives "", and no match gives
     ''' Nothing, because a failed TryGetValue clears ans.
     ''' </summary>
-    Public Function first_existing_item(key As String()) As String
+    Public Function first_existing_item(ParamArray key As String()) As String
         Dim ans As String = ""
         For Each k In key
             If props.TryGetValue(k, ans) Then Exit For

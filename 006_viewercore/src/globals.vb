@@ -9,7 +9,7 @@ Public Module globals
     ''' <summary>
     ''' A random folder name per run keeps concurrent instances from sharing one cache folder.
     ''' </summary>
-    Public ReadOnly TEMP_PATH As String = with_slash(with_slash(core.IOF.common.path.temp_path) & "wview_cache_" & System.IO.Path.GetRandomFileName)
+    Public ReadOnly TEMP_PATH As String = with_slash(with_slash(core.IOF.common.path.get_temp_path) & "wview_cache_" & System.IO.Path.GetRandomFileName)
 
     ''' <summary>
     ''' The module constructor runs on first use of globals, so settings are loaded before any

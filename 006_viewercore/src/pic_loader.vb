@@ -78,7 +78,7 @@ Public Module pic_loader
         ''' </summary>
         Public Class multi_pic : Inherits pic
             Friend frames As New List(Of image.universal.frame_info_structure)
-            Friend bitmaps As New List(Of Drawing.Bitmap)
+            Friend bitmaps As New List(Of System.Drawing.Bitmap)
             Friend bitmap_sources As New List(Of BitmapSource)
 
             Dim w, h As Integer
@@ -112,7 +112,7 @@ Public Module pic_loader
             ''' picture. Use only one add overload per instance, because both overloads append to
             ''' the same frames list.
             ''' </summary>
-            Friend Sub add(ByVal frame As Drawing.Bitmap, ByVal frame_data As image.universal.frame_info_structure)
+            Friend Sub add(ByVal frame As System.Drawing.Bitmap, ByVal frame_data As image.universal.frame_info_structure)
                 If bitmaps.Count = 0 Then system_bitmap = frame
                 bitmaps.Add(frame)
                 frames.Add(frame_data)
@@ -171,7 +171,7 @@ Public Module pic_loader
             Friend bitmaps As New List(Of System.Drawing.Bitmap)
             Friend bitmap_sources As New List(Of BitmapSource)
 
-            Friend Sub add(ByVal frame As Drawing.Bitmap)
+            Friend Sub add(ByVal frame As System.Drawing.Bitmap)
                 If bitmaps.Count = 0 Then system_bitmap = frame
                 bitmaps.Add(frame)
             End Sub
@@ -406,7 +406,7 @@ Public Module pic_loader
                     ElseIf ao.Length = 1 Then
                         pp.bitmap_source = ao(0)
                     End If
-                ElseIf TypeOf item Is Drawing.Bitmap() Then
+                ElseIf TypeOf item Is System.Drawing.Bitmap() Then
                     Dim ao As System.Drawing.Bitmap() = item
                     If ao.Length > 1 Then
                         pp = New pic.multi_pic(ao(0).Width, ao(0).Height)
@@ -471,7 +471,7 @@ Public Module pic_loader
                 pp.bitmap_source = item
             ElseIf TypeOf item Is Generic.Dictionary(Of String, String) Then
                 pp.properties = item
-            ElseIf TypeOf item Is Drawing.Image Then
+            ElseIf TypeOf item Is System.Drawing.Image Then
                 pp.system_bitmap = item
             End If
         Next
@@ -663,10 +663,10 @@ Public Module pic_loader
     ''' Returns Nothing on a decode failure and disposes the bitmap on an unusable result.
     ''' </summary>
     Private Function load_GDI(ByVal stream As Stream, _
-                              ByRef properties As Generic.Dictionary(Of String, String)) As Drawing.Bitmap
-        Dim RP As Drawing.Bitmap
+                              ByRef properties As Generic.Dictionary(Of String, String)) As System.Drawing.Bitmap
+        Dim RP As System.Drawing.Bitmap
         Try
-            RP = New Drawing.Bitmap(stream, True)
+            RP = New System.Drawing.Bitmap(stream, True)
         Catch ex As Exception
             Return Nothing
         End Try
@@ -675,19 +675,19 @@ Public Module pic_loader
         With RP
             ' Tag 274 is the EXIF Orientation tag. Only the first byte of its value is stored.
             If Array.IndexOf(.PropertyIdList, 274) >= 0 Then
-                Dim PI As Drawing.Imaging.PropertyItem = .GetPropertyItem(274)
+                Dim PI As System.Drawing.Imaging.PropertyItem = .GetPropertyItem(274)
                 properties("viewer_general.orientation") = PI.Value(0)
             End If
         End With
         Select Case RP.PixelFormat
-            Case Drawing.Imaging.PixelFormat.Format24bppRgb,
-                Drawing.Imaging.PixelFormat.Format32bppPArgb,
-                Drawing.Imaging.PixelFormat.Format32bppArgb
+            Case System.Drawing.Imaging.PixelFormat.Format24bppRgb,
+                System.Drawing.Imaging.PixelFormat.Format32bppPArgb,
+                System.Drawing.Imaging.PixelFormat.Format32bppArgb
             ' Any other pixel format is cloned to 24bpp RGB, which drops alpha. The original is
             ' disposed.
             Case Else
-                Dim _RP As Drawing.Bitmap = RP.Clone(New Drawing.Rectangle(0, 0,
-                                RP.Width, RP.Height), Drawing.Imaging.PixelFormat.Format24bppRgb)
+                Dim _RP As System.Drawing.Bitmap = RP.Clone(New System.Drawing.Rectangle(0, 0,
+                                RP.Width, RP.Height), System.Drawing.Imaging.PixelFormat.Format24bppRgb)
                 RP.Dispose()
                 RP = _RP
         End Select
@@ -701,11 +701,11 @@ cant_use:
         Return Nothing
     End Function
 
-    Private Function load_GDI(ByVal file_name As String, ByRef properties As Generic.Dictionary(Of String, String)) As Drawing.Bitmap
+    Private Function load_GDI(ByVal file_name As String, ByRef properties As Generic.Dictionary(Of String, String)) As System.Drawing.Bitmap
         Try
             Dim FS As FileStream = Nothing
             If core.IOF.common.file.try_open_read(file_name, FS) Then
-                Dim R As Drawing.Bitmap = load_GDI(FS, properties)
+                Dim R As System.Drawing.Bitmap = load_GDI(FS, properties)
                 FS.Close() : FS.Dispose()
                 Return R
             End If
@@ -729,17 +729,17 @@ cant_use:
             pp = New pic.multi_pic(decoder.Metadata)
             ' One shared canvas of the logical screen size. Each frame is drawn at its offset and
             ' the whole canvas is cloned, so every stored frame is fully composited.
-            Dim bmp As New Drawing.Bitmap(pp.size.Width, pp.size.Height, Drawing.Imaging.PixelFormat.Format32bppPArgb)
-            Dim g As Drawing.Graphics = Drawing.Graphics.FromImage(bmp)
+            Dim bmp As New System.Drawing.Bitmap(pp.size.Width, pp.size.Height, System.Drawing.Imaging.PixelFormat.Format32bppPArgb)
+            Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bmp)
             For i = 0 To decoder.Frames.Count - 1
                 Dim Frame As BitmapFrame = decoder.Frames(i)
                 Dim FI As image.universal.frame_info_structure = image.universal.frame_info_structure.extract_gif_metadata(Frame.Metadata, pp.size)
-                Dim PT As New Drawing.Point
+                Dim PT As New System.Drawing.Point
                 PT.X = FI.offsets.left : PT.Y = FI.offsets.top
-                g.DrawImageUnscaled(image.extension.get_bitmap(Frame, Drawing.Imaging.PixelFormat.Format32bppPArgb), PT)
+                g.DrawImageUnscaled(image.extension.get_bitmap(Frame, System.Drawing.Imaging.PixelFormat.Format32bppPArgb), PT)
                 ' Offsets are dropped because each stored frame already covers the full canvas.
                 FI.offsets = Nothing
-                CType(pp, pic.multi_pic).add(CType(bmp.Clone, Drawing.Bitmap), FI)
+                CType(pp, pic.multi_pic).add(CType(bmp.Clone, System.Drawing.Bitmap), FI)
                 ' The disposal mode prepares the canvas for the next frame. restore_previous_image
                 ' redraws the previous stored snapshot, which already includes everything
                 ' composited before it.
@@ -747,10 +747,10 @@ cant_use:
                     Case image.universal.frame_clear_control.as_you_wish
                     Case image.universal.frame_clear_control.do_not_clear
                     Case image.universal.frame_clear_control.clear_background
-                        g.Clear(Drawing.Color.FromArgb(0))
+                        g.Clear(System.Drawing.Color.FromArgb(0))
                     Case image.universal.frame_clear_control.restore_previous_image
-                        g.Clear(Drawing.Color.FromArgb(0))
-                        If i > 0 Then g.DrawImageUnscaled(CType(pp, pic.multi_pic).bitmaps(i - 1), Drawing.Point.Empty)
+                        g.Clear(System.Drawing.Color.FromArgb(0))
+                        If i > 0 Then g.DrawImageUnscaled(CType(pp, pic.multi_pic).bitmaps(i - 1), System.Drawing.Point.Empty)
                 End Select
             Next
         Else

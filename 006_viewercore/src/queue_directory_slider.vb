@@ -437,7 +437,7 @@ Partial Public Class queue_directory_slider
     End Function
 
     Sub New()
-        MyBase.New(AddressOf default_key_maker)
+        MyBase.New(default_key_maker)
     End Sub
     ''' <summary>
     ''' '*' cannot occur in a Windows path, so the first non-null caret always triggers a rebuild.

@@ -17,7 +17,7 @@ Public Class queue_some_files
         Private Protected cache As New queue_cache(Me)
         Private directory_path As String
         Sub New()
-            MyBase.New(AddressOf default_key_maker)
+            MyBase.New(default_key_maker)
         End Sub
         Public Overloads Sub open(file_name As String)
             directory_path = core.IOF.common.path.get_directory_name(file_name)
@@ -141,11 +141,11 @@ Public Class queue_some_files
         MyBase.New(key_maker)
     End Sub
     Public Sub New(files As IEnumerable(Of String))
-        MyBase.New(AddressOf all_unique_key_maker)
+        MyBase.New(all_unique_key_maker)
         Me.open(files)
     End Sub
     Public Sub New()
-        MyBase.New(AddressOf all_unique_key_maker)
+        MyBase.New(all_unique_key_maker)
     End Sub
     Public Sub open(files As IEnumerable(Of String))
         ' files is enumerated twice, here and in the loop below, so it must be re-enumerable.
@@ -276,7 +276,7 @@ Public Module queue_common
     ''' <summary>
     ''' Takes each element's top file, in order.
     ''' </summary>
-    Public Function to_files_list(x As IEnumerable(Of store.element)) As List(Of [file])
+    Public Function to_files_list(x As IEnumerable(Of queue.store.element)) As List(Of [file])
         Dim r As New List(Of [file])
         For Each itm In x
             r.Add(itm.top)

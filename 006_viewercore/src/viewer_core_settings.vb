@@ -22,6 +22,10 @@ Public Class viewer_core_settings
 
     Public make_cached_thumbnails As Boolean = False
 
+    Public Enum grouping_mode
+        unique = 0
+        with_files_names = 1
+    End Enum
     Public grouping As Integer = 0
 
     Public type_image_overlay As Boolean = False

@@ -119,7 +119,7 @@ Namespace app
                 Using err As New core._error_report
                     ' The application exits only if the user picks the exit answer in the report
                     ' dialog.
-                    e.ExitApplication = err.ShowDialog(e.Exception, wview_c_app.full_title, True, doutout) = core._error_report.answer.Exit_program
+                    e.ExitApplication = err.ShowDialog(e.Exception, wview_c_app.full_title, True, doutout) = core._error_report.answer.application_exit
                 End Using
             End If
         End Sub

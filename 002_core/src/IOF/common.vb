@@ -42,6 +42,15 @@ Partial Module common
         ''' </summary>
         Public fileSizeHigh As Integer
         Public fileSizeLow As Integer
+
+        ''' <summary>
+        ''' The size in bytes from the two unsigned parts: high 1 and low -1 give 8589934591.
+        ''' </summary>
+        Public ReadOnly Property lenght As Long
+            Get
+                Return ((CLng(fileSizeHigh) And &HFFFFFFFFL) << 32) Or (CLng(fileSizeLow) And &HFFFFFFFFL)
+            End Get
+        End Property
     End Structure
 
     Public Enum FILE_ATTRIBUTE As UInt32
@@ -338,7 +347,7 @@ Partial Module common
         ''' <param name="text">Строка, содержимое которой будет очищено</param>
         ''' <returns>Строка, очищенная от символов Path.InvalidNameChars</returns>
         Public Shared Function delete_no_file_system_chars(ByVal text As String) As String
-            Return text.delete_chars(invalid_name_chars)
+            Return delete_chars(text, invalid_name_chars)
         End Function
 
         Public Shared Function check_path_symbols(ByVal value As String) As Boolean

@@ -1789,6 +1789,8 @@ Public Class button
             menu
             check_box
             radio_option
+            show_circle_mark = radio_option
+            show_checkmark = check_box
         End Enum
         <DefaultValue(check_visible_style.menu)>
         Public Property check_style() As check_visible_style

@@ -23,7 +23,7 @@ Partial Class tab_selector_converter
     'Не изменяйте ее в редакторе исходного кода.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.selection_base = New core.button()
+        Me.selection_base = New button()
         Me.SuspendLayout()
         '
         'selection_base
@@ -43,7 +43,7 @@ Partial Class tab_selector_converter
         Me.selection_base.Margin = New System.Windows.Forms.Padding(0)
         Me.selection_base.Name = "selection_base"
         Me.selection_base.progress = 0!
-        Me.selection_base.puff = core.puff_size.none
+        Me.selection_base.puff = 0
         Me.selection_base.redefine_parent_back_color = System.Drawing.Color.Empty
         Me.selection_base.Size = New System.Drawing.Size(306, 33)
         Me.selection_base.TabIndex = 0

@@ -42,7 +42,7 @@ Public Class tool_tip : Inherits ToolTip
     Public ReadOnly Property handle() As IntPtr
         Get
             ' ToolTip keeps its window handle non-public, so it is read through reflection.
-            Dim pinfo As Object = GetType(ToolTip).GetProperty("Handle", System.Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Me, Nothing)
+            Dim pinfo As Object = GetType(ToolTip).GetProperty("Handle", System.Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(Me, Nothing)
             If pinfo Is Nothing Then Return Nothing
             Return CType(pinfo, IntPtr)
         End Get
@@ -64,7 +64,7 @@ Public Class tool_tip : Inherits ToolTip
             Dim font As Font = button.Font
             Dim tips_str As String = Me.GetToolTip(button)
             Dim padding_ As New Padding(CInt((padding_size + border_width) * dpi_scale))
-            Dim str_measure As SizeF = core.button.measurement_graphics.MeasureString(tips_str, font)
+            Dim str_measure As SizeF = button.measurement_graphics.MeasureString(tips_str, font)
 
             e.Graphics.Clear(button.BackColor)
 
@@ -118,7 +118,7 @@ Public Class tool_tip : Inherits ToolTip
             Dim font As Font = button.Font
             Dim tips_str As String = Me.GetToolTip(button)
             Dim padding_ As New Padding(CInt((padding_size + border_width) * dpi_scale))
-            Dim str_measure As SizeF = core.button.measurement_graphics.MeasureString(tips_str, font)
+            Dim str_measure As SizeF = button.measurement_graphics.MeasureString(tips_str, font)
 
             ' Adds padding on both sides. For example, (4 + 2) at scale 1 adds 12 px to the width
             ' and to the height.

@@ -20,7 +20,7 @@ Public Module _control
         Protected Overrides Function proc(ByRef msg As Message) As Boolean
             ' &H81 is WM_NCCREATE; EnableNonClientDpiScaling only takes effect when called while
             ' this message is handled.
-            If msg.Msg = &H81 AndAlso globals.os_type >= OS_TYPE.OS_WINDOWS_8 Then
+            If msg.Msg = &H81 AndAlso globals.os_type >= windows_version.W8 Then
                 EnableNonClientDpiScaling(hooked_handle)
             ElseIf msg.Msg = &H2E0 Then 'WM_DPICHANGED 
                 ' The lParam is a RECT of left, top, right and bottom, read into Rectangle's X, Y,

@@ -12,7 +12,7 @@ Public Module _size
     ''' Сравнение по площади
     ''' </summary>
     '''<returns>-1 если x имеет меньшую площадь, 1 если наоборот, 0 если одинаковая</returns>
-    Public Function compare_square(ByVal x As Drawing.Size, ByVal y As Drawing.Size) As Integer
+    <System.Runtime.CompilerServices.Extension()> Public Function compare_square(ByVal x As Drawing.Size, ByVal y As Drawing.Size) As Integer
         ' Areas are Int32 products, so sides around 46341 or more overflow and throw
         ' OverflowException unless integer overflow checks are removed.
         Return (x.Width * x.Height).CompareTo(y.Width * y.Height)
@@ -21,7 +21,7 @@ Public Module _size
     '''<summary>
     ''' Сравнение по обеим сторонам/ширине и высоте
     ''' </summary>
-    Public Function compare_sides(ByVal x As Drawing.Size, ByVal y As Drawing.Size) As Integer
+    <System.Runtime.CompilerServices.Extension()> Public Function compare_sides(ByVal x As Drawing.Size, ByVal y As Drawing.Size) As Integer
         Dim w As Integer = x.Width.CompareTo(y.Width)
         Dim h As Integer = x.Height.CompareTo(y.Height)
 

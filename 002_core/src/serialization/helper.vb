@@ -14,7 +14,7 @@ Public Module helper
 
     Public Function save(ByVal obj As Object, ByVal path As String) As Boolean
         Try
-            If path.get_directory_name.check_create_directory Then
+            If core.IOF.common.path.check_create_directory(core.IOF.common.path.get_directory_name(path)) Then
                 Using fs As Stream = System.IO.File.Create(path)
                     simple_formatter.Serialize(fs, obj)
                     fs.Close()

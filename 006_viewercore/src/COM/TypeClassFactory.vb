@@ -5,7 +5,7 @@ Namespace COM
 ''' Creates instances of t through its parameterless constructor and returns their IUnknown pointer.
 ''' </summary>
 <ComVisible(False)> Public Class TypeClassFactory(Of t)
-    Implements IClassFactory
+    Implements exe_server.IClassFactory
 
     Public Const IID_IClassFactory As String = "00000001-0000-0000-C000-000000000046"
     Public Const IID_IDispatch As String = "00020400-0000-0000-C000-000000000046"
@@ -16,7 +16,7 @@ Namespace COM
 
 #Region " IClassFactory "
 
-    Public Function CreateInstance(ByVal pUnkOuter As IntPtr, ByRef riid As Guid, ByRef ppvObject As IntPtr) As Integer Implements IClassFactory.CreateInstance
+    Public Function CreateInstance(ByVal pUnkOuter As IntPtr, ByRef riid As Guid, ByRef ppvObject As IntPtr) As Integer Implements exe_server.IClassFactory.CreateInstance
 
         ppvObject = IntPtr.Zero
 
@@ -42,7 +42,7 @@ Namespace COM
 
     End Function
 
-    Public Function LockServer(ByVal fLock As Boolean) As Integer Implements IClassFactory.LockServer
+    Public Function LockServer(ByVal fLock As Boolean) As Integer Implements exe_server.IClassFactory.LockServer
 
         ' Returns the new lock count, or 0 when close_by_client is False.
         Return If(exe_server.main.close_by_client, If(fLock, exe_server.main.lock(), exe_server.main.unlock()), 0)

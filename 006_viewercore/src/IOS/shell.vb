@@ -92,7 +92,7 @@ Namespace IOS
 					Dim info_file_full_path = recycle_path + "INFO2"
 
 					If core.IOF.common.file.exists(info_file_full_path) Then
-						Dim data As Byte() = File.ReadAllBytes(info_file_full_path)
+						Dim data As Byte() = IO.File.ReadAllBytes(info_file_full_path)
 
 						Dim bin_index As Integer = 20
 						' Records start at byte 20 and are 800 bytes each: the steps below add 260
@@ -138,7 +138,7 @@ Namespace IOS
 								If core.IOF.common.file.try_get_attributes(contains_match_orig, attr1) AndAlso
 									core.IOF.common.file.try_get_attributes(bin_file_full_path, attr2_time) Then
 
-									If attr1.LastWriteTime.to_ticks < attr2_time.LastWriteTime.to_ticks Then
+									If attr1.LastWriteTime.get_long < attr2_time.LastWriteTime.get_long Then
 										result(orig_path) = bin_file_full_path
 									End If
 								End If
@@ -185,7 +185,7 @@ Namespace IOS
 								If core.IOF.common.file.try_get_attributes(contains_match_orig, attr1) AndAlso
 									core.IOF.common.file.try_get_attributes(match_filename_r, attr2_time) Then
 
-									If attr1.LastWriteTime.to_ticks < attr2_time.LastWriteTime.to_ticks Then
+									If attr1.LastWriteTime.get_long < attr2_time.LastWriteTime.get_long Then
 										result(orig_path) = match_filename_r
 									End If
 								End If
@@ -345,7 +345,7 @@ Namespace IOS
 						' removes the last remaining copy.
 						If core.IOF.common.file.exists(src) AndAlso core.IOF.common.file.exists(dst) Then
 							Try
-								File.Delete(dst)
+								IO.File.Delete(dst)
 								result = True
 							Catch ex As Exception
 
@@ -388,7 +388,7 @@ Namespace IOS
 						' is enough for True.
 						If Not core.IOF.common.file.exists(src) AndAlso core.IOF.common.file.exists(dst) Then
 							Try
-								File.Move(dst, src)
+								IO.File.Move(dst, src)
 								result = True
 							Catch ex As Exception
 
@@ -429,7 +429,7 @@ Namespace IOS
 
 						If Not core.IOF.common.file.exists(src) AndAlso core.IOF.common.file.exists(dst) Then
 							Try
-								File.Move(dst, src)
+								IO.File.Move(dst, src)
 								successful_dest.Add(dst)
 								result = True
 
@@ -515,7 +515,7 @@ Namespace IOS
 					If result Then
 						For Each trg In target
 							Try
-								File.Delete(trg & custom_recycle_bin_info_file_extension)
+								IO.File.Delete(trg & custom_recycle_bin_info_file_extension)
 							Catch ex As Exception
 
 							End Try

@@ -687,7 +687,7 @@ Public Class cache_file
                 If bytes.get_uint32(start_index) = indexer_signature Then
                     start_index += 4
                     Dim c = bytes.read_uint32(start_index)
-                    For i = 1 To c
+                    For i As UInteger = 1 To c
                         Dim s = bytes.read_string(start_index)
                         _dict(s) = New record(bytes, start_index)
                     Next

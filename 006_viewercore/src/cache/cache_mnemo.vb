@@ -23,11 +23,11 @@ Friend Class cache_mnemo
 		load_mnemo()
 		Dim mnemoned_file_name As String
 		' A mapping whose temp file no longer exists is replaced by a new random name.
-		If mnemos.TryGetValue(original_file_name, mnemoned_file_name) AndAlso common.file.exists(mnemoned_file_name) Then
+		If mnemos.TryGetValue(original_file_name, mnemoned_file_name) AndAlso core.IOF.common.file.exists(mnemoned_file_name) Then
 			Return mnemoned_file_name
 		Else
-			Dim new_mnemo = with_slash(globals.TEMP_PATH) & common.path.random_file_name
-			common.path.check_create_directory(globals.TEMP_PATH)
+			Dim new_mnemo = with_slash(globals.TEMP_PATH) & core.IOF.common.path.get_random_file_name
+			core.IOF.common.path.check_create_directory(globals.TEMP_PATH)
 			SyncLock mnemos
 				mnemos(original_file_name) = new_mnemo
 				' The whole map is saved on every new mapping.
@@ -39,7 +39,7 @@ Friend Class cache_mnemo
 	Public Shared Function get_mnemoned(original_file_name As String) As String
 		load_mnemo()
 		Dim mnemoned_file_name As String
-		If mnemos.TryGetValue(original_file_name, mnemoned_file_name) AndAlso common.file.exists(mnemoned_file_name) Then
+		If mnemos.TryGetValue(original_file_name, mnemoned_file_name) AndAlso core.IOF.common.file.exists(mnemoned_file_name) Then
 			Return mnemoned_file_name
 		Else
 			' Without a live temp copy the original name is used as is.
@@ -49,7 +49,7 @@ Friend Class cache_mnemo
 	Public Shared Function is_has_mnemo(original_file_name As String) As Boolean
 		load_mnemo()
 		Dim mnemoned_file_name As String
-		Return mnemos.TryGetValue(original_file_name, mnemoned_file_name) AndAlso common.file.exists(mnemoned_file_name)
+		Return mnemos.TryGetValue(original_file_name, mnemoned_file_name) AndAlso core.IOF.common.file.exists(mnemoned_file_name)
 	End Function
 End Class
 End Namespace

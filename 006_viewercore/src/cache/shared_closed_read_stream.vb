@@ -25,7 +25,7 @@ Friend Class shared_closed_read_stream
 		End Set
 	End Property
 	Private Shared Sub apply_hidden(file_name As String, hidden As Boolean)
-		If common.file.exists(file_name) Then
+		If core.IOF.common.file.exists(file_name) Then
 			Dim attribs = IO.File.GetAttributes(file_name)
 			' SetAttributes is called only when the Hidden bit has to change.
 			If hidden And Not ((CInt(attribs) And CInt(IO.FileAttributes.Hidden)) <> 0) Then
@@ -112,7 +112,7 @@ error_handler:
 				inner_real_file_name = cache_mnemo.make_mnemo(inner_file_name)
 				If Not (try_open()) Then Return False
 			End If
-			watcher = New IO.FileSystemWatcher(common.path.get_parent(inner_real_file_name), common.path.get_file_name(inner_real_file_name))
+			watcher = New IO.FileSystemWatcher(core.IOF.common.path.get_parent(inner_real_file_name), core.IOF.common.path.get_file_name(inner_real_file_name))
 			watcher.EnableRaisingEvents = True
 			read_cancels = 0
 			first_open = False

@@ -108,16 +108,16 @@ Friend Module camera
 				' A snapshot of the profile is iterated. Properties change as it runs, so a later
 				' rule may match a value an earlier rule set.
 				For Each p In camera_profile.ToArray
-					Dim match_property = p.Key.Split(corrector_separator, 2, StringSplitOptions.RemoveEmptyEntries)
+					Dim match_property = p.Key.Split({corrector_separator}, 2, StringSplitOptions.RemoveEmptyEntries)
 					If match_property.Count = 2 Then
 						Dim property_value As String = Nothing
 						' A rule applies only when the file has that property with the given
 						' value.
 						If properties.try_get_value(match_property(0), property_value) AndAlso property_value = match_property(1) Then
 							' At most 100 corrections are read from one rule.
-							Dim corrects = p.Value.Split(corrector_tag_separator, 100, StringSplitOptions.RemoveEmptyEntries)
+							Dim corrects = p.Value.Split({corrector_tag_separator}, 100, StringSplitOptions.RemoveEmptyEntries)
 							For a = 0 To corrects.Length - 1
-								Dim correct = corrects(a).Split(corrector_separator, 2, StringSplitOptions.RemoveEmptyEntries)
+								Dim correct = corrects(a).Split({corrector_separator}, 2, StringSplitOptions.RemoveEmptyEntries)
 
 								If correct.Count = 2 Then
 									properties(correct(0)) = correct(1)

@@ -46,7 +46,7 @@ Public Module thumbnail_provider
             Dim rk As Microsoft.Win32.RegistryKey
             ' Vista and later look up the IThumbnailProvider handler key; earlier systems use
             ' IExtractImage. The base class implements both.
-            If core.globals.os_type >= windows_version.Windows_Vista Then
+            If core.globals.os_type >= windows_version.Vista Then
                 rk = rkey.CreateSubKey(ShellEx & "\" & GetType(IThumbnailProvider).GUID.ToString("B"), Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             Else
                 rk = rkey.CreateSubKey(ShellEx & "\" & GetType(IExtractImage).GUID.ToString("B"), Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -71,7 +71,7 @@ Public Module thumbnail_provider
         Using rkey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(for_HKCR_entry, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             If rkey IsNot Nothing Then
                 Dim rk As Microsoft.Win32.RegistryKey
-                If core.globals.os_type >= windows_version.Windows_Vista Then
+                If core.globals.os_type >= windows_version.Vista Then
                     rk = rkey.OpenSubKey(ShellEx & "\" & GetType(IThumbnailProvider).GUID.ToString("B"), Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
                 Else
                     rk = rkey.CreateSubKey(ShellEx & "\" & GetType(IExtractImage).GUID.ToString("B"), Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -452,7 +452,7 @@ Public Class viewer_thumbnail_provider
         End Select
     End Function
 
-    Private Function prepare_bitmap(i As Image) As Bitmap
+    Private Function prepare_bitmap(i As System.Drawing.Image) As Bitmap
         Return New Bitmap(i)
     End Function
 

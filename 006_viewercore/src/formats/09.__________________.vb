@@ -240,7 +240,7 @@ Public Class file_associations
 			Using skey As RegistryKey = Registry.ClassesRoot.CreateSubKey(app_ext_skey, RegistryKeyPermissionCheck.ReadWriteSubTree)
 				If (skey IsNot Nothing) Then
 					make_or_update_class_type(app_class_type, ext)
-					If os_type <= os_type_v.win_xp Then
+					If os_type <= windows_version.XP Then
 						skey.SetValue(Nothing, app_class_type)
 					Else
 						If String.IsNullOrWhiteSpace(skey.GetValue(Nothing)) Then
@@ -324,7 +324,7 @@ Public Class file_associations
 			Dim app_ext_skey As String = "." & ext
 			Using skey As RegistryKey = Registry.ClassesRoot.OpenSubKey(app_ext_skey, False)
 				If (skey IsNot Nothing) Then
-					If os_type <= os_type_v.win_xp Then
+					If os_type <= windows_version.XP Then
 						Dim s As String = skey.GetValue(Nothing)
 						If s Like class_mask Then
 							Return s

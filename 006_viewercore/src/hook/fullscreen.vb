@@ -97,7 +97,7 @@ Namespace hook
 
             ' The first tick comes after 1000 ms, then one every 1000 ms, on a thread pool thread.
             ' correct_bounds moves its work to the UI thread itself.
-            window_pos_control = New Threading.Timer(AddressOf correct_bounds, Nothing, 1000, 1000)
+            window_pos_control = New Threading.Timer(Sub(state) correct_bounds(), Nothing, 1000, 1000)
         End Sub
 
         ''' <summary>

@@ -22,14 +22,14 @@ Public Module [extension]
     ''' </summary>
     Public preview_hd_max_size As Size = New Size(preview_hd_max, preview_hd_max)
 
-    Public Function can_use(ByRef bmp As binary) As Boolean
+    <System.Runtime.CompilerServices.Extension()> Public Function can_use(ByRef bmp As binary) As Boolean
         If bmp Is Nothing Then Return False
         Return bmp.disposedValue = False
     End Function
-    Public Function can_use(ByRef bmp As BitmapSource) As Boolean
+    <System.Runtime.CompilerServices.Extension()> Public Function can_use(ByRef bmp As BitmapSource) As Boolean
         Return bmp IsNot Nothing
     End Function
-    Public Function can_use(ByRef bmp As universal) As Boolean
+    <System.Runtime.CompilerServices.Extension()> Public Function can_use(ByRef bmp As universal) As Boolean
         Return bmp IsNot Nothing AndAlso bmp.useble
     End Function
 
@@ -53,7 +53,7 @@ Public Module [extension]
     ''' <summary>Возвращает кодек для указанного формата изображения</summary>
     ''' <param name="format">Интересующий формат изображения</param>
     ''' <returns>Кодек для работы с указанным форматом изображения</returns>
-    Friend Function get_encoder_info(ByVal format As ImageFormat) As ImageCodecInfo
+    <System.Runtime.CompilerServices.Extension()> Friend Function get_encoder_info(ByVal format As ImageFormat) As ImageCodecInfo
         Dim j As Integer
         Dim encoders As ImageCodecInfo()
         encoders = ImageCodecInfo.GetImageEncoders()
@@ -154,7 +154,7 @@ Public Module [extension]
     ''' waiting for finalization. The parameter is ByRef so the caller's variable is cleared as
     ''' well.
     ''' </summary>
-    Public Sub try_dispose(ByRef bmp As BitmapSource)
+    <System.Runtime.CompilerServices.Extension()> Public Sub try_dispose(ByRef bmp As BitmapSource)
         If bmp IsNot Nothing Then
             If IntPtr.Size = 8 Then
                 Dim handle As SafeHandle = get_wicSource(bmp)
@@ -184,7 +184,7 @@ Public Module [extension]
         Return CType(WIC._wicSource_field.GetValue(bmp), SafeHandle)
     End Function
 
-    Public Function get_native_data(bmp As BitmapSource) As raw_bitmap
+    <System.Runtime.CompilerServices.Extension()> Public Function get_native_data(bmp As BitmapSource) As raw_bitmap
         ' Reflection lookups run on first use.
         If _lockmethod Is Nothing Then init_reflection()
         Dim data As New raw_bitmap
@@ -427,7 +427,7 @@ Public Module [extension]
     ''' <summary>
     ''' Amount becomes the blur radius and defaults to 4.
     ''' </summary>
-    Public Function GausianBlur(image As universal, Optional Amount As Integer = 4) As universal
+    <System.Runtime.CompilerServices.Extension()> Public Function GausianBlur(image As universal, Optional Amount As Integer = 4) As universal
         Dim blur As New System.Windows.Media.Effects.BlurEffect
         blur.Radius = Amount
         Return apply_WPF_effect(image, blur)
@@ -435,7 +435,7 @@ Public Module [extension]
 #End Region
 
 #Region "resample"
-    Friend Sub try_freeze(bitmap_source As BitmapSource)
+    <System.Runtime.CompilerServices.Extension()> Friend Sub try_freeze(bitmap_source As BitmapSource)
         ' A bitmap owned by another thread is frozen on its own dispatcher, synchronously. Once
         ' frozen it can be read from any thread.
         If bitmap_source.Dispatcher IsNot Nothing AndAlso Not bitmap_source.Dispatcher.CheckAccess Then
@@ -445,7 +445,7 @@ Public Module [extension]
         End If
     End Sub
 
-    Public Function resample(source As Image, new_size As Size, quality As bitmap_resample_quality) As Bitmap
+    Public Function resample(source As System.Drawing.Image, new_size As Size, quality As bitmap_resample_quality) As Bitmap
         Return resample_bitmap(source, new_size, quality)
     End Function
 
@@ -453,7 +453,7 @@ Public Module [extension]
     ''' <param name="source">Image for resample</param>
     ''' <param name="Size">Size of new image</param>
     ''' <param name="Quality">Quality of resample</param>
-    Public Function resample_bitmap(ByRef source As Drawing.Bitmap, Size As Size, Quality As bitmap_resample_quality) As Drawing.Bitmap
+    <System.Runtime.CompilerServices.Extension()> Public Function resample_bitmap(ByRef source As Drawing.Bitmap, Size As Size, Quality As bitmap_resample_quality) As Drawing.Bitmap
         ' Жесткая обработка
         If Not core.extensions._gfx.can_use(source) Then Return Nothing
         If Size.Width <= 0 OrElse Size.Height <= 0 Then Return Nothing
@@ -567,7 +567,7 @@ Public Module [extension]
     ''' <param name="save_format">Сохраняет формат пикселей</param>
     ''' <returns>Масштабированный битмап</returns>
     ''' <remarks>save_format=true довольно медленная штука, если пойду резать превью то поставлю в false</remarks>
-    Public Function resample_bitmap_source_by_api(sourceBitmap As BitmapSource, Size As Size, Quality As bitmap_resample_quality, save_format As Boolean) As BitmapSource
+    <System.Runtime.CompilerServices.Extension()> Public Function resample_bitmap_source_by_api(sourceBitmap As BitmapSource, Size As Size, Quality As bitmap_resample_quality, save_format As Boolean) As BitmapSource
         ' Жесткая обработка
         If Size.Width <= 0 OrElse Size.Height <= 0 OrElse sourceBitmap Is Nothing Then Return Nothing
         try_freeze(sourceBitmap)
@@ -586,7 +586,7 @@ Public Module [extension]
     ''' Only four formats map; every other format returns False. Undefined also resets out to
     ''' Nothing.
     ''' </summary>
-    Public Function pixel_format(bitmap_pixel_format As PixelFormat, ByRef [out] As System.Windows.Media.PixelFormat) As Boolean
+    <System.Runtime.CompilerServices.Extension()> Public Function pixel_format(bitmap_pixel_format As PixelFormat, ByRef [out] As System.Windows.Media.PixelFormat) As Boolean
         Select Case bitmap_pixel_format
             Case Imaging.PixelFormat.Format32bppPArgb : [out] = System.Windows.Media.PixelFormats.Pbgra32 : Return True
             Case Imaging.PixelFormat.Format32bppArgb : [out] = System.Windows.Media.PixelFormats.Bgra32 : Return True
@@ -596,7 +596,7 @@ Public Module [extension]
         End Select
         Return False
     End Function
-    Public Function pixel_format(bitmap_pixel_format As PixelFormat) As System.Windows.Media.PixelFormat
+    <System.Runtime.CompilerServices.Extension()> Public Function pixel_format(bitmap_pixel_format As PixelFormat) As System.Windows.Media.PixelFormat
         Select Case bitmap_pixel_format
             Case PixelFormat.Format32bppPArgb : Return System.Windows.Media.PixelFormats.Pbgra32
             Case PixelFormat.Format32bppArgb : Return System.Windows.Media.PixelFormats.Bgra32
@@ -607,7 +607,7 @@ Public Module [extension]
             Case Else : Return Nothing
         End Select
     End Function
-    Public Function has_alpha(bitmap_pixel_format As PixelFormat) As Boolean
+    <System.Runtime.CompilerServices.Extension()> Public Function has_alpha(bitmap_pixel_format As PixelFormat) As Boolean
         ' Tests the Alpha flag bit of the PixelFormat value.
         Return (bitmap_pixel_format And PixelFormat.Alpha) <> 0
     End Function
@@ -616,7 +616,7 @@ Public Module [extension]
     ''' Indexed and all other unmapped formats return Undefined, whose value is 0. to_bitmap tests
     ''' the result with &gt; 0.
     ''' </summary>
-    Public Function pixel_format(bitmapsource_pixel_format As System.Windows.Media.PixelFormat) As PixelFormat
+    <System.Runtime.CompilerServices.Extension()> Public Function pixel_format(bitmapsource_pixel_format As System.Windows.Media.PixelFormat) As PixelFormat
         Select Case bitmapsource_pixel_format
             Case System.Windows.Media.PixelFormats.Pbgra32 : Return PixelFormat.Format32bppPArgb
             Case System.Windows.Media.PixelFormats.Bgra32 : Return PixelFormat.Format32bppArgb
@@ -664,7 +664,7 @@ Public Module [extension]
     End Function
 
     ''' <summary> Конвертирует картинку в BitmapFrame </summary>
-    Friend Function to_bitmapframe(image As universal) As BitmapFrame
+    <System.Runtime.CompilerServices.Extension()> Friend Function to_bitmapframe(image As universal) As BitmapFrame
         Dim pixel_format As System.Windows.Media.PixelFormat
         If can_use(image) AndAlso [extension].pixel_format(image.format, pixel_format) Then
             If pixel_format.BitsPerPixel > 0 Then

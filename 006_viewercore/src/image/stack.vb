@@ -250,7 +250,7 @@ Public Class stack
                 End If
                 ' BitmapSource is called first when the bitmap flag is missing from the source
                 ' content.
-                If Not m.content And content.bitmap Then m.BitmapSource()
+                If Not m.content And universal.universal_content_type.bitmap Then m.BitmapSource()
                 Dim r = Me.resample(m, size, quality)
                 If r.can_use Then
                     Return r

@@ -16,7 +16,7 @@ Imports viewer_core.common
 
 
 Namespace image
-Public Class universal : Inherits background.read_write_lock_object : Implements IDisposable
+Public Class universal : Inherits core.background.read_write_lock_object : Implements IDisposable
 
     Private Shared pixels_used As Long = 0
     Public parent As stack
@@ -518,6 +518,24 @@ Public Class universal : Inherits background.read_write_lock_object : Implements
         GC.WaitForPendingFinalizers()
         unlock_for_write()
     End Sub
+
+    ''' <summary>
+    ''' Turns the picture by the EXIF orientation read for the file.
+    ''' </summary>
+    Public Function rotate_for_file(ByVal file As file) As Boolean
+        Return rotate_for_orientanon(file.orientation)
+    End Function
+
+    ''' <summary>
+    ''' When more than half of the memory is in use, collects garbage and returns True.
+    ''' </summary>
+    Private Shared Function memory_free() As Boolean
+        If Not core.globals.half_memory_fill() Then Return False
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        GC.Collect()
+        Return True
+    End Function
 
     Private Function rotate_for_orientanon(ByVal exif_orientation As Integer) As Boolean
         Const orientationNormal As Integer = 1

@@ -143,7 +143,7 @@ Namespace plug_in
             End With
             ' The order of all.load_image, sorted in reload, carries over into every extension
             ' list. Empty extensions are skipped.
-            For Each plug_in In ond.load_image
+            For Each plug_in As load_image In ond.load_image
                 For Each ext As String In plug_in.file_extensions
                     ' Keys are lower case and compared exactly, so callers of get_load_images must
                     ' pass the extension in that form.

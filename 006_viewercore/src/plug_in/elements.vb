@@ -50,7 +50,7 @@ Namespace plug_in
                 ' Each item has its own Try, so if one item's name or assembly location throws,
                 ' only that item's line becomes the exception message.
                 Try
-                    str.Append(ix.GetType.Assembly.Location.get_file_name & "/")
+                    str.Append(core.IOF.common.path.get_file_name(ix.GetType.Assembly.Location) & "/")
                     str.Append(ix.GetType.FullName)
                     str.AppendLine(" -->> " & ix.name)
                 Catch ex As Exception
@@ -62,7 +62,7 @@ Namespace plug_in
             str.AppendLine("filter:")
             For Each ix In filter
                 Try
-                    str.Append(ix.GetType.Assembly.Location.get_file_name & "/")
+                    str.Append(core.IOF.common.path.get_file_name(ix.GetType.Assembly.Location) & "/")
                     str.Append(ix.GetType.FullName)
                     str.AppendLine(" -->> " & ix.name)
                 Catch ex As Exception
@@ -73,7 +73,7 @@ Namespace plug_in
             str.AppendLine("load_metadata:")
             For Each ix In load_metadata
                 Try
-                    str.Append(ix.GetType.Assembly.Location.get_file_name & "/")
+                    str.Append(core.IOF.common.path.get_file_name(ix.GetType.Assembly.Location) & "/")
                     str.Append(ix.GetType.FullName)
                     str.AppendLine(" -->> " & ix.name)
                 Catch ex As Exception

@@ -469,12 +469,12 @@ init:
 
             Dim raw As file_type
             Dim sw As Stopwatch = Stopwatch.StartNew
-            If formats.common.raw.Contains(LCase(file.path.get_extension.without_dot)) Then
+            If formats.common.raw.Contains(LCase(core.IOF.common.path.get_extension(file.path).without_dot)) Then
                 raw = file_type.RAW
             Else
                 raw = file_type.JPEG
             End If
-            Dim se As String = LCase(file.path.get_extension.without_dot)
+            Dim se As String = LCase(core.IOF.common.path.get_extension(file.path).without_dot)
             file.properties("File.FileTypeExtension") = se
             Dim ss As String = Nothing
             Dim mime_b As String = If(mime_type.TryGetValue(se, ss), ss, "undef")

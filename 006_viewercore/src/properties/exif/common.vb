@@ -1415,6 +1415,16 @@ exit_read:
             SpatialFrequencyResponse2 = &HA20C '=41484
             SubjectLocation2 = &HA214 '=41492
 
+             ' Names the readers use for tags listed above under other names, and maker-note tags.
+             ImageLength = &H101 '=257, ImageHeight
+             SubIFDOffset = &HFE '=254, NewSubfileType: 0 for the full-resolution picture
+             SubIFDSecondOffset = &HFF '=255, SubfileType
+             ImageCroppingWidth = &HC620 '=50720, DefaultCropSize (DNG)
+             ImageCroppingHeight = &HC620 '=50720, DefaultCropSize (DNG)
+             SerialNumber = &H1D '=29, Nikon maker note: serial number as text
+             LensType = &H83 '=131, Nikon maker note
+             lens = &H98 '=152, Nikon maker note: LensData, starting with its 4-character version
+             serial_number = &HA7 '=167, Nikon maker note: ShutterCount, the second decryption key
         End Enum
 
     End Module

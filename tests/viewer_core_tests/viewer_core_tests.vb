@@ -1,0 +1,156 @@
+Public Class viewer_core_tests
+
+    ''' <summary>
+    ''' As the program opens one file: a folder queue around it, the file loaded at full size.
+    ''' </summary>
+    <Fact>
+    Public Sub opened_file_is_loaded_and_its_folder_cache_is_read_back()
+        Dim folder = new_folder()
+        write_picture(folder, "a.jpg", 40, 30, Color.Red)
+        ' The program opens the name the file system spells, as open_files does.
+        Dim png = core.IOF.common.file.get_fs_name(write_picture(folder, "b.png", 50, 20, Color.FromArgb(0, 255, 0)))
+        write_picture(folder, "c.bmp", 10, 10, Color.Blue)
+
+        Dim q As New viewer_core.queue_some_files.directory()
+        q.open(png)
+        Assert.Equal(3, q.stores(0).elements.Count)
+        Dim f = viewer_core.queue.get_file(png)
+        Assert.Same(f, q.current_item.top)
+        Dim owner As New Object
+        viewer_core.buffer.manager.push(owner, {f}, 1920, 1080)
+
+        Assert.True(f.load(viewer_core.file.load_options.default_options))
+        Dim img = f.images.image
+        Assert.Equal(New Size(50, 20), img.size)
+        Assert.Equal(Color.FromArgb(0, 255, 0).ToArgb, img.Bitmap.GetPixel(10, 10).ToArgb)
+        Assert.Equal(Color.Black.ToArgb, img.Bitmap.GetPixel(0, 0).ToArgb)
+
+        viewer_core.cache.common.save_properties({f})
+        Assert.True(File.Exists(Path.Combine(folder, "viewer.speed_cache")))
+        viewer_core.cache.holders.clear()
+        ' Another run of the program finds the size in the cache before loading anything.
+        Dim again = viewer_core.file.from_file(png)
+        Assert.True(viewer_core.cache.common.load_properties(again))
+        Assert.Equal("50", again.properties("viewer_general.image_width").ToString)
+        viewer_core.buffer.manager.remove(owner)
+    End Sub
+
+    <Fact>
+    Public Sub exif_orientation_turns_the_loaded_jpeg()
+        Dim folder = new_folder()
+        Dim jpg = write_picture(folder, "turned.jpg", 40, 20, Color.White)
+        add_exif(jpg, "NIKON CORPORATION", 6)
+        Dim f = viewer_core.file.from_file(jpg)
+        Dim owner As New Object
+        viewer_core.buffer.manager.push(owner, {f}, 1920, 1080)
+        Assert.True(f.load(viewer_core.file.load_options.default_options))
+        Assert.Equal(New Size(20, 40), f.images.image.size)
+        ' Orientation 6 turns clockwise, so the black top-left corner goes to the top right.
+        Dim bmp = f.images.image.Bitmap
+        Assert.True(bmp.GetPixel(19, 0).GetBrightness < 0.3)
+        Assert.True(bmp.GetPixel(0, 0).GetBrightness > 0.7)
+        viewer_core.buffer.manager.remove(owner)
+    End Sub
+
+    <Fact>
+    Public Sub read_metadata_reads_the_tags_of_a_jpeg()
+        Dim folder = new_folder()
+        Dim jpg = write_picture(folder, "tagged.jpg", 16, 16, Color.Gray)
+        add_exif(jpg, "NIKON CORPORATION", 3)
+        Dim f = viewer_core.file.from_file(jpg)
+        Assert.False(viewer_core.properties.exif_internal.is_metadata_readed(f))
+        Assert.True(viewer_core.properties.exif_internal.read_metadata(f))
+        Assert.True(viewer_core.properties.exif_internal.is_metadata_readed(f))
+        Assert.Equal("3", f.properties("ExifIFD.Orientation").ToString)
+        Assert.Equal(3, f.orientation)
+        Assert.Equal("image/jpeg", f.properties("File.MIMEType").ToString)
+    End Sub
+
+    <Fact>
+    Public Sub folder_queue_sorts_by_name_and_groups_same_names()
+        Dim folder = new_folder()
+        For Each name In {"img10.jpg", "img2.jpg", "img1.png", "img1.jpg"}
+            write_picture(folder, name, 8, 8, Color.Red)
+        Next
+        Dim was = viewer_core.queue.grouping
+        Try
+            viewer_core.queue.set_sort("name", 1, False)
+            viewer_core.queue.grouping = True
+            Dim q As New viewer_core.queue_some_files.directory()
+            q.open(core.IOF.common.file.get_fs_name(Path.Combine(folder, "img2.jpg")))
+            Dim elements = q.stores(0).elements
+            Assert.Equal({"img1", "img2", "img10"}, elements.Select(Function(e) e.name).ToArray)
+            ' jpg decodes before png, so it leads the group.
+            Assert.Equal({"img1.jpg", "img1.png"}, elements(0).items.Select(Function(i) i.file_info.name).ToArray)
+            Assert.Equal("img2", q.current_item.name)
+
+            viewer_core.queue.grouping = False
+            viewer_core.queue.set_sort("name", -1, False)
+            q.refresh()
+            Assert.Equal({"img10.jpg", "img2.jpg", "img1.png", "img1.jpg"}, q.stores(0).elements.Select(Function(e) e.top.file_info.name).ToArray)
+        Finally
+            viewer_core.queue.grouping = was
+            viewer_core.queue.set_sort("name", 1, False)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub next_and_previous_stop_at_the_ends_of_a_list_unless_in_ring_mode()
+        Dim folder = new_folder()
+        Dim names = {"x1.png", "x2.png", "x3.png"}.Select(Function(n) write_picture(folder, n, 4, 4, Color.Red)).ToList
+        Dim q As New viewer_core.queue_some_files(names)
+        Dim first = q.current_item
+        Dim last = q.last_item(Nothing)
+        Assert.Equal(names(0), first.top.path)
+        Assert.Empty(q.previous_items(first, 1))
+        Assert.Empty(q.next_items(last, 1))
+        Assert.Equal({names(1), names(2)}, q.next_items(first, 5).Select(Function(e) e.top.path).ToArray)
+        Assert.Same(first, q.next_items(last, 1, True).Single)
+        Assert.Same(last, q.previous_items(first, 1, True).Single)
+    End Sub
+
+    <Fact>
+    Public Sub history_keeps_the_newest_bookmarks_up_to_max()
+        Dim history = viewer_core.bookmarks.common.root.get_or_create_child_node("test history " & Path.GetRandomFileName)
+        history.add_bookmark_to_top("a", "/p/a", 2)
+        history.add_bookmark_to_top("b", "/p/b", 2)
+        history.add_bookmark_to_top("a", "/p/a", 2)
+        history.add_bookmark_to_top("c", "/p/c", 2)
+        Assert.Equal({"/p/c", "/p/a"}, history.items.Cast(Of viewer_core.bookmarks.bookmark).Select(Function(b) b.path).ToArray)
+        Assert.Same(history, viewer_core.bookmarks.common.root.get_or_create_child_node(history.name))
+    End Sub
+
+    <Fact>
+    Public Sub shell_operations_are_undone()
+        Dim folder = new_folder()
+        Dim target = Directory.CreateDirectory(Path.Combine(folder, "target")).FullName
+        Dim bin = Directory.CreateDirectory(Path.Combine(folder, "bin")).FullName
+        Dim pic = write_picture(folder, "p.png", 4, 4, Color.Red)
+
+        Assert.True(viewer_core.IOS.shell.copy({pic}, target))
+        Dim copied = Path.Combine(target, "p.png")
+        Assert.True(File.Exists(copied) AndAlso File.Exists(pic))
+        Assert.Equal(viewer_core.IOS.shell.ab.operation_type.copy, viewer_core.IOS.shell.get_last_operation.operation)
+        Assert.True(viewer_core.IOS.shell.get_last_operation.undo)
+        Assert.False(File.Exists(copied))
+
+        Assert.True(viewer_core.IOS.shell.move({pic}, target))
+        Assert.True(File.Exists(copied) AndAlso Not File.Exists(pic))
+        Assert.True(viewer_core.IOS.shell.get_last_operation.undo)
+        Assert.True(File.Exists(pic) AndAlso Not File.Exists(copied))
+
+        Dim was = viewer_core.globals.settings.recycle_bin
+        Try
+            Assert.True(viewer_core.IOS.shell.try_set_custom_recycle_bin(bin))
+            Assert.True(viewer_core.IOS.shell.delete_to_recycle_bin({pic}))
+            Assert.False(File.Exists(pic))
+            Assert.True(File.Exists(Path.Combine(bin, "p.png")))
+            Assert.Equal(viewer_core.IOS.shell.ab.operation_type.delete_to_recycle_bin, viewer_core.IOS.shell.get_last_operation.operation)
+            Assert.True(viewer_core.IOS.shell.get_last_operation.undo)
+            Assert.True(File.Exists(pic))
+            Assert.False(File.Exists(Path.Combine(bin, "p.png")))
+        Finally
+            viewer_core.globals.settings.recycle_bin = was
+        End Try
+    End Sub
+End Class
