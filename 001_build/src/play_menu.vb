@@ -39,10 +39,10 @@ Public Class play_menu : Inherits controls.popup_window.button_set
         [next] = New MenuButton.square With {.image = My.Resources.next_128, .Name = "next_file"}
         last = New MenuButton.square With {.image = My.Resources.end_128, .Name = "last_file"}
 
-        bookmarks = New MenuButton.small_square With {.image = My.Resources.bookmark_book_64, .Name = "bookmarks", .image_color_overlay = False, .triangle_shape = controls.button.triangle_direction.top}
+        bookmarks = New MenuButton.small_square With {.image = My.Resources.bookmark_book_64, .Name = "bookmarks", .image_color_overlay = False, .triangle_shape = core.controls.button.triangle_direction.top}
         print = New MenuButton.small_square(new_line:=True) With {.image = My.Resources.print_64, .Name = "print", .content_padding = New Padding(7)}
 
-        file_key = New MenuButton.small_square With {.image = My.Resources.file_key_64, .Name = "file_key", .content_padding = New Padding(7), .triangle_shape = controls.button.triangle_direction.top}
+        file_key = New MenuButton.small_square With {.image = My.Resources.file_key_64, .Name = "file_key", .content_padding = New Padding(7), .triangle_shape = core.controls.button.triangle_direction.top}
         file_key.Width += 12
 
         With New List(Of Windows.Forms.Control)
@@ -69,7 +69,7 @@ Public Class play_menu : Inherits controls.popup_window.button_set
             file_key.sub_menu.content.Font = file_key.sub_menu.content.Font.scale(1.5)
         End With
 
-        copy = New MenuButton.small_square With {.image = My.Resources.copy_64, .Name = "copy", .content_padding = New Padding(7), .triangle_shape = controls.button.triangle_direction.top}
+        copy = New MenuButton.small_square With {.image = My.Resources.copy_64, .Name = "copy", .content_padding = New Padding(7), .triangle_shape = core.controls.button.triangle_direction.top}
         copy.Width += 12
 
         With New List(Of Windows.Forms.Control)
@@ -210,7 +210,7 @@ Public Class play_menu : Inherits controls.popup_window.button_set
             ' Option Compare Text makes this comparison case-insensitive; a tooltip that only
             ' repeats the visible text is dropped.
             If tool_tip_text = control.Text Then tool_tip_text = Nothing
-            Dim action = parent.actions.get_item(control.Name)
+            Dim action = parent.actions.item(control.Name)
 
             Dim shortcut As String = Nothing
             If Not action Is Nothing Then

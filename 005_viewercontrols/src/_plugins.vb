@@ -1,5 +1,3 @@
-Imports viewer_core.plug_in
-
 ''' <summary>
 ''' The Plugins settings page: every plug-in plug_in.common found, grouped by kind, checked while it
 ''' is not blocked. Unchecking blocks it and checking unblocks it; the block list lives in
@@ -20,21 +18,21 @@ Public Class _plugins
         filling = True
         plugins_list_view.clear()
         Dim kinds As New List(Of Object)
-        For Each pg In common.all.load_image
-            plugins_list_view.add("load_image", pg.name, common.object_name(pg)).content = pg
+        For Each pg In viewer_core.plug_in.common.all.load_image
+            plugins_list_view.add("load_image", pg.name, viewer_core.plug_in.common.object_name(pg)).content = pg
             kinds.Add(pg)
         Next
-        For Each pg In common.all.filter
-            plugins_list_view.add("filter", pg.name, common.object_name(pg)).content = pg
+        For Each pg In viewer_core.plug_in.common.all.filter
+            plugins_list_view.add("filter", pg.name, viewer_core.plug_in.common.object_name(pg)).content = pg
             kinds.Add(pg)
         Next
-        For Each pg In common.all.load_metadata
-            plugins_list_view.add("load_metadata", pg.name, common.object_name(pg)).content = pg
+        For Each pg In viewer_core.plug_in.common.all.load_metadata
+            plugins_list_view.add("load_metadata", pg.name, viewer_core.plug_in.common.object_name(pg)).content = pg
             kinds.Add(pg)
         Next
         ' Rows follow the order they were added in, so row N belongs to kinds(N).
         For index As Integer = 0 To kinds.Count - 1
-            plugins_list_view(index) = Not common.is_block(kinds(index))
+            plugins_list_view(index) = Not viewer_core.plug_in.common.is_block(kinds(index))
         Next
         plugins_list_view.end_add()
         filling = False
@@ -43,14 +41,14 @@ Public Class _plugins
     Private Sub plugins_list_view_item_check_change(sender As Object, e As list_view_checks.item_select_args) Handles plugins_list_view.item_check_change
         If filling Then Return
         If e.item.checked Then
-            common.unblock(e.item.content)
+            viewer_core.plug_in.common.unblock(e.item.content)
         Else
-            common.block(e.item.content)
+            viewer_core.plug_in.common.block(e.item.content)
         End If
     End Sub
 
     Private Sub plugins_refresh_Click(sender As Object, e As EventArgs) Handles plugins_refresh.Click
-        common.refresh()
+        viewer_core.plug_in.common.refresh()
         fill_list()
     End Sub
 End Class

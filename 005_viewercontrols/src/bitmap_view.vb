@@ -1,8 +1,3 @@
-Imports System.ComponentModel
-Imports System.Threading
-Imports core.extensions
-Imports viewer_core.image
-
 ''' <summary>
 ''' The image view. An image_renderer places and draws the picture of a file (or of a lone bitmap)
 ''' into the fast_image_output surface, with the noise background, the caption text it lays out and
@@ -48,14 +43,14 @@ Public Class bitmap_view
     ''' <summary>
     ''' The drawing surface. Its size is the size the picture is laid out in.
     ''' </summary>
-    <Browsable(False)>
+    <ComponentModel.Browsable(False)>
     Public ReadOnly Property image_box As Control
         Get
             Return output
         End Get
     End Property
 
-    <Browsable(False)>
+    <ComponentModel.Browsable(False)>
     Public ReadOnly Property file As viewer_core.file
         Get
             Return _file
@@ -65,7 +60,7 @@ Public Class bitmap_view
     ''' <summary>
     ''' The full image the renderer shows, not the resampled copy on screen.
     ''' </summary>
-    <Browsable(False)>
+    <ComponentModel.Browsable(False)>
     Public ReadOnly Property display_image As viewer_core.image.universal
         Get
             Dim r = renderer
@@ -74,13 +69,13 @@ Public Class bitmap_view
         End Get
     End Property
 
-    <Category("Custom"), DefaultValue(False)>
+    <ComponentModel.Category("Custom"), ComponentModel.DefaultValue(False)>
     Public Property additional_horizontal_gesture_image_panning As Boolean = False
 
-    <Category("Custom"), DefaultValue(GetType(Control), Nothing)>
+    <ComponentModel.Category("Custom"), ComponentModel.DefaultValue(GetType(Control), Nothing)>
     Public Property gistorgam_control As Control
 
-    <Category("Custom"), DefaultValue(GetType(Control), Nothing)>
+    <ComponentModel.Category("Custom"), ComponentModel.DefaultValue(GetType(Control), Nothing)>
     Public Property preview_control As Control
 
     Public Overrides Property AllowDrop As Boolean
@@ -97,7 +92,7 @@ Public Class bitmap_view
     ''' On, the picture is fitted to the view (never enlarged). Off, it goes back to image_scale,
     ''' the last scale set by hand or by zooming.
     ''' </summary>
-    <Category("Custom"), DefaultValue(True)>
+    <ComponentModel.Category("Custom"), ComponentModel.DefaultValue(True)>
     Public Property auto_scale As Boolean
         Get
             Return _auto_scale
@@ -116,7 +111,7 @@ Public Class bitmap_view
     ''' The scale on screen. Setting it keeps auto_scale as it is; with auto_scale on the value is
     ''' only stored for the moment auto_scale is switched off.
     ''' </summary>
-    <Category("Custom"), DefaultValue(1.0F)>
+    <ComponentModel.Category("Custom"), ComponentModel.DefaultValue(1.0F)>
     Public Property image_scale As Single
         Get
             Dim r = renderer
@@ -133,7 +128,7 @@ Public Class bitmap_view
         End Set
     End Property
 
-    <Category("Custom"), DefaultValue(False)>
+    <ComponentModel.Category("Custom"), ComponentModel.DefaultValue(False)>
     Public Property fullscreen As Boolean
         Get
             Return fullscreen_hook IsNot Nothing
@@ -159,11 +154,11 @@ Public Class bitmap_view
     ''' <summary>
     ''' The part of the full image that is on screen now, at the image's own resolution.
     ''' </summary>
-    <Browsable(False)>
+    <ComponentModel.Browsable(False)>
     Public ReadOnly Property visible_screen_crop As Bitmap
         Get
             Dim r = renderer
-            If r Is Nothing OrElse Not r.image.can_use Then Return Nothing
+            If r Is Nothing OrElse Not viewer_core.image.extension.can_use(r.image) Then Return Nothing
             Dim img = r.image
             Dim on_screen As Rectangle = r.image_rect
             Dim shown As Rectangle = Rectangle.Intersect(on_screen, New Rectangle(Point.Empty, output.Size))
@@ -191,7 +186,7 @@ Public Class bitmap_view
         image_stack = file.images
         show_renderer(New image_renderer(file))
         If load Then
-            ThreadPool.QueueUserWorkItem(Sub()
+            Threading.ThreadPool.QueueUserWorkItem(Sub()
                                              file.load_thumbnail()
                                              file.load(viewer_core.file.load_options.high_priority_full_load Or
                                                        viewer_core.file.load_options.check_buffer_before_full_load Or

@@ -183,7 +183,7 @@ Friend Class fast_image_output : Inherits Control : Implements ISupportInitializ
                 ' The cached buffer is rebuilt when it has been disposed, for example by a resize,
                 ' or when its size differs from the control's. The returned buffer therefore
                 ' always matches the current size.
-                If ds Is Nothing OrElse ds.is_disposed OrElse Size <> ds.size Then ds = New normal_output(Me, Size, PixelFormat.Format24bppRgb)
+                If ds Is Nothing OrElse ds.is_disposed OrElse Size <> ds.size Then ds = New normal_output(Me, Size, PixelFormat.Format32bppRgb)
             Else
                 ds = Nothing
             End If

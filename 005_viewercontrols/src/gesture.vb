@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-
 Namespace gesture
     ''' <summary>
     ''' Decodes the user32 gesture, touch and pointer messages for fast_image_output. Every decoder
@@ -68,14 +66,14 @@ Namespace gesture
         End Class
 
 #Region "user32"
-        <StructLayout(LayoutKind.Sequential)>
+        <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential)>
         Private Structure GESTURECONFIG
             Public dwID As Integer
             Public dwWant As Integer
             Public dwBlock As Integer
         End Structure
 
-        <StructLayout(LayoutKind.Sequential)>
+        <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential)>
         Private Structure GESTUREINFO
             Public cbSize As Integer
             Public dwFlags As Integer
@@ -89,7 +87,7 @@ Namespace gesture
             Public cbExtraArgs As Integer
         End Structure
 
-        <StructLayout(LayoutKind.Sequential)>
+        <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential)>
         Private Structure TOUCHINPUT
             Public x As Integer
             Public y As Integer
@@ -103,7 +101,7 @@ Namespace gesture
             Public cyContact As Integer
         End Structure
 
-        <StructLayout(LayoutKind.Sequential)>
+        <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential)>
         Private Structure POINTER_INFO
             Public pointerType As Integer
             Public pointerId As Integer
@@ -123,7 +121,7 @@ Namespace gesture
             Public ButtonChangeType As Integer
         End Structure
 
-        <StructLayout(LayoutKind.Sequential)>
+        <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential)>
         Private Structure POINTER_TOUCH_INFO
             Public pointerInfo As POINTER_INFO
             Public touchFlags As Integer
@@ -139,32 +137,32 @@ Namespace gesture
         Private Const PT_TOUCH As Integer = 2
         Private Const TOUCH_MASK_CONTACTAREA As Integer = 1
 
-        <DllImport("user32.dll")>
-        Public Shared Function RegisterTouchWindow(hWnd As IntPtr, ulFlags As UInteger) As <MarshalAs(UnmanagedType.Bool)> Boolean
+        <Runtime.InteropServices.DllImport("user32.dll")>
+        Public Shared Function RegisterTouchWindow(hWnd As IntPtr, ulFlags As UInteger) As <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.Bool)> Boolean
         End Function
-        <DllImport("user32.dll")>
-        Public Shared Function UnregisterTouchWindow(hWnd As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
+        <Runtime.InteropServices.DllImport("user32.dll")>
+        Public Shared Function UnregisterTouchWindow(hWnd As IntPtr) As <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.Bool)> Boolean
         End Function
-        <DllImport("user32.dll")>
-        Private Shared Function SetGestureConfig(hWnd As IntPtr, dwReserved As Integer, cIDs As Integer, <[In]()> pGestureConfig() As GESTURECONFIG, cbSize As Integer) As <MarshalAs(UnmanagedType.Bool)> Boolean
+        <Runtime.InteropServices.DllImport("user32.dll")>
+        Private Shared Function SetGestureConfig(hWnd As IntPtr, dwReserved As Integer, cIDs As Integer, <Runtime.InteropServices.In()> pGestureConfig() As GESTURECONFIG, cbSize As Integer) As <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.Bool)> Boolean
         End Function
-        <DllImport("user32.dll")>
-        Private Shared Function GetGestureInfo(hGestureInfo As IntPtr, ByRef pGestureInfo As GESTUREINFO) As <MarshalAs(UnmanagedType.Bool)> Boolean
+        <Runtime.InteropServices.DllImport("user32.dll")>
+        Private Shared Function GetGestureInfo(hGestureInfo As IntPtr, ByRef pGestureInfo As GESTUREINFO) As <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.Bool)> Boolean
         End Function
-        <DllImport("user32.dll")>
-        Private Shared Function CloseGestureInfoHandle(hGestureInfo As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
+        <Runtime.InteropServices.DllImport("user32.dll")>
+        Private Shared Function CloseGestureInfoHandle(hGestureInfo As IntPtr) As <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.Bool)> Boolean
         End Function
-        <DllImport("user32.dll")>
-        Private Shared Function GetTouchInputInfo(hTouchInput As IntPtr, cInputs As Integer, <Out()> pInputs() As TOUCHINPUT, cbSize As Integer) As <MarshalAs(UnmanagedType.Bool)> Boolean
+        <Runtime.InteropServices.DllImport("user32.dll")>
+        Private Shared Function GetTouchInputInfo(hTouchInput As IntPtr, cInputs As Integer, <Runtime.InteropServices.Out()> pInputs() As TOUCHINPUT, cbSize As Integer) As <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.Bool)> Boolean
         End Function
-        <DllImport("user32.dll")>
-        Private Shared Function CloseTouchInputHandle(hTouchInput As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
+        <Runtime.InteropServices.DllImport("user32.dll")>
+        Private Shared Function CloseTouchInputHandle(hTouchInput As IntPtr) As <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.Bool)> Boolean
         End Function
-        <DllImport("user32.dll")>
-        Private Shared Function GetPointerType(pointerId As Integer, ByRef pointerType As Integer) As <MarshalAs(UnmanagedType.Bool)> Boolean
+        <Runtime.InteropServices.DllImport("user32.dll")>
+        Private Shared Function GetPointerType(pointerId As Integer, ByRef pointerType As Integer) As <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.Bool)> Boolean
         End Function
-        <DllImport("user32.dll")>
-        Private Shared Function GetPointerTouchInfo(pointerId As Integer, ByRef touchInfo As POINTER_TOUCH_INFO) As <MarshalAs(UnmanagedType.Bool)> Boolean
+        <Runtime.InteropServices.DllImport("user32.dll")>
+        Private Shared Function GetPointerTouchInfo(pointerId As Integer, ByRef touchInfo As POINTER_TOUCH_INFO) As <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.Bool)> Boolean
         End Function
 #End Region
 
@@ -173,14 +171,14 @@ Namespace gesture
         ''' </summary>
         Public Shared Sub register_gesture(ByRef m As Message)
             Dim config() As GESTURECONFIG = {New GESTURECONFIG With {.dwID = 0, .dwWant = GC_ALLGESTURES, .dwBlock = 0}}
-            SetGestureConfig(m.HWnd, 0, 1, config, Marshal.SizeOf(GetType(GESTURECONFIG)))
+            SetGestureConfig(m.HWnd, 0, 1, config, Runtime.InteropServices.Marshal.SizeOf(GetType(GESTURECONFIG)))
         End Sub
 
         ''' <summary>
         ''' Begin and end notices are left to the default handling, as the system requires.
         ''' </summary>
         Public Shared Function decode_gesture(ByRef m As Message, proc As Func(Of native_gest, Boolean)) As Boolean
-            Dim gi As New GESTUREINFO With {.cbSize = Marshal.SizeOf(GetType(GESTUREINFO))}
+            Dim gi As New GESTUREINFO With {.cbSize = Runtime.InteropServices.Marshal.SizeOf(GetType(GESTUREINFO))}
             If Not GetGestureInfo(m.LParam, gi) Then Return False
             If gi.dwID = gesture_id.begin OrElse gi.dwID = gesture_id.end Then Return False
             Dim g As New native_gest With {.id = CType(gi.dwID, gesture_id),
@@ -203,7 +201,7 @@ Namespace gesture
             Dim count As Integer = CInt(m.WParam.ToInt64 And &HFFFF)
             If count = 0 Then Return False
             Dim inputs(count - 1) As TOUCHINPUT
-            If Not GetTouchInputInfo(m.LParam, count, inputs, Marshal.SizeOf(GetType(TOUCHINPUT))) Then Return False
+            If Not GetTouchInputInfo(m.LParam, count, inputs, Runtime.InteropServices.Marshal.SizeOf(GetType(TOUCHINPUT))) Then Return False
             Dim info As New touch_event_info
             For Each ti In inputs
                 Dim p As New touch_point With {.id = ti.dwID,

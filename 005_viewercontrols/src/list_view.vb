@@ -5,7 +5,7 @@
 Public Class list_view
     Inherits Control
 
-    Public Class cursor
+    Public Class queue_cursor
         Public ReadOnly element As viewer_core.queue.store.element
         Friend Sub New(element As viewer_core.queue.store.element)
             Me.element = element
@@ -31,10 +31,10 @@ Public Class list_view
     ''' <summary>
     ''' Without a queue the cursor holds no element.
     ''' </summary>
-    Public Function current_cursor() As cursor
+    Public Function current_cursor() As queue_cursor
         Dim q = _queue
-        If q Is Nothing Then Return New cursor(Nothing)
-        Return New cursor(q.current_item)
+        If q Is Nothing Then Return New queue_cursor(Nothing)
+        Return New queue_cursor(q.current_item)
     End Function
 
     ''' <summary>

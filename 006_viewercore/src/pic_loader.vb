@@ -680,14 +680,14 @@ Public Module pic_loader
             End If
         End With
         Select Case RP.PixelFormat
-            Case System.Drawing.Imaging.PixelFormat.Format24bppRgb,
-                System.Drawing.Imaging.PixelFormat.Format32bppPArgb,
+            Case System.Drawing.Imaging.PixelFormat.Format32bppPArgb,
                 System.Drawing.Imaging.PixelFormat.Format32bppArgb
-            ' Any other pixel format is cloned to 24bpp RGB, which drops alpha. The original is
-            ' disposed.
+            ' Any other pixel format is drawn into 32bpp RGB, which drops alpha. The original is
+            ' disposed. (libgdiplus keeps the pixels of a 24bpp picture in another form, so the
+            ' pointer get_native_data reads would not stay valid for it.)
             Case Else
-                Dim _RP As System.Drawing.Bitmap = RP.Clone(New System.Drawing.Rectangle(0, 0,
-                                RP.Width, RP.Height), System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+                Dim _RP As New System.Drawing.Bitmap(RP.Width, RP.Height, System.Drawing.Imaging.PixelFormat.Format32bppRgb)
+                Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(_RP) : g.DrawImage(RP, New System.Drawing.Rectangle(0, 0, RP.Width, RP.Height)) : End Using
                 RP.Dispose()
                 RP = _RP
         End Select

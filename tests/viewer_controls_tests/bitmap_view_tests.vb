@@ -1,6 +1,3 @@
-Imports System.IO
-Imports Xunit
-
 ''' <summary>
 ''' The view as MainForm holds it: docked in a shown form, opening a file it loads itself.
 ''' </summary>

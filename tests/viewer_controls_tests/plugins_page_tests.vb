@@ -1,6 +1,3 @@
-Imports System.IO
-Imports Xunit
-
 ''' <summary>
 ''' The Plugins settings page as the settings form holds it, over plug_in.common's plug-ins.
 ''' </summary>
@@ -29,6 +26,7 @@ Public Class plugins_page_tests
         Directory.CreateDirectory(folder)
         File.Copy(own, Path.Combine(folder, Path.GetFileName(own)), True)
         Try
+            viewer_core.globals.settings.plug_in_block = Nothing
             viewer_core.plug_in.common.refresh()
             Using form As New Form, page As New viewer_controls._plugins With {.Dock = DockStyle.Fill}
                 form.Controls.Add(page)
@@ -41,7 +39,7 @@ Public Class plugins_page_tests
 
                 page.plugins_list_view(row.index) = False
                 Assert.Contains(key, viewer_core.globals.settings.plug_in_block.Cast(Of String))
-                Assert.DoesNotContain(row.content, viewer_core.plug_in.common.ond.load_metadata)
+                Assert.DoesNotContain(DirectCast(row.content, viewer_core.plug_in.load_metadata), viewer_core.plug_in.common.ond.load_metadata)
                 viewer_core.globals.settings.save()
                 Dim stored As New viewer_core.viewer_core_settings
                 stored.load()
@@ -49,7 +47,8 @@ Public Class plugins_page_tests
 
                 page.plugins_list_view(row.index) = True
                 Assert.False(viewer_core.plug_in.common.is_block(row.content))
-                Assert.Contains(row.content, viewer_core.plug_in.common.ond.load_metadata)
+                Assert.Contains(DirectCast(row.content, viewer_core.plug_in.load_metadata), viewer_core.plug_in.common.ond.load_metadata)
+                viewer_core.globals.settings.save()
             End Using
         Finally
             Directory.Delete(folder, True)

@@ -343,7 +343,7 @@ Public Class viewer_thumbnail_provider
             overlay_info_text AndAlso
             m >= 128 AndAlso
             m < 1024 AndAlso
-            Not f.path.StartsWith(Environment.GetFolderPath(Environment.SpecialFolder.Windows)) AndAlso
+            Not (Environment.GetFolderPath(Environment.SpecialFolder.Windows) <> "" AndAlso f.path.StartsWith(Environment.GetFolderPath(Environment.SpecialFolder.Windows))) AndAlso
             Not thumbnail_provider.not_use_provider_exts.Contains(f.file_info.extension)
 
         ' A disposed file yields a red placeholder showing its name instead of the image.
