@@ -315,12 +315,15 @@ Public Class bitmap_view
 
     ''' <summary>
     ''' Lays the captions and the picture out in the surface and refits the scale when auto_scale
-    ''' is on.
+    ''' is on. A new place keeps the picture's position (centred at first): the place itself
+    ''' would carry over the on-screen offset of the old one.
     ''' </summary>
     Private Sub layout_renderer()
         Dim r = renderer
         If r Is Nothing OrElse output.Width <= 0 OrElse output.Height <= 0 Then Return
+        Dim position As New image_renderer.imaging_view_params(r)
         r.update_image_place(output.Size, Font, fullscreen, current_dpi_scale)
+        position.restore()
         If _auto_scale Then r.scale = r.auto_scale()
     End Sub
 

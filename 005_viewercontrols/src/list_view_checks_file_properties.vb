@@ -287,9 +287,9 @@ Public Class list_view_checks_file_properties
           Dim a = GetType(Form).GetMethod("CreateHandle", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
           a.Invoke(fbform, Nothing)
           Dim bnd = RectangleToScreen(ii.view_value_rect)
-          ' ComputeWindowSize with an empty client size gives the size the window frame adds
+          ' SizeFromClientSize (Mono has no ComputeWindowSize) with an empty client size gives the size the window frame adds
           ' around the client area.
-          Dim ssize As Size = CType(GetType(Form).GetMethod("ComputeWindowSize", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {GetType(Size)}, Nothing).Invoke(fbform, {Size.Empty}), Size)
+          Dim ssize As Size = CType(GetType(Form).GetMethod("SizeFromClientSize", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {GetType(Size)}, Nothing).Invoke(fbform, {Size.Empty}), Size)
 
           ' The frame size is scaled from the window's DPI to the system DPI and added to the
           ' viewer's minimum size at scale 1.

@@ -80,9 +80,9 @@ Public Module viewer_controls_globals
             .Collate = False
             .Copies = 1
         End With
-        ' The dialog is queued on the current dispatcher, so this method returns before the dialog
+        ' The dialog is queued on the owner's message loop (Mono pumps no WPF dispatcher), so this method returns before the dialog
         ' appears. Printing starts only on OK.
-        System.Windows.Threading.Dispatcher.CurrentDispatcher.BeginInvoke(Sub()
+        CType(over, Control).BeginInvoke(Sub()
                                                                               If pd.ShowDialog(over) = DialogResult.OK Then
                                                                                   pd.Document.Print()
                                                                               End If

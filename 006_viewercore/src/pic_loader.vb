@@ -359,6 +359,9 @@ Public Module pic_loader
                 Return sw
             End If
         End If
+        ' Without WPF imaging (Mono) the system codec gives nothing, and GDI+ decodes the stream.
+        stream.Position = 0 : sw.system_bitmap = load_GDI(stream, sw.properties)
+        If can_use(sw) Then sw.method = method_name(pic_load_method.gdi) & " [" & Date.Now.Subtract(st).TotalMilliseconds & "]" : Return sw
         sw.dispose() : Return Nothing
     End Function
 #End Region
@@ -682,12 +685,11 @@ Public Module pic_loader
         Select Case RP.PixelFormat
             Case System.Drawing.Imaging.PixelFormat.Format32bppPArgb,
                 System.Drawing.Imaging.PixelFormat.Format32bppArgb
-            ' Any other pixel format is drawn into 32bpp RGB, which drops alpha. The original is
+            ' Any other pixel format is copied to 32bpp RGB, which drops alpha. The original is
             ' disposed. (libgdiplus keeps the pixels of a 24bpp picture in another form, so the
             ' pointer get_native_data reads would not stay valid for it.)
             Case Else
-                Dim _RP As New System.Drawing.Bitmap(RP.Width, RP.Height, System.Drawing.Imaging.PixelFormat.Format32bppRgb)
-                Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(_RP) : g.DrawImage(RP, New System.Drawing.Rectangle(0, 0, RP.Width, RP.Height)) : End Using
+                Dim _RP As System.Drawing.Bitmap = image.common.copy_pixels(RP, System.Drawing.Imaging.PixelFormat.Format32bppRgb)
                 RP.Dispose()
                 RP = _RP
         End Select

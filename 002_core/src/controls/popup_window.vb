@@ -81,7 +81,7 @@ Public Class popup_window
         AddHandler t.Tick, Sub()
                                i += 1
                                If (animation_show And popup_animation.fade_open) <> 0 Then Opacity = i / steps
-                               If (animation_show And popup_animation.top_down) <> 0 Then Height = bounds.Height * i \ steps
+                               If (animation_show And popup_animation.top_down) <> 0 Then Height = fit_size.Height * i \ steps
                                If i >= steps Then t.Dispose()
                            End Sub
         t.Start()

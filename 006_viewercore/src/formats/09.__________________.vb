@@ -199,7 +199,8 @@ Public Class file_associations
 						End If
 					End Using
 					on_remove_ext(New file_associations_ext_event(ext, skey))
-					If Not has_registry_values(skey) AndAlso Not has_registry_subkeys(skey) Then
+					' Under Mono, the handler closing its own handle of this key closes skey too: the key is opened again.
+					If Not has_registry_values(Registry.ClassesRoot.OpenSubKey(app_ext_skey)) AndAlso Not has_registry_subkeys(Registry.ClassesRoot.OpenSubKey(app_ext_skey)) Then
 						skey.Close()
 						Registry.ClassesRoot.DeleteSubKeyTree(app_ext_skey)
 						is_deleted = True

@@ -21,5 +21,27 @@ Public Module common
         End Try
         Return data
     End Function
+
+    ''' <summary>
+    ''' A new bitmap in format with the pixels and resolution of bmp, copied through LockBits.
+    ''' libgdiplus keeps the memory of such a fresh 32bpp RGB bitmap where get_native_data points,
+    ''' and it can turn it with RotateFlip; a 24 or 32bpp RGB picture that has been drawn it
+    ''' cannot turn (it frees the pixels twice).
+    ''' </summary>
+    Public Function copy_pixels(bmp As Bitmap, format As System.Drawing.Imaging.PixelFormat) As Bitmap
+        Dim result As New Bitmap(bmp.Width, bmp.Height, format)
+        If bmp.HorizontalResolution > 0 AndAlso bmp.VerticalResolution > 0 Then result.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
+        Dim area As New Rectangle(Point.Empty, bmp.Size)
+        Dim source = bmp.LockBits(area, System.Drawing.Imaging.ImageLockMode.ReadOnly, format)
+        Dim target = result.LockBits(area, System.Drawing.Imaging.ImageLockMode.WriteOnly, format)
+        Dim row(Math.Min(Math.Abs(source.Stride), Math.Abs(target.Stride)) - 1) As Byte
+        For y As Integer = 0 To area.Height - 1
+            System.Runtime.InteropServices.Marshal.Copy(source.Scan0 + y * source.Stride, row, 0, row.Length)
+            System.Runtime.InteropServices.Marshal.Copy(row, 0, target.Scan0 + y * target.Stride, row.Length)
+        Next
+        result.UnlockBits(target)
+        bmp.UnlockBits(source)
+        Return result
+    End Function
 End Module
 End Namespace

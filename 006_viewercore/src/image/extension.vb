@@ -459,11 +459,11 @@ Public Module [extension]
         If Size.Width <= 0 OrElse Size.Height <= 0 Then Return Nothing
         Dim dest_bmp As Bitmap = Nothing
         Dim src As Bitmap = source
-        ' Standart uses the Bitmap(Image, Size) constructor with GDI+ default scaling. The other
+        ' Standart draws into a 32bpp PArgb bitmap with GDI+ default scaling. The other
         ' qualities draw through a Graphics object with the settings below.
         If Quality = bitmap_resample_quality.Standart Then
             SyncLock src
-                dest_bmp = New Bitmap(src, Size)
+                dest_bmp = New Bitmap(Size.Width, Size.Height, PixelFormat.Format32bppPArgb) : Using g As Graphics = Graphics.FromImage(dest_bmp) : g.DrawImage(src, New Rectangle(Point.Empty, Size)) : End Using
             End SyncLock
         Else
             dest_bmp = New Bitmap(Size.Width, Size.Height, source.PixelFormat)

@@ -443,13 +443,14 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
         If free AndAlso is_full_file Then
             With file._load
                 .suspend_functiuon()
-                bmp.RotateFlip(type)
+                bmp = common.copy_pixels(bmp, bmp.PixelFormat) : bmp.RotateFlip(type)
                 .resume_functiuon()
             End With
         Else
-            ' The lock on the bitmap keeps paint from drawing it while it rotates in place.
+            ' The lock on the bitmap keeps paint from drawing it while it rotates (a fresh copy turns:
+            ' libgdiplus cannot turn a drawn picture in place, see common.copy_pixels).
             SyncLock bmp
-                bmp.RotateFlip(type)
+                bmp = common.copy_pixels(bmp, bmp.PixelFormat) : bmp.RotateFlip(type)
             End SyncLock
         End If
 
