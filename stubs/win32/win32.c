@@ -901,11 +901,35 @@ EXPORT HANDLE GetAncestor(HANDLE hwnd, uint32_t flags) { (void)flags; return hwn
 EXPORT BOOL SetWindowPos(HANDLE hwnd, HANDLE after, int32_t x, int32_t y, int32_t cx, int32_t cy, uint32_t flags)
 { (void)hwnd; (void)after; (void)x; (void)y; (void)cx; (void)cy; (void)flags; return 1; }
 EXPORT BOOL ShowWindow(HANDLE hwnd, int32_t command) { (void)hwnd; (void)command; return 1; }
-/* Window longs are not kept: reading gives 0 and setting reports a previous value of 0 (so no
- * window procedure is replaced). */
+/* Window longs are not kept, but for the window procedure (GWL_WNDPROC): every window starts with
+ * DefWindowProc, and setting one answers the procedure it replaces, as a subclassing caller
+ * expects. Mono's windows take no messages through it. Other longs read 0 and report 0. */
+#define GWL_WNDPROC (-4)
+static struct { HANDLE hwnd; intptr_t proc; } window_procs[256];
+static pthread_mutex_t window_procs_lock = PTHREAD_MUTEX_INITIALIZER;
+static intptr_t replace_window_proc(HANDLE hwnd, intptr_t value)
+{
+    intptr_t previous = (intptr_t)DefWindowProc;
+    int i, free_slot = -1;
+    pthread_mutex_lock(&window_procs_lock);
+    for (i = 0; i < 256; i++) {
+        if (window_procs[i].hwnd == hwnd) break;
+        if (!window_procs[i].hwnd && free_slot < 0) free_slot = i;
+    }
+    if (i == 256) i = free_slot;
+    if (i >= 0) {
+        if (window_procs[i].hwnd == hwnd) previous = window_procs[i].proc;
+        window_procs[i].hwnd = value == (intptr_t)DefWindowProc ? NULL : hwnd;
+        window_procs[i].proc = value;
+    }
+    pthread_mutex_unlock(&window_procs_lock);
+    return previous;
+}
 EXPORT int32_t GetWindowLong(HANDLE hwnd, int32_t index) { (void)hwnd; (void)index; return 0; }
-EXPORT int32_t SetWindowLong(HANDLE hwnd, int32_t index, int32_t value) { (void)hwnd; (void)index; (void)value; return 0; }
-EXPORT intptr_t SetWindowLongPtr(HANDLE hwnd, int32_t index, intptr_t value) { (void)hwnd; (void)index; (void)value; return 0; }
+EXPORT int32_t SetWindowLong(HANDLE hwnd, int32_t index, int32_t value)
+{ return index == GWL_WNDPROC ? (int32_t)replace_window_proc(hwnd, value) : 0; }
+EXPORT intptr_t SetWindowLongPtr(HANDLE hwnd, int32_t index, intptr_t value)
+{ return index == GWL_WNDPROC ? replace_window_proc(hwnd, value) : 0; }
 /* SPI_GETMENUSHOWDELAY answers the Windows default of 400 ms; other queries fail. */
 EXPORT BOOL SystemParametersInfo(uint32_t action, uint32_t param, int32_t *value, uint32_t win_ini)
 {

@@ -443,14 +443,15 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
         If free AndAlso is_full_file Then
             With file._load
                 .suspend_functiuon()
-                bmp = common.copy_pixels(bmp, bmp.PixelFormat) : bmp.RotateFlip(type)
+                bmp = common.copy_pixels(bmp, bmp.PixelFormat) : joint_bitmap = Nothing : bmp.RotateFlip(type)
                 .resume_functiuon()
             End With
         Else
             ' The lock on the bitmap keeps paint from drawing it while it rotates (a fresh copy turns:
-            ' libgdiplus cannot turn a drawn picture in place, see common.copy_pixels).
+            ' libgdiplus cannot turn a drawn picture in place, see common.copy_pixels; the old one is
+            ' left to the collector, as paint may still hold it).
             SyncLock bmp
-                bmp = common.copy_pixels(bmp, bmp.PixelFormat) : bmp.RotateFlip(type)
+                bmp = common.copy_pixels(bmp, bmp.PixelFormat) : joint_bitmap = Nothing : bmp.RotateFlip(type)
             End SyncLock
         End If
 
