@@ -262,9 +262,9 @@ Public Class inertia_driver
         calc_target(multiply)
         If inertia_points Is Nothing OrElse inertia_points.Count = 0 Then Return
         loop_token = New System.Threading.CancellationTokenSource()
-        ' The loop is queued on the calling thread's dispatcher, so this returns before the first
-        ' point is sent.
-        work_dispatcher.BeginInvoke(Sub() in_thread_loop(act, loop_token, inertia_points))
+        ' The loop is queued on the calling thread's message loop (Mono pumps no WPF dispatcher
+        ' there), so this returns before the first point is sent.
+        Threading.SynchronizationContext.Current.Post(Sub(state) in_thread_loop(act, loop_token, inertia_points), Nothing)
     End Sub
     Public Sub stop_inertia()
         If loop_token IsNot Nothing Then
