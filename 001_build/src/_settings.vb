@@ -100,6 +100,8 @@ Public Class _settings
                                                  20000, 30000, 60000, 120000, 180000, 300000, 600000}
 
     Private Sub slide_show_timeout_Scroll(sender As Object, e As EventArgs) Handles slide_show_timeout.Scroll, slide_show_timeout.ValueChanged
+        ' The designer's Value (seconds, 3..30) fires ValueChanged before Load and must not overwrite the stored interval.
+        If Not IsHandleCreated Then Return
         Dim v As Integer = slide_show_time_ms_values(slide_show_timeout.Value)
         Dim t As Double = v / 1000R
         ' From 60000 up the label shows minutes, so 120000 gives 2. Below that it shows seconds,

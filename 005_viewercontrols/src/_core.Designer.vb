@@ -336,7 +336,7 @@ Partial Class _core
         '
         'recycle_bin_path
         '
-        Me.recycle_bin_path.AutoSize = True
+        Me.recycle_bin_path.AutoSize = False
         Me.recycle_bin_path.AutoSizeMode = System.Windows.Forms.AutoSizeMode.GrowAndShrink
         Me.recycle_bin_path.Location = New System.Drawing.Point(3, 306)
         Me.recycle_bin_path.Name = "recycle_bin_path"

@@ -108,6 +108,7 @@ enum { ImageLockModeRead = 1 };
 #define PixelFormat32bppARGB 0x0026200A
 
 int GdiplusStartup(uintptr_t *token, const GdiplusStartupInput *input, void *output);
+void GdiplusShutdown(uintptr_t token);
 int GdipGetImageDecodersSize(uint32_t *count, uint32_t *size);
 int GdipGetImageDecoders(uint32_t count, uint32_t size, ImageCodecInfo *decoders);
 int GdipLoadImageFromFile(const WCHAR *filename, GpImage **image);
@@ -183,15 +184,18 @@ static void free_format_table(void)
 }
 
 /* Init and exit are counted: the plug-in calls them around every call, possibly from several
- * threads. Exit releases only this library's table and never shuts libgdiplus down, because
- * libgdiplus' start-up state is process-wide and shared with Mono's System.Drawing. */
+ * threads. libgdiplus' start-up state is process-wide and shared with Mono's System.Drawing, and
+ * libgdiplus hands its token only to the first GdiplusStartup: so libgdiplus is started here only
+ * when nothing has started it (it then lists no decoders), and shut down again on the last exit,
+ * leaving the token to System.Drawing (with token 0 its Image.Dispose frees nothing). */
+static uintptr_t started_token;
 EXPORT int16_t gflLibraryInit(void)
 {
     pthread_mutex_lock(&lock);
     if (init_count++ == 0) {
-        uintptr_t token;
+        uint32_t count = 0, size = 0;
         GdiplusStartupInput input = { 1, NULL, 0, 0 };
-        GdiplusStartup(&token, &input, NULL);
+        if (GdipGetImageDecodersSize(&count, &size) != Ok || !count) GdiplusStartup(&started_token, &input, NULL);
         build_format_table();
     }
     pthread_mutex_unlock(&lock);
@@ -201,7 +205,11 @@ EXPORT int16_t gflLibraryInit(void)
 EXPORT void gflLibraryExit(void)
 {
     pthread_mutex_lock(&lock);
-    if (init_count > 0 && --init_count == 0) free_format_table();
+    if (init_count > 0 && --init_count == 0) {
+        free_format_table();
+        if (started_token) GdiplusShutdown(started_token);
+        started_token = 0;
+    }
     pthread_mutex_unlock(&lock);
 }
 

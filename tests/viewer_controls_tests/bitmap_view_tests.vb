@@ -1,3 +1,6 @@
+' The two classes share one display and viewer_core's settings: they run one after the other.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The view as MainForm holds it: docked in a shown form, opening a file it loads itself.
 ''' </summary>

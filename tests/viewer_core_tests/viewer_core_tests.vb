@@ -153,4 +153,23 @@ Public Class viewer_core_tests
             viewer_core.globals.settings.recycle_bin = was
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Without a custom bin the system bin is used; off Windows no bin is found, so the file is
+    ''' gone and nothing is left to undo.
+    ''' </summary>
+    <Fact>
+    Public Sub delete_without_custom_bin_leaves_nothing_to_undo()
+        Dim pic = write_picture(new_folder(), "p.png", 4, 4, Color.Red)
+        Dim was = viewer_core.globals.settings.recycle_bin
+        Try
+            viewer_core.globals.settings.recycle_bin = Nothing
+            Assert.True(viewer_core.IOS.shell.delete_to_recycle_bin({pic}))
+            Assert.False(File.Exists(pic))
+            Assert.Null(viewer_core.IOS.shell.get_last_operation)
+            Assert.False(viewer_core.IOS.shell.can_undo_last_operation)
+        Finally
+            viewer_core.globals.settings.recycle_bin = was
+        End Try
+    End Sub
 End Class

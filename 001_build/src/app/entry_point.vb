@@ -114,6 +114,8 @@ Public Module entry_point
                     f.ShowDialog()
                     Return True
                 Case "no_app_base"
+                    wview_c_app.settings = New wview_c_settings()
+                    wview_c_app.settings.load()
                     Dim w As New MainForm
                     w.ShowDialog()
                     Return True

@@ -376,9 +376,8 @@ Partial Module common
         ''' </summary>
         Public Shared Function get_root(ByVal full_path As String) As String
             Dim ltrimed_str As String = LTrim(full_path)
-            ' The input needs at least two characters after leading spaces, or Chars(1) throws.
-            ' Any drive letter form, "C:" included, gives "C:\".
-            If ltrimed_str.Chars(1) = ":" Then 'до ":" будет изменный путь
+            ' Any drive letter form, "C:" included, gives "C:\"; a single character is no drive.
+            If Mid(ltrimed_str, 2, 1) = ":" Then 'до ":" будет изменный путь
                 Return ltrimed_str.Chars(0) & ":\"
             ElseIf path_separators.Contains(ltrimed_str.Chars(0)) Then 'либо будет адрес сетевого пути (\\URI\path...)
                 ' Only the first two non-blank segments are kept. "\\srv\sh\x" gives "\\srv\sh",

@@ -82,13 +82,14 @@ Public Class panel_toolbar
     End Function
 
     ''' <summary>
-    ''' Docked controls are measured by their preferred size, the rest by their size.
+    ''' Docked and auto-sized controls are measured by their preferred size, the rest by their size.
     ''' </summary>
     Private Shared Function item_size(c As Control) As Size
         If c.Dock <> DockStyle.None Then
             Dim s As Size = c.GetPreferredSize(Size.Empty)
             Return New Size(s.Width, c.Height)
         End If
+        If c.AutoSize Then Return c.GetPreferredSize(Size.Empty)
         Return c.Size
     End Function
 
@@ -140,6 +141,7 @@ Public Class panel_toolbar
             Dim left As Integer = area.Left
             Dim right As Integer = area.Right
             For Each c In row
+                If c.Dock = DockStyle.None AndAlso c.AutoSize Then c.Size = item_size(c)
                 If c.Dock <> DockStyle.None Then
                     c.SetBounds(area.Left + c.Margin.Left, y + c.Margin.Top, Math.Max(area.Width - c.Margin.Horizontal, 1), c.Height)
                 ElseIf Not Getflow_right_align(c) Then

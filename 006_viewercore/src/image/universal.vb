@@ -635,7 +635,10 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
                 parameters.Param(0) = parameter
                 Try
                     If IOF.common.file.exists(file_name) Then IO.File.Delete(file_name)
-                    Bitmap().Save(file_name, codec, parameters)
+                    ' Saved through a managed stream, so the path goes through the same mapping as the exists check.
+                    Using stream As New IO.FileStream(file_name, IO.FileMode.CreateNew)
+                        Bitmap().Save(stream, codec, parameters)
+                    End Using
                     result = True
                 Catch ex As Exception
 
