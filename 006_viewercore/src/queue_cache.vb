@@ -193,7 +193,8 @@ Friend Class queue_cache
         Dim sub_paths As String() = Me.get_directories(path)
         If sub_paths.Length > 0 Then
             Dim idx As Integer = 0
-            If after IsNot Nothing AndAlso after.Length > 0 Then idx = core.extensions._string.index_of(sub_paths, after) + 1
+            ' Folders are listed with '\'; a path given with '/' names the same folder.
+            If after IsNot Nothing AndAlso after.Length > 0 Then idx = Array.FindIndex(sub_paths, Function(p) p.Replace("/"c, "\"c) = after.Replace("/"c, "\"c)) + 1
             For i = idx To sub_paths.GetUpperBound(0)
                 If Not skip_path_names.Contains(core.IOF.common.path.without_root(sub_paths(i))) Then
                     Return sub_paths(i)
@@ -221,7 +222,7 @@ Friend Class queue_cache
         If parent_path.Length = 0 Then Return Nothing
         Dim sub_paths As String() = Me.get_directories(parent_path)
         If sub_paths.Length > 0 Then
-            Dim idx As Integer = core.extensions._string.index_of(sub_paths, path) - 1
+            Dim idx As Integer = Array.FindIndex(sub_paths, Function(p) p.Replace("/"c, "\"c) = path.Replace("/"c, "\"c)) - 1
             Do While idx > 0 AndAlso skip_path_names.Contains(core.IOF.common.path.without_root(sub_paths(idx)))
                 idx -= 1
             Loop

@@ -95,6 +95,16 @@ Public Class viewer_core_tests
     End Sub
 
     <Fact>
+    Public Sub folder_slider_walks_on_to_the_next_folder_of_a_path_given_with_slashes()
+        Dim root = new_folder()
+        Dim first = write_picture(Directory.CreateDirectory(Path.Combine(root, "f1")).FullName, "a.png", 4, 4, Color.Red)
+        Dim second = write_picture(Directory.CreateDirectory(Path.Combine(root, "f2")).FullName, "b.png", 4, 4, Color.Blue)
+        Dim q As New viewer_core.queue_directory_slider()
+        q.open(first, True)
+        Assert.Equal("b.png", Path.GetFileName(q.next_items(q.current_item, 1).Single.top.path.Replace("\"c, "/"c)))
+    End Sub
+
+    <Fact>
     Public Sub next_and_previous_stop_at_the_ends_of_a_list_unless_in_ring_mode()
         Dim folder = new_folder()
         Dim names = {"x1.png", "x2.png", "x3.png"}.Select(Function(n) write_picture(folder, n, 4, 4, Color.Red)).ToList
