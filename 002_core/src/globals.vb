@@ -86,7 +86,7 @@ Public Module globals
     ''' </summary>
     Public Function half_memory_fill() As Boolean
         Dim limit As ULong = New Microsoft.VisualBasic.Devices.ComputerInfo().TotalPhysicalMemory
-        If Not Environment.Is64BitProcess Then limit = Math.Min(limit, 2147483648UL)
+        If Not memory_mode_x64 Then limit = Math.Min(limit, 2147483648UL)
         Return CULng(Process.GetCurrentProcess.PrivateMemorySize64) > limit \ 2UL
     End Function
 #End Region

@@ -188,13 +188,19 @@ Friend Class queue_cache
 
 #Region "Find Next"
 
+    ''' <summary>
+    ''' Folders are listed with '\'; a path given with '/' names the same folder.
+    ''' </summary>
+    Private Shared Function index_of_path(paths As String(), path As String) As Integer
+        Return Array.FindIndex(paths, Function(p) p.Replace("/"c, "\"c) = path.Replace("/"c, "\"c))
+    End Function
+
     Private Function _next_path(ByVal path As String, Optional ByVal after As String = Nothing) As String
         If String.IsNullOrEmpty(path) Then Return Nothing
         Dim sub_paths As String() = Me.get_directories(path)
         If sub_paths.Length > 0 Then
             Dim idx As Integer = 0
-            ' Folders are listed with '\'; a path given with '/' names the same folder.
-            If after IsNot Nothing AndAlso after.Length > 0 Then idx = Array.FindIndex(sub_paths, Function(p) p.Replace("/"c, "\"c) = after.Replace("/"c, "\"c)) + 1
+            If after IsNot Nothing AndAlso after.Length > 0 Then idx = index_of_path(sub_paths, after) + 1
             For i = idx To sub_paths.GetUpperBound(0)
                 If Not skip_path_names.Contains(core.IOF.common.path.without_root(sub_paths(i))) Then
                     Return sub_paths(i)
@@ -222,7 +228,7 @@ Friend Class queue_cache
         If parent_path.Length = 0 Then Return Nothing
         Dim sub_paths As String() = Me.get_directories(parent_path)
         If sub_paths.Length > 0 Then
-            Dim idx As Integer = Array.FindIndex(sub_paths, Function(p) p.Replace("/"c, "\"c) = path.Replace("/"c, "\"c)) - 1
+            Dim idx As Integer = index_of_path(sub_paths, path) - 1
             Do While idx > 0 AndAlso skip_path_names.Contains(core.IOF.common.path.without_root(sub_paths(idx)))
                 idx -= 1
             Loop

@@ -194,12 +194,12 @@ Public Module _gfx
     End Function
 
     ''' <summary>
-    ''' A new 32-bit premultiplied ARGB copy of the image at new_size; Nothing for an unusable image or an empty
+    ''' A new 32-bit ARGB copy of the image at new_size; Nothing for an unusable image or an empty
     ''' size.
     ''' </summary>
     Public Function resample(ByVal source As Image, ByVal new_size As Size, ByVal quality As bitmap_resample_quality) As Bitmap
         If Not can_use(source) OrElse new_size.Width <= 0 OrElse new_size.Height <= 0 Then Return Nothing
-        Dim result As New Bitmap(new_size.Width, new_size.Height, Imaging.PixelFormat.Format32bppPArgb)
+        Dim result As New Bitmap(new_size.Width, new_size.Height, Imaging.PixelFormat.Format32bppArgb)
         Using g As Graphics = Graphics.FromImage(result)
             If quality = bitmap_resample_quality.HighQuality Then
                 g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
