@@ -64,6 +64,34 @@ Public Class file_assoc_tests
         Assert.Equal(h.command_string, Registry.ClassesRoot.OpenSubKey(h.class_type_name_for_ext("dib") & "\shell\open\command").GetValue(Nothing))
     End Sub
 
+    <Fact>
+    Public Sub program_append_of_an_excluded_type_claims_neither_entry_for_the_provider()
+        Dim h = viewer_controls._file_assoc.file_assoc_helper
+        h.append("png")
+        Assert.Equal(h.class_type_name_for_ext("png"), Registry.ClassesRoot.OpenSubKey(".png").GetValue(Nothing))
+        Assert.Null(Registry.ClassesRoot.OpenSubKey(".png\ShellEx"))
+        Assert.Null(Registry.ClassesRoot.OpenSubKey(h.class_type_name_for_ext("png") & "\ShellEx"))
+    End Sub
+
+    ''' <summary>
+    ''' Here os_type is unknown, so the provider was written under the IExtractImage key: removal
+    ''' deletes that key, and a kept key without it gets none.
+    ''' </summary>
+    <Fact>
+    Public Sub removal_on_the_older_system_branch_deletes_its_own_key_and_creates_none()
+        Const extract_image = "ShellEx\{BB2E617C-0920-11D1-9A0B-00C04FC2D6C1}"
+        helper.append("jpe")
+        helper.append("jpeg")
+        Registry.ClassesRoot.CreateSubKey(".jpe\" & extract_image).SetValue(Nothing, GetType(viewer_core.explorer.viewer_thumbnail_provider).GUID.ToString("B"))
+        Registry.ClassesRoot.CreateSubKey(".jpeg").SetValue("Content Type", "image/jpeg")
+        helper.remove("jpe")
+        helper.remove("jpeg")
+        Assert.Null(Registry.ClassesRoot.OpenSubKey(".jpe"))
+        Assert.Null(Registry.ClassesRoot.OpenSubKey(helper.class_type_name_for_ext("jpe")))
+        Assert.Equal("image/jpeg", Registry.ClassesRoot.OpenSubKey(".jpeg").GetValue("Content Type"))
+        Assert.Null(Registry.ClassesRoot.OpenSubKey(".jpeg\ShellEx"))
+    End Sub
+
     ''' <summary>
     ''' Another user has no admin rights: the switch writes nothing, the message box names it and
     ''' the program exits with 5 once the box is answered.

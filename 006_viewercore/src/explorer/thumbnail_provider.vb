@@ -25,8 +25,8 @@ Public Module thumbnail_provider
     '! не ввязываться в обработку .ico
     Public Function append_thumbnail_provider(for_HKCR_entry As String) As Boolean
         ' Types in not_use_provider_exts are never claimed and the registry is not touched. The
-        ' extension is compared lower-cased and without its dot.
-        If not_use_provider_exts.Contains(LCase(without_dot(for_HKCR_entry))) Then Return False
+        ' extension after the entry's last dot (".png" or the class entry "build.png") is compared lower-cased.
+        If not_use_provider_exts.Contains(LCase(Mid(for_HKCR_entry, InStrRev(for_HKCR_entry, ".") + 1))) Then Return False
 
         ' Static flag: the COM registration in register() runs once per process, however many
         ' extensions are appended.
@@ -74,7 +74,7 @@ Public Module thumbnail_provider
                 If core.globals.os_type >= windows_version.Vista Then
                     rk = rkey.OpenSubKey(ShellEx & "\" & GetType(IThumbnailProvider).GUID.ToString("B"), Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
                 Else
-                    rk = rkey.CreateSubKey(ShellEx & "\" & GetType(IExtractImage).GUID.ToString("B"), Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                    rk = rkey.OpenSubKey(ShellEx & "\" & GetType(IExtractImage).GUID.ToString("B"), Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
                 End If
 
                 If rk IsNot Nothing Then
@@ -88,7 +88,7 @@ Public Module thumbnail_provider
                         rk.SetValue(Nothing, old_provider_value, Microsoft.Win32.RegistryValueKind.String)
                     ElseIf current_guid = GUID_viewer_thumbnail Then
                         rk.Close()
-                        rkey.DeleteSubKeyTree(ShellEx & "\" & GetType(IThumbnailProvider).GUID.ToString("B"))
+                        rkey.DeleteSubKeyTree(ShellEx & "\" & If(core.globals.os_type >= windows_version.Vista, GetType(IThumbnailProvider), GetType(IExtractImage)).GUID.ToString("B"))
                     Else
                         rk.Close()
                     End If
