@@ -140,7 +140,8 @@ Public Class MainForm
             Return
         ElseIf files.Count = 1 Then
             Dim item = core.IOF.common.file.get_fs_name(files(0))
-            If Not ququ Is Nothing Then
+            ' A list of several files is left like no queue at all: the file opens in its own folder.
+            If Not ququ Is Nothing AndAlso Not ququ.GetType Is GetType(viewer_core.queue_some_files) Then
                 If TypeOf (ququ) Is viewer_core.queue_directory_slider Then
                     DirectCast(ququ, viewer_core.queue_directory_slider).open(item, False)
                 ElseIf TypeOf (ququ) Is viewer_core.queue_some_files.directory Then

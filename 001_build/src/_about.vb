@@ -56,8 +56,9 @@ Public NotInheritable Class _about
         ' Sets the client area to that width and a large height before measuring, so the preferred
         ' size is computed for that width.
         Size = Size - ClientSize + New Drawing.Size(calc_min_width, 1000)
-        ' The height is that of the laid-out top panel (Mono's form preferred size leaves out
-        ' top-docked controls and the minimum size).
+        ' The client area widens to the panel's widest line; the height is then that of the laid-out
+        ' top panel (Mono's form preferred size leaves out top-docked controls and the minimum size).
+        ClientSize = New Drawing.Size(Math.Max(ClientSize.Width, flow_panel.GetPreferredSize(Drawing.Size.Empty).Width + Padding.Horizontal), ClientSize.Height)
         Size = Size - ClientSize + New Drawing.Size(ClientSize.Width, flow_panel.Bottom + Padding.Bottom)
         Me.prepare_form()
         CenterToParent()
