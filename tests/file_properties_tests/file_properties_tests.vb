@@ -11,12 +11,12 @@ Public Class file_properties_tests
         Public ReadOnly list As list_view_checks_file_properties
         Public ReadOnly path As String
 
-        Public Sub New()
+        Public Sub New(Optional name As String = "tagged.jpg")
             ' A copy in its own folder, so nothing else is read beside it.
             Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "file_properties_tests_" & Guid.NewGuid.ToString("N"))
             Directory.CreateDirectory(folder)
-            path = IO.Path.Combine(folder, "tagged.jpg")
-            File.Copy(IO.Path.Combine(AppContext.BaseDirectory, "tagged.jpg"), path)
+            path = IO.Path.Combine(folder, name)
+            File.Copy(IO.Path.Combine(AppContext.BaseDirectory, name), path)
             form.open(viewer_core.file.from_file(path), False)
             Application.DoEvents()
             list = form.Controls.OfType(Of list_view_checks_file_properties).Single
@@ -56,6 +56,13 @@ Public Class file_properties_tests
             ' Groups named first come first: viewer_general, then File, then ExifIFD.
             Dim groups = host.list.items.OrderBy(Function(i) i.filtred_index).Select(Function(i) i.group.name).Distinct.ToList
             Assert.True(groups.IndexOf("viewer_general") < groups.IndexOf("File") AndAlso groups.IndexOf("File") < groups.IndexOf("ExifIFD"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub a_maker_other_than_nikon_or_canon_is_named_from_the_full_list()
+        Using host As New window_host("fujifilm.jpg")
+            Assert.Equal("FujiFilm", host.item("ExifIFD.Make").value)
         End Using
     End Sub
 

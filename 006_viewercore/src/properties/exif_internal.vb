@@ -577,12 +577,6 @@ init:
     End Sub
 
 
-    Private Enum manufacterer_type
-        Microsoft
-        Canon
-        Nikon
-    End Enum
-
     Private Enum file_type
         JPEG
         RAW
