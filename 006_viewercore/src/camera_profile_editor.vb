@@ -80,8 +80,8 @@ Friend Class camera_profile_editor
     End Sub
 
     ''' <summary>
-    ''' Profile of the selected mime and camera, filled by try_get_camera. The save and delete
-    ''' handlers change it by key.
+    ''' Profile of the selected mime and camera, filled by try_get_camera. The delete handlers
+    ''' change it by key; the save handlers store through camera.get_camera.
     ''' </summary>
     Dim camera_profile As Dictionary(Of String, String)
 
@@ -168,7 +168,7 @@ Friend Class camera_profile_editor
         For i = 0 To repl.GetUpperBound(0)
             value(i) = repl(i) & "<=>" & repv(i)
         Next
-        camera_profile(ke) = Join(value, vbCrLf)
+        camera.get_camera(mimes_box.Text, cameras_box.Text)(ke) = Join(value, vbCrLf)
         'refresh form
         mimes_box_TextChanged(Nothing, Nothing)
     End Sub
@@ -188,8 +188,8 @@ Friend Class camera_profile_editor
 
     'values
     Private Sub save_val_Click(sender As Object, e As EventArgs) Handles save_val.Click
-        ' Adds the key or overwrites its value.
-        camera_profile(tag_val.Text) = val_val.Text
+        ' Adds the key or overwrites its value; a camera without a profile gets one.
+        camera.get_camera(mimes_box.Text, cameras_box.Text)(tag_val.Text) = val_val.Text
         'refresh form
         mimes_box_TextChanged(Nothing, Nothing)
     End Sub

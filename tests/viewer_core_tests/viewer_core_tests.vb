@@ -66,6 +66,37 @@ Public Class viewer_core_tests
         Assert.Equal("image/jpeg", f.properties("File.MIMEType").ToString)
     End Sub
 
+    ''' <summary>
+    ''' The editor as open_camera_profile_editor shows it for a camera with no profile yet (the
+    ''' shipped table is empty): SAVE of a value stores it for the shown MIME type and camera and lists it.
+    ''' </summary>
+    <Fact>
+    Public Sub camera_profile_editor_saves_a_first_value_for_a_new_camera()
+        Dim f = viewer_core.file.from_file(Path.Combine(AppContext.BaseDirectory, "tagged.jpg"))
+        Assert.True(viewer_core.properties.exif_internal.read_metadata(f))
+        Dim listed As String() = Nothing
+        Dim failure As Exception = Nothing
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               t.Stop()
+                               Dim editor = Application.OpenForms.OfType(Of viewer_core.camera_profile_editor).Single
+                               Try
+                                   editor.tag_val.Text = "Lens"
+                                   editor.val_val.Text = "50mm"
+                                   editor.save_val.PerformClick()
+                                   listed = editor.values.Items.Cast(Of String).ToArray
+                               Catch ex As Exception
+                                   failure = ex
+                               End Try
+                               editor.Close()
+                           End Sub
+        t.Start()
+        viewer_core.db.open_camera_profile_editor(f)
+        Assert.Null(failure)
+        Assert.Equal({"Lens [=] 50mm"}, listed)
+        Assert.Equal("50mm", viewer_core.db.camera.camera_profiles("image/jpeg")("TC-100")("Lens"))
+    End Sub
+
     <Fact>
     Public Sub folder_queue_sorts_by_name_and_groups_same_names()
         Dim folder = new_folder()
