@@ -137,6 +137,23 @@ Public Class viewer_tests : Implements IDisposable
                     End Sub)
     End Sub
 
+    <Fact>
+    Public Sub context_menu_next_and_last_move_the_caption_and_the_counter()
+        Dim folder = make_folder("a.png", "b.png", "c.png")
+        with_window(New wview_c_settings, {Path.Combine(folder, "a.png")},
+                    Sub(f)
+                        press(f, Keys.Apps)
+                        Assert.True(f.menu.Visible)
+                        Assert.Equal("1/3", f.menu.right_label.Text)
+                        f.menu.[next].PerformClick()
+                        Assert.Equal(caption("b.png", "2/3", folder), f.Text)
+                        Assert.Equal("2/3", f.menu.right_label.Text)
+                        f.menu.last.PerformClick()
+                        Assert.Equal(caption("c.png", "3/3", folder), f.Text)
+                        Assert.Equal("3/3", f.menu.right_label.Text)
+                    End Sub)
+    End Sub
+
     Private Shared Function view_of(f As MainForm) As viewer_controls.bitmap_view
         Return f.Controls.OfType(Of viewer_controls.bitmap_view).Single
     End Function
@@ -186,6 +203,34 @@ Public Class viewer_tests : Implements IDisposable
                     End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Ctrl+C copies the files, Ctrl+Shift+C the picture, Ctrl+Shift+X the path; on the logo nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub copy_chords_put_files_image_and_path_on_the_clipboard()
+        Dim folder = make_folder("a.png")
+        with_window(New wview_c_settings, {Path.Combine(folder, "a.png")},
+                    Sub(f)
+                        Dim v = view_of(f)
+                        Assert.True(wait(Function() v.display_image IsNot Nothing AndAlso v.display_image.width = 40))
+                        press(f, Keys.Control Or Keys.C)
+                        Assert.Equal({v.file.path}, Clipboard.GetFileDropList.Cast(Of String))
+                        press(f, Keys.Control Or Keys.Shift Or Keys.C)
+                        ' Mono's X11 clipboard gives no image back, even to this process: the picture replaces the files.
+                        Assert.False(Clipboard.ContainsFileDropList)
+                        press(f, Keys.Control Or Keys.Shift Or Keys.X)
+                        Assert.Equal(v.file.path, Clipboard.GetText)
+                    End Sub)
+        with_window(New wview_c_settings, {},
+                    Sub(f)
+                        Clipboard.SetText("kept")
+                        For Each chord In {Keys.C, Keys.Shift Or Keys.C, Keys.Shift Or Keys.X}
+                            press(f, Keys.Control Or chord)
+                        Next
+                        Assert.Equal("kept", Clipboard.GetText)
+                    End Sub)
+    End Sub
+
     <Fact>
     Public Sub settings_are_saved_on_close_and_restored_on_the_next_start()
         Dim folder = make_folder("a.png", "b.png")
@@ -217,6 +262,109 @@ Public Class viewer_tests : Implements IDisposable
         Assert.True(startup.Invoke(a, {New Microsoft.VisualBasic.ApplicationServices.StartupEventArgs(Array.AsReadOnly({"/reset"}))}))
         Assert.False(app.wview_c_app.settings.ss_random)
         Assert.Null(app.wview_c_app.settings.last_file)
+    End Sub
+
+    ''' <summary>
+    ''' The assemblies of the start folder (in a test, the test host's) with their whole file versions,
+    ''' each line within the window.
+    ''' </summary>
+    <Fact>
+    Public Sub about_lists_the_assemblies_with_whole_versions_within_the_window()
+        with_window(New wview_c_settings, {},
+                    Sub(f)
+                        Using about As New _about
+                            about.Show()
+                            Dim versions = about.Controls.Find("LabelVersion", True).Single
+                            Dim lines = versions.Text.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                            Assert.NotEmpty(lines)
+                            For Each line In lines
+                                Dim name = line.Remove(line.IndexOf(".dll") + 4)
+                                Assert.EndsWith(FileVersionInfo.GetVersionInfo(Path.Combine(Application.StartupPath, name)).FileVersion, line)
+                            Next
+                            Assert.InRange(about.RectangleToClient(versions.RectangleToScreen(versions.ClientRectangle)).Right, 1, about.ClientSize.Width)
+                        End Using
+                    End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' An exception of the window's painting goes to the program's handler: the report is written under
+    ''' error_reports, and the answer Exit closes the window while Continue leaves it open.
+    ''' </summary>
+    <Fact>
+    Public Sub an_exception_of_the_ui_is_reported_and_the_answer_decides_the_exit()
+        Dim folder = make_folder("a.png")
+        Dim reports = Path.Combine(Path.GetDirectoryName(Application.UserAppDataPath), "error_reports")
+        For Each answer In {"continue_btn", "exit_btn"}
+            with_window(New wview_c_settings, {Path.Combine(folder, "a.png")},
+                        Sub(f)
+                            Dim a = If(app.wview_c_app.instance, New app.wview_c_app) ' its handler takes the UI's exceptions
+                            Dim thrown = False
+                            AddHandler f.Paint, Sub() If Not thrown Then thrown = True : Throw New InvalidOperationException(answer)
+                            Using t As New Timer With {.Interval = 100, .Enabled = True}
+                                AddHandler t.Tick, Sub() Application.OpenForms.OfType(Of core._error_report).ToList.ForEach(Sub(r) DirectCast(r.Controls.Find(answer, True).Single, core.controls.button).PerformClick())
+                                f.Refresh()
+                            End Using
+                            Assert.Contains(Directory.GetFiles(reports), Function(r) File.ReadAllText(r).Contains("file_extension=png") AndAlso File.ReadAllText(r).Contains(answer))
+                            Assert.Equal(answer = "exit_btn", f.IsDisposed)
+                        End Sub)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' build.exe as a process of its own, with HOME, settings and temporary files in home, so it meets
+    ''' no viewer of another run.
+    ''' </summary>
+    Private Shared Function start(home As String, ParamArray args As String()) As Process
+        Dim ps As New ProcessStartInfo("mono", String.Join(" ", args.Prepend(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "build.exe")).Select(Function(a) """" & a & """"))) With {.UseShellExecute = False}
+        For Each name In {"HOME", "XDG_CONFIG_HOME", "XDG_DATA_HOME", "TMPDIR"}
+            ps.EnvironmentVariables(name) = home
+        Next
+        Return Process.Start(ps)
+    End Function
+
+    ''' <summary>
+    ''' Waits (at most 30 s) for a window whose name matches, runs the xdotool commands on it and
+    ''' returns what they print.
+    ''' </summary>
+    Private Shared Function xdotool(name As String, commands As String) As String
+        Using p = Process.Start(New ProcessStartInfo("timeout", "30 xdotool search --sync --name """ & name & """ " & commands) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Return p.StandardOutput.ReadToEnd
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A second start hands its file to the running window and exits; a window showing a list of
+    ''' several files then shows the file in a queue of its folder.
+    ''' </summary>
+    <Fact>
+    Public Sub a_second_start_hands_its_file_to_the_running_window()
+        Dim folder = make_folder("a.png", "b.png", "c.png", "d.png")
+        Dim home = make_folder()
+        Using first = start(home, Path.Combine(folder, "a.png"), Path.Combine(folder, "d.png"))
+            Try
+                Assert.Equal(caption("a.png", "1/2", "List of 2 files") & vbLf, xdotool("^a\.png", "getwindowname"))
+                Using second = start(home, Path.Combine(folder, "c.png"))
+                    Assert.True(second.WaitForExit(30000))
+                End Using
+                Assert.Equal(caption("c.png", "3/4", folder) & vbLf, xdotool("^c\.png", "getwindowname"))
+            Finally
+                first.Kill()
+                first.WaitForExit()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub an_unknown_culture_is_refused_and_the_program_does_not_start()
+        Using p = start(make_folder(), "/lang=xx-bad")
+            Try
+                Assert.Equal("Can`t load culture: xx-bad" & vbLf, xdotool("^Can.t load culture", "getwindowname key --window %1 Return"))
+                Assert.True(p.WaitForExit(20000))
+                Assert.Equal(0, p.ExitCode)
+            Finally
+                If Not p.HasExited Then p.Kill()
+            End Try
+        End Using
     End Sub
 
 End Class
