@@ -307,8 +307,8 @@ Public Class stack
         If Not Me.parent Is Nothing Then
             ' The cache write mark and image_load_lock are held from before the pixels turn until
             ' the cache files are saved.
-            Me.parent.i_will_write_cache()
             Threading.Monitor.Enter(Me.parent.image_load_lock)
+            Me.parent.i_will_write_cache()
         End If
         SyncLock Me
             For Each img In _images.Values
