@@ -68,6 +68,8 @@ Public NotInheritable Class _about
         ' Width of the product name on one line, plus its margin and padding, the panel padding,
         ' the window border and the form padding. The +1 keeps CInt from rounding a fractional
         ' width down, e.g. 183.4 becomes 184.
-        Return CInt(core.controls.button.measurement_graphics.MeasureString(product_name.Text, product_name.Font, Integer.MaxValue, New StringFormat(StringFormatFlags.NoClip Or StringFormatFlags.NoWrap)).Width + 1 + product_name.Margin.Horizontal + product_name.Padding.Horizontal + flow_panel.Padding.Horizontal + (Size - ClientSize).Width + Padding.Horizontal)
+        Using sf As New StringFormat(StringFormatFlags.NoClip Or StringFormatFlags.NoWrap)
+            Return CInt(core.controls.button.measurement_graphics.MeasureString(product_name.Text, product_name.Font, Integer.MaxValue, sf).Width + 1 + product_name.Margin.Horizontal + product_name.Padding.Horizontal + flow_panel.Padding.Horizontal + (Size - ClientSize).Width + Padding.Horizontal)
+        End Using
     End Function
 End Class
