@@ -126,7 +126,7 @@ Namespace app
 
         Public Shared ReadOnly Property full_title() As String
             Get
-                Return Application.ProductName + " " + My.Application.Info.Version.ToString.Trim(".0".ToArray()) + " x" + (IntPtr.Size * 8).ToString + " " + Threading.Thread.CurrentThread.CurrentCulture.Name + " " + preprocessor_define
+                Return Application.ProductName + " " + System.Text.RegularExpressions.Regex.Replace(My.Application.Info.Version.ToString, "(\.0)+$", "") + " x" + (IntPtr.Size * 8).ToString + " " + Threading.Thread.CurrentThread.CurrentCulture.Name + " " + preprocessor_define
             End Get
         End Property
         Public Shared ReadOnly Property title() As String
