@@ -262,7 +262,7 @@ Public Class play_menu : Inherits controls.popup_window.button_set
             If Not parent.active_queue.current_item Is Nothing AndAlso Not parent.active_queue.current_item.parent Is Nothing Then
                 last_index = parent.active_queue.current_item.parent.elements.Count - 1
             ElseIf parent.active_queue.stores.Count = 1 Then
-                last_index = parent.active_queue.stores.First.elements.Count
+                last_index = parent.active_queue.stores.First.elements.Count - 1
             End If
 
             Dim next_enable As Boolean = False
