@@ -63,7 +63,7 @@ Public Class json
             If IsNumeric(result) = False Then
                 Throw New Exception("Значение не является числом")
             Else
-                Return Int64.Parse(result)
+                Return CLng(Decimal.Truncate(Decimal.Parse(result, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture)))
             End If
         End Get
     End Property
@@ -80,7 +80,7 @@ Public Class json
 
         If json_data.expand_from("{", "}") Then
             Dim cols_values As List(Of String) = json.smart_split_values(json_data, ",")
-            If cols_values IsNot Nothing AndAlso cols_values.Count > 0 Then
+            If cols_values IsNot Nothing Then
                 Dim result As New json()
                 For Each value As String In cols_values
                     ' разделение по символу ":" - только по первому! значения могут содержать этот символ в себе, поэтому 
@@ -125,6 +125,10 @@ Public Class json
             Else
                 Dim openIndex As Integer = Array.IndexOf(json.open_symbol, chr)
                 Dim closeIndex As Integer = Array.IndexOf(json.close_symbol, chr)
+                If brakets(0) > 0 AndAlso chr <> """"c Then
+                    openIndex = -1
+                    closeIndex = -1
+                End If
                 'англ. счастье, что открывающие символы в начале а закрывающие в конце, и у одного типа - одинаковые. Иначе бы запутался!
 
                 If openIndex >= 0 AndAlso closeIndex < 0 Then
