@@ -191,6 +191,7 @@ Public Class concurrent_multistack(Of t)
         Get
             SyncLock _dict
                 Dim _entry = first_entry
+                If (_entry Is Nothing) Then Return (Nothing)
                 For i = 1 To index
                     If (_entry.next_entry Is Nothing) = False Then
                         _entry = _entry.next_entry
