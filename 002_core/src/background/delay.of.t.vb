@@ -17,8 +17,8 @@ Public Class delay(Of t As Class)
         ' Compared by reference. Only stop clears argument, so after a run the same argument is
         ' ignored until stop is called.
         If (Me.argument Is argument) Then Exit Sub
-        MyBase.start()
         Me.argument = argument
+        MyBase.start()
 
     End Sub
     Public Overrides Sub [stop]()

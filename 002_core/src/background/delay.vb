@@ -15,9 +15,18 @@ Public Class delay
         Public cancel As Boolean = False
 
         Public Sub New(_pause_time As Integer, tmr_call_back As TimerCallback)
-            ' Fires once after _pause_time ms. A period of Timeout.Infinite means it does not
-            ' repeat, and Me is passed as the callback state.
-            Me.tmr = New System.Threading.Timer(tmr_call_back, Me, _pause_time, Timeout.Infinite)
+            ' Created unarmed; begin fires it once after _pause_time ms. A period of Timeout.Infinite
+            ' means it does not repeat, and Me is passed as the callback state.
+            Me.tmr = New System.Threading.Timer(tmr_call_back, Me, Timeout.Infinite, Timeout.Infinite)
+        End Sub
+
+        Public Sub begin(_pause_time As Integer)
+            Dim t = tmr
+            If t Is Nothing OrElse cancel Then Return
+            Try
+                t.Change(_pause_time, Timeout.Infinite)
+            Catch ex As ObjectDisposedException
+            End Try
         End Sub
 
         Public Sub [stop]()
@@ -45,7 +54,9 @@ Public Class delay
         ' The new kid is swapped in before the old one is stopped. If the old timer's callback is
         ' already running, it no longer matches last_kid and does nothing, so each start restarts
         ' the wait.
-        Dim kid = Interlocked.Exchange(last_kid, New delay_kid(_pause_time, New TimerCallback(AddressOf tmr_call_back)))
+        Dim new_kid = New delay_kid(_pause_time, New TimerCallback(AddressOf tmr_call_back))
+        Dim kid = Interlocked.Exchange(last_kid, new_kid)
+        new_kid.begin(_pause_time)
         If kid Is Nothing Then Return
         kid.stop
     End Sub
