@@ -35,14 +35,14 @@ Public Class extended_lock
         End SyncLock
     End Sub
     Public Sub unlock()
-        ' Only the call that brings the count to zero releases the monitor. Monitor.Exit throws
+        ' Each call exits the monitor once, matching one Enter in lock. Monitor.Exit throws
         ' SynchronizationLockException unless it runs on the thread that entered.
         If Interlocked.Decrement(_locks_count) = 0 Then
             _current_context = Nothing
-            Monitor.Exit(Me)
         Else
             _current_context = "multi exit" & _locks_count
         End If
+        Monitor.Exit(Me)
     End Sub
 
     Public Sub any_unlock()
@@ -51,13 +51,16 @@ Public Class extended_lock
             Dim rr As Integer = Thread.CurrentThread.ManagedThreadId
         End If
 
-        _current_context = Nothing
-        ' The count is reset in one step, and the monitor is exited at most once whatever the
-        ' depth was.
-        Dim c = Interlocked.Exchange(_locks_count, 0)
-        If c > 0 Then
-            Monitor.Exit(Me)
+        If _locks_count > 0 AndAlso Not Monitor.IsEntered(Me) Then
+            Throw New SynchronizationLockException()
         End If
+        _current_context = Nothing
+        ' The count is reset in one step, and the monitor is exited once for each level of
+        ' depth.
+        Dim c = Interlocked.Exchange(_locks_count, 0)
+        For i As Integer = 1 To c
+            Monitor.Exit(Me)
+        Next
     End Sub
 End Class
 End Namespace
