@@ -156,6 +156,8 @@ Public Class button
         End If
     End Sub
     Protected Overridable Sub on_left_click(e As EventArgs)
+        Dim owner_form = FindForm()
+        If owner_form IsNot Nothing AndAlso _dialog_result <> DialogResult.None Then owner_form.DialogResult = _dialog_result
         MyBase.OnClick(e)
         ' Releases capture when a click handler has hidden the button, for example by closing its
         ' menu, so a hidden control keeps no mouse input.
@@ -218,7 +220,7 @@ Public Class button
         Set(value As Padding)
             content_p = value
             If _auto_size Then
-                auto_size()
+                If Not auto_size() Then OnSizeChanged(New EventArgs)
             Else
                 OnSizeChanged(New EventArgs)
             End If
@@ -559,7 +561,9 @@ Public Class button
 
                 Dim rec_f = real_back_rect
                 rec_f.Inflate(-add \ 2, -add \ 2)
-                e.Graphics.DrawRectangle(New Pen(button_checked_edge_color, add), rec_f)
+                Using edge_pen As New Pen(button_checked_edge_color, add)
+                    e.Graphics.DrawRectangle(edge_pen, rec_f)
+                End Using
             End If
         Else
             Dim state = current_state
@@ -585,7 +589,10 @@ Public Class button
 
 
         ' Height is above 1 past this point, so the aspect ratio below never divides by zero.
-        If real_back_rect.Size.Width <= 1 OrElse real_back_rect.Size.Height <= 1 OrElse content_rect.Size.Width <= 1 OrElse content_rect.Size.Height <= 1 Then Return
+        If real_back_rect.Size.Width <= 1 OrElse real_back_rect.Size.Height <= 1 OrElse content_rect.Size.Width <= 1 OrElse content_rect.Size.Height <= 1 Then
+            foreBrush.Dispose()
+            Return
+        End If
 
         If _progress > 0 Then
             ' Progress is a fraction of the face width: 0.25 on a 40 px face fills 10 px.
@@ -593,7 +600,9 @@ Public Class button
             If progress_width > 0 Then
                 Dim prog_rect = real_back_rect
                 prog_rect.Width = progress_width
-                e.Graphics.FillRectangle(New SolidBrush(fade(ForeColor, BackColor, 208)), prog_rect)
+                Using prog_brush As New SolidBrush(fade(ForeColor, BackColor, 208))
+                    e.Graphics.FillRectangle(prog_brush, prog_rect)
+                End Using
             End If
         End If
         If Not option_focus_is_hover AndAlso show_focus_rect AndAlso Focused Then
@@ -711,6 +720,7 @@ Public Class button
             End If
         End If
 
+        foreBrush.Dispose()
 
         MyBase.OnPaint(e)
     End Sub
@@ -893,7 +903,7 @@ Public Class button
         If Visible Then Refresh()
     End Sub
     Private Sub button_EnabledChanged(sender As Object, e As EventArgs) Handles Me.EnabledChanged
-        If _image IsNot Nothing Then
+        If _image IsNot Nothing OrElse triangle_shape > triangle_direction.hidden Then
             buff_image = Nothing
             buff_triangle_image = Nothing
             Refresh()
@@ -1026,9 +1036,9 @@ Public Class button
         End If
     End Sub
     Protected Overrides Sub OnForeColorChanged(e As EventArgs)
+        buff_triangle_image = Nothing
         If overlay_image_color Then
             buff_image = Nothing
-            buff_triangle_image = Nothing
         End If
         MyBase.OnForeColorChanged(e)
     End Sub
@@ -1073,7 +1083,7 @@ Public Class button
         End If
     End Sub
     Private Sub check_triangle_buff_to_size(size As Size)
-        If Not can_use(buff_triangle_image) OrElse buff_triangle_image.Size <> size Then
+        If Not can_use(buff_triangle_image) OrElse buff_triangle_image.Size <> size OrElse Not triangle_shape.Equals(buff_triangle_image.Tag) Then
 
             If triangle_shape > triangle_direction.hidden Then
                 ' The resource is drawn pointing down, so down needs no rotation.
@@ -1087,6 +1097,7 @@ Public Class button
                     Case triangle_direction.left
                         buff_triangle_image.RotateFlip(RotateFlipType.Rotate90FlipNone)
                 End Select
+                buff_triangle_image.Tag = triangle_shape
                 If Enabled Then
                     overlay_color(buff_triangle_image, ForeColor, Nothing)
                 Else
@@ -1686,7 +1697,9 @@ Public Class button
             If _sub_menu Is Nothing Then Exit Sub
             If Not show_delay Is Nothing Then show_delay.stop()
 
-            If hide_delay Is Nothing Then hide_delay = New background.delay_control(Me, 500, Sub() _sub_menu.Hide())
+            If hide_delay Is Nothing Then hide_delay = New background.delay_control(Me, 500, Sub()
+                                                                                     If _sub_menu IsNot Nothing Then _sub_menu.Hide()
+                                                                                 End Sub)
             If _sub_menu.Visible Then hide_delay.start()
 
         End Sub
