@@ -45,11 +45,13 @@ Public Class tab_selector_converter
 
             If tab_control Is Nothing Then
                 Me.Visible = False
+                MyBase.OnParentChanged(e)
                 Exit Sub
             End If
 
             'procesing
             Me.Controls.Clear()
+            tab_button_list.Clear()
             For Each tab_page As TabPage In tab_control.TabPages
                 ' The hidden template sets the look. Clear removes it from Controls, but it can
                 ' still be cloned.
@@ -86,6 +88,8 @@ Public Class tab_selector_converter
                 tips_lines.Add(Me.Parent.Name)
             End If
 
+            MyBase.OnParentChanged(e)
+        Else
             MyBase.OnParentChanged(e)
         End If
     End Sub
