@@ -73,16 +73,20 @@ Public Class tool_tip : Inherits ToolTip
             Dim border_rect As New Rectangle(e.Bounds.Left, e.Bounds.Top, e.Bounds.Width - 1, e.Bounds.Height - 1)
             ' Draws one ring per pixel of scaled border, moving inward. For example, a border of 2
             ' at scale 1.5 gives 3 rings.
-            For i As Single = 1 To CSng(border_width * dpi_scale)
-                e.Graphics.DrawRectangle(New Pen(button.ForeColor), border_rect)
-                border_rect.Inflate(-1, -1)
-            Next
+            Using border_pen As New Pen(button.ForeColor)
+                For i As Single = 1 To CSng(border_width * dpi_scale)
+                    e.Graphics.DrawRectangle(border_pen, border_rect)
+                    border_rect.Inflate(-1, -1)
+                Next
+            End Using
             ' Leaves one more pixel between the border and the text.
             border_rect.Inflate(-1, -1)
 
             'print text
             e.Graphics.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
-            _gfx.print_text(e.Graphics, border_rect, StringAlignment.Center, StringAlignment.Center, tips_str, font, New SolidBrush(button.ForeColor))
+            Using text_brush As New SolidBrush(button.ForeColor)
+                _gfx.print_text(e.Graphics, border_rect, StringAlignment.Center, StringAlignment.Center, tips_str, font, text_brush)
+            End Using
         Else
 
             e.DrawBackground()
