@@ -45,23 +45,23 @@ Public Module _array
     ''' the value's full size from position on.
     ''' </summary>
     <System.Runtime.CompilerServices.Extension()> Public Sub insert_bytes(ByVal int As UInt16, ByVal data As Byte(), ByVal position As Integer)
-        Runtime.InteropServices.Marshal.Copy(BitConverter.GetBytes(int), 0, Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(data, position), 2)
+        Array.Copy(BitConverter.GetBytes(int), 0, data, position, 2)
     End Sub
 
     <System.Runtime.CompilerServices.Extension()> Public Sub insert_bytes(ByVal int As Int16, ByVal data As Byte(), ByVal position As Integer)
-        Runtime.InteropServices.Marshal.Copy(BitConverter.GetBytes(int), 0, Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(data, position), 2)
+        Array.Copy(BitConverter.GetBytes(int), 0, data, position, 2)
     End Sub
 
     <System.Runtime.CompilerServices.Extension()> Public Sub insert_bytes(ByVal int As UInt32, ByVal data As Byte(), ByVal position As Integer)
-        Runtime.InteropServices.Marshal.Copy(BitConverter.GetBytes(int), 0, Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(data, position), 4)
+        Array.Copy(BitConverter.GetBytes(int), 0, data, position, 4)
     End Sub
 
     <System.Runtime.CompilerServices.Extension()> Public Sub insert_bytes(ByVal int As UInt64, ByVal data As Byte(), ByVal position As Integer)
-        Runtime.InteropServices.Marshal.Copy(BitConverter.GetBytes(int), 0, Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(data, position), 8)
+        Array.Copy(BitConverter.GetBytes(int), 0, data, position, 8)
     End Sub
 
     <System.Runtime.CompilerServices.Extension()> Public Sub insert_bytes(ByVal int As Long, ByVal data As Byte(), ByVal position As Integer)
-        Runtime.InteropServices.Marshal.Copy(BitConverter.GetBytes(int), 0, Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(data, position), 8)
+        Array.Copy(BitConverter.GetBytes(int), 0, data, position, 8)
     End Sub
 
     <System.Runtime.CompilerServices.Extension()> Public Function get_uint16(ByVal data As Byte(), ByVal position As Integer) As UInt16
