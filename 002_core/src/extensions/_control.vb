@@ -312,7 +312,7 @@ Public Module _control
                     ' - Windows только масштабирует текст (.Font)
                     ' - масштабирует в соответствии с масштабированием для AutoScaleMode режима dpi.
                     'Значит вычисляем на сколько была изменена размерность и помечаем.
-                    Dim cur_dpi As New SizeF((new_dpi.Width / asd.Width), (new_dpi.Width / asd.Height))
+                    Dim cur_dpi As New SizeF((new_dpi.Width / asd.Width), (new_dpi.Height / asd.Height))
                     Dim sz = ctl.Size
                     ctl.Scale(cur_dpi)
                     If TypeOf ctl Is Form Then
