@@ -169,10 +169,10 @@ Public Module _list
 
         Public Sub Insert(ByVal index As Integer, ByVal item As t) Implements IList(Of t).Insert
             throw_if_index_out(index)
+            If current_count < items.Length Then current_count_add(1)
             For i As Integer = current_count - 1 To index + 1 Step -1
                 items(get_inner_index(i)) = items(get_inner_index(i - 1))
             Next
-            current_count = Math.Min(current_count + 1, items.Length)
             items(get_inner_index(index)) = item
         End Sub
 
@@ -209,7 +209,7 @@ Public Module _list
 
         Public Function IndexOf(ByVal item As t) As Integer Implements IList(Of t).IndexOf
             For i As Integer = 0 To current_count - 1
-                If items(get_inner_index(i)).Equals(item) Then Return i
+                If Object.Equals(items(get_inner_index(i)), item) Then Return i
             Next
             Return -1
         End Function
