@@ -159,6 +159,7 @@ Public Module _point
     Public Function move_point(ByVal point As Drawing.Point, ByVal to_point As Drawing.Point, _
                                ByVal pixels_move As Single) As Drawing.Point
         Dim dX As Integer = to_point.X - point.X : Dim dY As Integer = to_point.Y - point.Y
+        If dX = 0 AndAlso dY = 0 Then Return point 'Направления нет - точка остаётся на месте
 
         ' Atan only returns angles in (-π/2, π/2), so the cosine is never negative and the
         ' direction is lost; the next two lines restore the signs from dX and dY. With dY = 0 the
