@@ -371,11 +371,11 @@ Public Module _rectangle
         For Each rr As Drawing.Rectangle In from
             If rr.IntersectsWith(rect) Then
                 ' The top and bottom bands span rr's full width. The side bands below use only
-                ' rect's rows, so the corners are not produced twice.
+                ' the rows rr and rect share, so the corners are not produced twice.
                 If rr.Y < rect.Y Then ret.Add(New Drawing.Rectangle(rr.X, rr.Y, rr.Width, rect.Y - rr.Y))
                 If rr.Bottom > rect.Bottom Then ret.Add(New Drawing.Rectangle(rr.X, rect.Bottom, rr.Width, rr.Bottom - rect.Bottom))
-                If rr.X < rect.X Then ret.Add(New Drawing.Rectangle(rr.X, rect.Y, rect.X - rr.X, rect.Height))
-                If rr.Right > rect.Right Then ret.Add(New Drawing.Rectangle(rect.Right, rect.Y, rr.Right - rect.Right, rect.Height))
+                If rr.X < rect.X Then ret.Add(New Drawing.Rectangle(rr.X, Math.Max(rr.Y, rect.Y), rect.X - rr.X, Math.Min(rr.Bottom, rect.Bottom) - Math.Max(rr.Y, rect.Y)))
+                If rr.Right > rect.Right Then ret.Add(New Drawing.Rectangle(rect.Right, Math.Max(rr.Y, rect.Y), rr.Right - rect.Right, Math.Min(rr.Bottom, rect.Bottom) - Math.Max(rr.Y, rect.Y)))
             Else
                 ret.Add(rr)
             End If
