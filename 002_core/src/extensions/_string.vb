@@ -77,12 +77,12 @@ Public Module _string
 
     ''' <summary>
     ''' Takes the first left bracket and the last right bracket, so "a[b]c[d]e" gives "b]c[d".
-    ''' Returns "" when either is missing or both are found at the same position.
+    ''' Returns "" when either is missing or the right one does not come after the left one.
     ''' </summary>
     <Extension()> Public Function crop_from_brackets(text As String, left_bracket As String, right_bracket As String) As String
         Dim left1 As Integer = InStr(text, left_bracket)
         Dim right1 As Integer = InStrRev(text, right_bracket)
-        If left1 = 0 OrElse right1 = 0 OrElse left1 = right1 Then Return ""
+        If left1 = 0 OrElse right1 = 0 OrElse right1 < left1 + Len(left_bracket) Then Return ""
         Return Mid(text, left1 + Len(left_bracket), right1 - left1 - Len(left_bracket))
     End Function
 
@@ -169,6 +169,7 @@ Public Module _string
                     If contains_at_position(text, right_bracket, i) Then
                         If i = 0 OrElse text(i - 1) <> no_bracket_prefix Then
                             bracket_stack -= 1
+                            If bracket_stack > 0 Then get_result &= text.Substring(i, right_bracket.Length - 1)
                             i += right_bracket.Length - 1
                             GoTo contin
                         End If
@@ -177,6 +178,7 @@ Public Module _string
                     If contains_at_position(text, left_bracket, i) Then
                         If i = 0 OrElse text(i - 1) <> no_bracket_prefix Then
                             bracket_stack += 1
+                            get_result &= text.Substring(i, left_bracket.Length - 1)
                             i += left_bracket.Length - 1
                         End If
                     End If
@@ -421,7 +423,7 @@ next_pos:
     <Extension()> Public Function is_strict_numeric(obj As Object) As Boolean
         ' Nothing becomes "" here and returns False.
         Dim s() As Char = Trim("" & obj).ToCharArray
-        If s.Length = 0 Then Return False
+        If s.Length = 0 OrElse (s.Length = 1 AndAlso s(0) = "-"c) Then Return False
 
         For i = If(s(0) = "-", 1, 0) To s.GetUpperBound(0)
             Dim C As Char = s(i)
