@@ -34,6 +34,7 @@ Public Class form_dpi_aware_per_monitor
         ' The guard means the Declare is never bound on systems whose user32 lacks the function.
         If m.Msg = 129 AndAlso ENCDS Then
             EnableNonClientDpiScaling(m.HWnd)
+            MyBase.WndProc(m)
         ElseIf m.Msg = 736 Then
             ' The lParam holds edges, so right and bottom land in Width and Height. Subtracting
             ' gives the size, e.g. 100,50,900,650 becomes 800x600 at 100,50.
