@@ -18,9 +18,13 @@ Public Class simple_text_rectangle
         Using gfx As Graphics = Graphics.FromImage(result_bitmap)
             gfx.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
             Dim r As Rectangle = New Rectangle(Point.Empty, fixed_size)
-            gfx.FillRectangle(New SolidBrush(back_color), r)
+            Using back_brush As New SolidBrush(back_color)
+                gfx.FillRectangle(back_brush, r)
+            End Using
             r.padding(-border_width)
-            gfx.print_text(r, StringAlignment.Center, StringAlignment.Center, text, font, New SolidBrush(fore_color))
+            Using fore_brush As New SolidBrush(fore_color)
+                gfx.print_text(r, StringAlignment.Center, StringAlignment.Center, text, font, fore_brush)
+            End Using
         End Using
         Return result_bitmap
     End Function
