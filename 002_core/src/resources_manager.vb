@@ -295,7 +295,10 @@ Public Class resources_manager
             If key Like font_resource_mask Then
                 If _fonts Is Nothing Then _fonts = New System.Drawing.Text.PrivateFontCollection
                 Try
-                    _fonts.AddMemoryFont(Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(CType(value, Byte()), 0), CType(value, Byte()).Length)
+                    Dim font_bytes() As Byte = CType(value, Byte())
+                    Dim font_ptr As IntPtr = Runtime.InteropServices.Marshal.AllocCoTaskMem(font_bytes.Length)
+                    Runtime.InteropServices.Marshal.Copy(font_bytes, 0, font_ptr, font_bytes.Length)
+                    _fonts.AddMemoryFont(font_ptr, font_bytes.Length)
                     Return True
                 Catch ex As Exception
                     If _fonts.Families.Count = 0 Then _fonts = Nothing
