@@ -52,7 +52,7 @@ Public Module helper
                 ' ms позиция = 0 в начале...
                 simple_formatter.Serialize(ms, obj)
                 ' ms позиция = длина в конце...
-                Return ms.GetBuffer
+                Return ms.ToArray
             End Using
         Catch ex As Exception
         End Try
