@@ -135,6 +135,7 @@ Public Class GFL
                 images.Add(gbm)
                 main.free_bitmap.Invoke(gfl_bitmap)
             Next
+            library_free()
             ' Two slots: the composed full-size frames, then one delay per frame in the same
             ' order.
             Return New Object() {
@@ -159,7 +160,9 @@ Public Class GFL
         Dim gr As Drawing.Graphics = Drawing.Graphics.FromImage(buff)
         For i = 0 To images.Count - 1
             Dim one_picture As Windows.Media.Imaging.BitmapSource = images(i)
-            gr.DrawImageUnscaled(Me.get_bitmap(one_picture), New Drawing.Point(offsets(i)(0), offsets(i)(1)))
+            Using frame_bitmap As Drawing.Bitmap = Me.get_bitmap(one_picture)
+                gr.DrawImageUnscaled(frame_bitmap, New Drawing.Point(offsets(i)(0), offsets(i)(1)))
+            End Using
             ' Clone snapshots the canvas, so drawing later frames onto buff does not change
             ' frames already added to result.
             result.Add(buff.Clone())
@@ -174,6 +177,8 @@ Public Class GFL
                     If i > 0 Then gr.DrawImageUnscaled(result(i - 1), New Drawing.Point(0, 0))
             End Select
         Next
+        gr.Dispose()
+        buff.Dispose()
         Return result.ToArray
     End Function
 
