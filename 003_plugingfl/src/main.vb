@@ -142,7 +142,7 @@ Module main
                     source = extract_bgra(GFL_BITMAP.from_ptr(new_g_bmp_ptr))
                     main.free_bitmap(new_g_bmp_ptr)
                 Else
-                    Debugger.Break()
+                    If Debugger.IsAttached Then Debugger.Break()
                 End If
         End Select
 
