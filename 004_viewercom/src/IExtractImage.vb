@@ -13,7 +13,7 @@ Friend Interface IExtractImage
     ''' The parameter order and marshalling must stay exactly as declared, because the shell
     ''' calls through this layout.
     ''' </summary>
-    Sub GetLocation(<System.Runtime.InteropServices.Out(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPWStr)> ByRef pszPathBuffer As String, _
+    Sub GetLocation(<System.Runtime.InteropServices.Out(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPWStr)> pszPathBuffer As System.Text.StringBuilder, _
      ByVal cch As Integer, ByRef pdwPriority As Integer, <System.Runtime.InteropServices.Out()> ByRef prgSize As iSIZE, ByVal dwRecClrDepth As Integer, <System.Runtime.InteropServices.Out()> ByRef pdwFlags As IExtractImageFlags)
 
     Sub Extract(<System.Runtime.InteropServices.Out()> ByRef phBmpThumbnail As System.IntPtr)
@@ -98,9 +98,9 @@ Public Interface IExtractIcon
     ''' PreserveSig returns the HRESULT as the Integer result instead of raising an exception.
     ''' </summary>
     <System.Runtime.InteropServices.PreserveSig()> _
-    Function GetIconLocation(uFlags As IExtractIconuFlags, <System.Runtime.InteropServices.Out()> <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByRef szIconFile As String, cchMax As Integer, <System.Runtime.InteropServices.Out()> ByRef piIndex As Integer, <System.Runtime.InteropServices.Out()> ByRef pwFlags As IExtractIconpwFlags) As Integer
+    Function GetIconLocation(uFlags As IExtractIconuFlags, <System.Runtime.InteropServices.Out()> <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> szIconFile As System.Text.StringBuilder, cchMax As Integer, <System.Runtime.InteropServices.Out()> ByRef piIndex As Integer, <System.Runtime.InteropServices.Out()> ByRef pwFlags As IExtractIconpwFlags) As Integer
     <System.Runtime.InteropServices.PreserveSig()> _
-    Function Extract(<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPWStr)> pszFile As String, nIconIndex As Integer, <System.Runtime.InteropServices.Out()> ByRef phiconLarge As IntPtr, <System.Runtime.InteropServices.Out()> ByRef phiconSmall As IntPtr, nIconSize As UInteger) As Integer
+    Function Extract(<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> pszFile As String, nIconIndex As Integer, <System.Runtime.InteropServices.Out()> ByRef phiconLarge As IntPtr, <System.Runtime.InteropServices.Out()> ByRef phiconSmall As IntPtr, nIconSize As UInteger) As Integer
 End Interface
 
 ''' <summary>

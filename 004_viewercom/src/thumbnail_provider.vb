@@ -26,14 +26,14 @@ Public MustInherit Class universal_thumbnail_handler_base
     ''' <param name="prgSize">Рекомендуемый размер миниатюры. Но на самом деле можно сделать и другой. </param>
     ''' <param name="dwRecClrDepth">Рекомендуемая цветовая глубина, обычно 32.</param>
     ''' <param name="pdwFlags">Рекомендуется выставить IEIFLAG_SCREEN. Большое разнообразие режимов, но лучше их не использовать</param>
-    Public Sub GetLocation(<Runtime.InteropServices.Out(), Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPWStr)> ByRef pszPathBuffer As String, _
+    Public Sub GetLocation(<Runtime.InteropServices.Out(), Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPWStr)> pszPathBuffer As System.Text.StringBuilder, _
          ByVal cchMax As Integer, ByRef pdwPriority As Integer, ByRef prgSize As iSIZE, ByVal dwRecClrDepth As Integer, <Runtime.InteropServices.Out()> ByRef _flags As IExtractImageFlags) Implements IExtractImage.GetLocation
         ' The bitmap is built here, before Extract, and the reported size is replaced by the
         ' size of the bitmap actually produced.
         load_image_x(prgSize.get_size)
         If bmp IsNot Nothing Then prgSize = New iSIZE(bmp.Width, bmp.Height)
         ' A path is handed back only when a bitmap exists.
-        If bmp IsNot Nothing Then pszPathBuffer = _file_name + ControlChars.NullChar + ControlChars.NullChar
+        If bmp IsNot Nothing Then pszPathBuffer.Clear().Append(_file_name, 0, Math.Min(_file_name.Length, cchMax - 1))
         ' Flags value 448 tells the shell to use the bitmap at its own size, without a stamp
         ' or border.
         _flags = IExtractImageFlags.OriginalSize Or IExtractImageFlags.NoStamp Or IExtractImageFlags.NoBorder
