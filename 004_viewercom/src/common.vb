@@ -80,6 +80,7 @@ Imports System.Reflection
                     sub_k = k.CreateSubKey("ShellEx\" & GetType(IExtractImage).GUID.ToString("B"), RegistryKeyPermissionCheck.ReadWriteSubTree)
                 End If
                 If sub_k IsNot Nothing Then
+                  Using sub_k
                     Dim old_value As String = sub_k.GetValue(Nothing)
                     ' When the key already names this provider, return before the backup step, so
                     ' a saved old_provider is never overwritten with this provider's own GUID on a
@@ -92,6 +93,7 @@ Imports System.Reflection
                     sub_k.SetValue(Nothing, GUID_viewer_thumbnail, RegistryValueKind.String)
 
                     Return True
+                  End Using
                 End If
             End If
         End Using
@@ -105,7 +107,7 @@ Imports System.Reflection
                 If os_type() >= OSType.windows_vista Then
                     sub_k = k.OpenSubKey("ShellEx\" & GetType(IThumbnailProvider).GUID.ToString("B"), RegistryKeyPermissionCheck.ReadWriteSubTree)
                 Else
-                    sub_k = k.CreateSubKey("ShellEx\" & GetType(IExtractImage).GUID.ToString("B"), RegistryKeyPermissionCheck.ReadWriteSubTree)
+                    sub_k = k.OpenSubKey("ShellEx\" & GetType(IExtractImage).GUID.ToString("B"), RegistryKeyPermissionCheck.ReadWriteSubTree)
                 End If
                 If sub_k IsNot Nothing Then
                     Dim old_value As String = sub_k.GetValue(old_provider)
@@ -117,10 +119,11 @@ Imports System.Reflection
                     If Not String.IsNullOrWhiteSpace(old_value) Then
                         sub_k.DeleteValue(old_provider)
                         sub_k.SetValue(Nothing, old_value, RegistryValueKind.String)
+                        sub_k.Close()
                     Else
                         If cur_value = GUID_viewer_thumbnail Then
                             sub_k.Close()
-                            k.DeleteSubKeyTree("ShellEx\" & GetType(IThumbnailProvider).GUID.ToString("B"))
+                            k.DeleteSubKeyTree("ShellEx\" & If(os_type() >= OSType.windows_vista, GetType(IThumbnailProvider), GetType(IExtractImage)).GUID.ToString("B"))
                         Else
                             sub_k.Close()
                         End If
@@ -132,6 +135,8 @@ Imports System.Reflection
                     If sub_k.GetSubKeyNames.Length = 0 Then
                         sub_k.Close()
                         k.DeleteSubKeyTree(ShellEx)
+                    Else
+                        sub_k.Close()
                     End If
                 End If
                 Dim enum_vals = k.GetValueNames()
