@@ -16,7 +16,7 @@ Public NotInheritable Class COM_class
 
         ' A CLSID is left with only one server kind: the in-process entry replaces any
         ' LocalServer32 key, and register_LocalServer32 does the reverse.
-        If Not key.OpenSubKey(LocalServer32) Is Nothing Then key.DeleteSubKeyTree(LocalServer32)
+        key.DeleteSubKeyTree(LocalServer32, False)
 
         Dim file_location = t.Assembly.Location
 
@@ -26,6 +26,7 @@ Public NotInheritable Class COM_class
             ' apartment.
             server.SetValue("ThreadingModel", "Both", Microsoft.Win32.RegistryValueKind.String)
         End Using
+        key.Close()
 
 
         ' IntPtr.Size is 8 in a 64-bit process, so the 32-bit registry view under Wow6432Node gets
@@ -44,6 +45,7 @@ Public NotInheritable Class COM_class
             server.SetValue(Nothing, file_location, Microsoft.Win32.RegistryValueKind.String)
             server.SetValue("ThreadingModel", "Both", Microsoft.Win32.RegistryValueKind.String)
         End Using
+        key.Close()
     End Sub
 
     Public Shared Sub register_LocalServer32(ByVal t As Type, ByVal exe_file_path As String)
@@ -52,13 +54,14 @@ Public NotInheritable Class COM_class
 
         ' Mirror of register_InprocServer32: the in-process key is removed so only the
         ' local-server entry remains.
-        If Not key.OpenSubKey(InprocServer32) Is Nothing Then key.DeleteSubKeyTree(InprocServer32)
+        key.DeleteSubKeyTree(InprocServer32, False)
 
         Using server = key.CreateSubKey(LocalServer32)
             ' The path is quoted so that spaces in it do not split the command line.
             server.SetValue(Nothing, """" & exe_file_path & """", Microsoft.Win32.RegistryValueKind.String)
             server.SetValue("ServerExecutable", exe_file_path, Microsoft.Win32.RegistryValueKind.String)
         End Using
+        key.Close()
     End Sub
 
     Public Shared Sub register_LocalServer32WOW64(ByVal t As Type, ByVal exe_file_path As String)
@@ -71,12 +74,13 @@ Public NotInheritable Class COM_class
             server.SetValue(Nothing, """" & exe_file_path & """ x86", Microsoft.Win32.RegistryValueKind.String)
             server.SetValue("ServerExecutable", exe_file_path, Microsoft.Win32.RegistryValueKind.String)
         End Using
+        key.Close()
     End Sub
 
     Public Shared Sub unregister(ByVal t As Type)
         Dim temp_key As String = "CLSID\" & t.GUID.ToString("B")
         ' DeleteSubKeyTree throws when the key does not exist, so the key is checked first.
-        If Not Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(temp_key) Is Nothing Then Microsoft.Win32.Registry.ClassesRoot.DeleteSubKeyTree(temp_key)
+        Microsoft.Win32.Registry.ClassesRoot.DeleteSubKeyTree(temp_key, False)
 
 
         ' The Wow6432Node copy is removed only when core.core.memory_mode_x64 is set.
@@ -87,7 +91,7 @@ Public NotInheritable Class COM_class
 
     Public Shared Sub unregisterWOW64(ByVal t As Type)
         Dim temp_key As String = "Wow6432Node\CLSID\" & t.GUID.ToString("B")
-        If Not Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(temp_key) Is Nothing Then Microsoft.Win32.Registry.ClassesRoot.DeleteSubKeyTree(temp_key)
+        Microsoft.Win32.Registry.ClassesRoot.DeleteSubKeyTree(temp_key, False)
     End Sub
 
     ''' <summary>
@@ -99,13 +103,15 @@ Public NotInheritable Class COM_class
         Dim key = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(temp_key, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree, System.Security.AccessControl.RegistryRights.FullControl)
         If key Is Nothing Then key = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(temp_key, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         key.SetValue(Nothing, t.Name)
-        key = key.CreateSubKey("CLSID\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
-        key.SetValue(Nothing, t.GUID.ToString("B"))
+        Using clsid_key = key.CreateSubKey("CLSID\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            clsid_key.SetValue(Nothing, t.GUID.ToString("B"))
+        End Using
+        key.Close()
     End Sub
 
     Public Shared Sub unregister_class_name(t As Type)
         Dim temp_key As String = t.FullName
-        If Not Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(temp_key) Is Nothing Then Microsoft.Win32.Registry.ClassesRoot.DeleteSubKeyTree(temp_key)
+        Microsoft.Win32.Registry.ClassesRoot.DeleteSubKeyTree(temp_key, False)
     End Sub
 End Class
 
@@ -139,8 +145,14 @@ Public Class TypeClassFactory(Of t)
         ' E_NOINTERFACE, even one that t implements.
         If riid = type_t.GUID OrElse riid = New Guid(IID_IDispatch) OrElse riid = New Guid(IID_IUnknown) Then
             Dim ob = Activator.CreateInstance(type_t)
-            ' GetIUnknownForObject adds a reference, and the caller owns it.
-            ppvObject = Marshal.GetIUnknownForObject(ob)
+            ' QueryInterface adds a reference to the returned pointer, and the caller owns it.
+            Dim unk = Marshal.GetIUnknownForObject(ob)
+            Try
+                Dim hr = Marshal.QueryInterface(unk, If(riid = New Guid(IID_IUnknown), riid, New Guid(IID_IDispatch)), ppvObject)
+                If hr <> 0 Then Marshal.ThrowExceptionForHR(hr)
+            Finally
+                Marshal.Release(unk)
+            End Try
         Else
             Runtime.InteropServices.Marshal.ThrowExceptionForHR(E_NOINTERFACE)
         End If
