@@ -65,7 +65,10 @@ Namespace exe_server
         ' Registered as SUSPENDED so that no activation is served until every factory is in place;
         ' CoResumeClassObjects in prepare_loop then opens them all at once.
         Dim res As Integer = CoRegisterClassObject(g, class_factory, CLSCTX.LOCAL_SERVER, REGCLS.MULTIPLEUSE Or REGCLS.SUSPENDED, _cookie_objects(ind))
-        If res <> 0 Then Throw New ApplicationException("CoRegisterClassObject failed w/err 0x" + res.ToString("X"))
+        If res <> 0 Then
+            revoke_registrations()
+            Throw New ApplicationException("CoRegisterClassObject failed w/err 0x" + res.ToString("X"))
+        End If
     End Sub
 
     Friend Sub register_inprocserver_class_factory(class_id As String, class_factory As IClassFactory)
@@ -200,9 +203,9 @@ Namespace exe_server
 
         ' Factories must be added with register_localserver_factory before run; start_server does
         ' this first.
-        If _factories.Count = 0 Then Throw New Exception("Не заданы классы хостится")
-
         Try
+            If _factories.Count = 0 Then Throw New Exception("Не заданы классы хостится")
+
             prepare_loop()
             log("Запущен сервер COM объектво")
             message_loop()
