@@ -234,7 +234,9 @@ Public Class viewer_thumbnail_provider
                             info.Append(out_value)
                         End If
                         ' One extra pixel is added below the measured text height.
-                        info_size = measure_graphics.MeasureString(info.ToString, over_font).ToSize
+                        SyncLock measure_graphics
+                            info_size = measure_graphics.MeasureString(info.ToString, over_font).ToSize
+                        End SyncLock
                         info_size.Height += 1
                         ' The canvas grows by the strip height but never beyond size.Height.
                         ' When the image already fills the height, the strip covers the
@@ -334,7 +336,10 @@ Public Class viewer_thumbnail_provider
                 .LineAlignment = StringAlignment.Center
             }
 
-            graphic.DrawString(over_text, font, New SolidBrush(front_color), sourceRect, sf)
+            Using text_brush = New SolidBrush(front_color)
+                graphic.DrawString(over_text, font, text_brush, sourceRect, sf)
+            End Using
+            font.Dispose()
         End Using
         Return bmp1
     End Function

@@ -52,6 +52,7 @@ Public Module thumbnail_provider
                 rk = rkey.CreateSubKey(ShellEx & "\" & GetType(IExtractImage).GUID.ToString("B"), Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             End If
             If rk Is Nothing Then Return False
+            Using rk
             Dim current_guid = CStr(rk.GetValue(Nothing))
             ' If this provider is already the default, return here without touching old_provider,
             ' so calling this again never overwrites the saved earlier handler with our own GUID.
@@ -61,6 +62,7 @@ Public Module thumbnail_provider
             If Not String.IsNullOrWhiteSpace(current_guid) Then rk.SetValue(old_provider, current_guid, Microsoft.Win32.RegistryValueKind.String)
             rk.SetValue(Nothing, GUID_viewer_thumbnail, Microsoft.Win32.RegistryValueKind.String)
             Return True
+            End Using
         End Using
     End Function
 
@@ -86,6 +88,7 @@ Public Module thumbnail_provider
                     If Not String.IsNullOrWhiteSpace(old_provider_value) Then
                         rk.DeleteValue(old_provider)
                         rk.SetValue(Nothing, old_provider_value, Microsoft.Win32.RegistryValueKind.String)
+                        rk.Close()
                     ElseIf current_guid = GUID_viewer_thumbnail Then
                         rk.Close()
                         rkey.DeleteSubKeyTree(ShellEx & "\" & If(core.globals.os_type >= windows_version.Vista, GetType(IThumbnailProvider), GetType(IExtractImage)).GUID.ToString("B"))
@@ -99,6 +102,8 @@ Public Module thumbnail_provider
                 If rk IsNot Nothing AndAlso rk.GetSubKeyNames.Length = 0 Then
                     rk.Close()
                     rkey.DeleteSubKeyTree(ShellEx)
+                ElseIf rk IsNot Nothing Then
+                    rk.Close()
                 End If
 
                 Dim val_names = rkey.GetValueNames
@@ -394,7 +399,9 @@ Public Class viewer_thumbnail_provider
                 sb.Append(v)
             End If
             txt = sb.ToString
-            txt_size = measure_graphics.MeasureString(txt, over_font).ToSize
+            SyncLock measure_graphics
+                txt_size = measure_graphics.MeasureString(txt, over_font).ToSize
+            End SyncLock
             txt_size.Height += 1
             ' The caption strip is added below the image, but the total height is capped at the
             ' requested height. When the cap applies, the strip covers the bottom of the image.
@@ -467,9 +474,10 @@ Public Class viewer_thumbnail_provider
             g.SmoothingMode = SmoothingMode.HighQuality
             g.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit
 
-            Dim font = New Font(FontFamily.GenericSansSerif, 10, FontStyle.Regular)
             Static format = New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
-            g.DrawString(over_text, font, New SolidBrush(front_color), rst, format)
+            Using font = New Font(FontFamily.GenericSansSerif, 10, FontStyle.Regular), text_brush = New SolidBrush(front_color)
+                g.DrawString(over_text, font, text_brush, rst, format)
+            End Using
         End Using
         Return bmp
     End Function
