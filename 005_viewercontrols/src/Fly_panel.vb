@@ -218,6 +218,7 @@ Partial Public Class fly_panel
     Private Const SizeHolderSize As Integer = 1
     Private myIsRounded As Boolean = True
     Private HeaderBitmap As Bitmap
+    Private TabsBitmap As Bitmap
     Private CurrentHeaderState As headerDrawState
 
     Private Structure headerDrawState
@@ -255,7 +256,7 @@ Partial Public Class fly_panel
                 SetHeaderState(False, True)
                 Exit Property
             End If
-            If Header.Visible AndAlso Not mAvtoHideHeader Then
+            If Not mAvtoHideHeader Then
                 Header.Dock = DockStyle.Top
                 Header.SendToBack()
                 Header.Height = header_height_normal
@@ -857,9 +858,9 @@ Partial Public Class fly_panel
             If myform.Width > RCB.Width Then myform.Width = RCB.Width - 16
             If myform.Height > RCB.Height Then myform.Height = RCB.Height - 16
             If myform.Left > RCB.Right Then myform.Left = RCB.Right - myform.Width
-            If myform.Left + myform.Width < RCB.Left Then myform.Left = RCB.Left + myform.Width
+            If myform.Left + myform.Width < RCB.Left Then myform.Left = RCB.Left
             If myform.Top > RCB.Bottom Then myform.Top = RCB.Bottom - myform.Height
-            If myform.Top + myform.Height < RCB.Top Then myform.Top = RCB.Top + myform.Height
+            If myform.Top + myform.Height < RCB.Top Then myform.Top = RCB.Top
         End With
         Dock = DockStyle.Fill
         new_Padding()
@@ -891,9 +892,9 @@ Partial Public Class fly_panel
                 If myform.Width > RCB.Width Then myform.Width = RCB.Width - 16
                 If myform.Height > RCB.Height Then myform.Height = RCB.Height - 16
                 If myform.Left > RCB.Right Then myform.Left = RCB.Right - myform.Width
-                If myform.Left + myform.Width < RCB.Left Then myform.Left = RCB.Left + myform.Width
+                If myform.Left + myform.Width < RCB.Left Then myform.Left = RCB.Left
                 If myform.Top > RCB.Bottom Then myform.Top = RCB.Bottom - myform.Height
-                If myform.Top + myform.Height < RCB.Top Then myform.Top = RCB.Top + myform.Height
+                If myform.Top + myform.Height < RCB.Top Then myform.Top = RCB.Top
             End With
 
 
@@ -1186,7 +1187,7 @@ Partial Public Class fly_panel
     ''' becomes opaque, with its alpha used as the blend weight between the two colours.
     ''' </summary>
     Private Shared Sub SetColorToImage(ByRef img As Bitmap, ByVal ForeColor As Color, Optional ByVal BackColor As Color = Nothing)
-        Dim imageLock As System.Drawing.Imaging.BitmapData = img.LockBits(New Rectangle(Point.Empty, img.Size), Drawing.Imaging.ImageLockMode.ReadWrite, Imaging.PixelFormat.Format32bppPArgb)
+        Dim imageLock As System.Drawing.Imaging.BitmapData = img.LockBits(New Rectangle(Point.Empty, img.Size), Drawing.Imaging.ImageLockMode.ReadWrite, Imaging.PixelFormat.Format32bppArgb)
         Dim CLR_W As Boolean = BackColor.A = 0
         Dim ptr As IntPtr, alpha As Byte, newColor As Color
 
@@ -1223,13 +1224,15 @@ Partial Public Class fly_panel
             If Rounds_i Is Nothing Then FlyPanel_ParentChanged(sender, e)
             With e
                 Dim border_brush As New SolidBrush(_color.fade(BackColor, HeaderColor, -1))
+                Dim border_pen As New Pen(border_brush)
                 Dim border_rect As New Rectangle(1, Header.Height - 1, Width - 3, Height - Header.Height - 1)
                 If Not Header.Visible Then
                     border_rect.Height += Header.Height - 2
                     border_rect.Y -= Header.Height - 2
                 End If
                 border_rect.Inflate(1, 1)
-                .Graphics.DrawRectangle(New Pen(border_brush), border_rect)
+                .Graphics.DrawRectangle(border_pen, border_rect)
+                border_pen.Dispose() : border_brush.Dispose()
                 Dim bmp As Bitmap = RenderHeader(IsHighlight, IsCloseHighlight, False)
                 If bmp IsNot Nothing Then .Graphics.DrawImageUnscaled(bmp, Point.Empty)
             End With
@@ -1374,6 +1377,10 @@ Partial Public Class fly_panel
                 If MultiParent AndAlso newParent IsNot Nothing Then myParent = newParent
                 MyBase.Visible = newVisibleState
                 IsFormed = True
+                RelictDockState = newDock
+                myDockState = newDock
+                MySaveRect = New Rectangle(CInt(Data(0)), CInt(Data(1)), CInt(Data(2)), CInt(Data(3)))
+                If MultiParent AndAlso newParent IsNot Nothing Then myParent = newParent
 
                 ' The window is set to Normal before positioning, so the client size applies to
                 ' the restored window. The saved state is reapplied afterward.
@@ -1454,7 +1461,13 @@ Partial Public Class fly_panel
         With CurrentHeaderState
             ' The cached bitmap is reused only at the same size. It is returned as is only when
             ' the highlight flags match and there are no tabs, or when rendering collapsed.
-            If HeaderBitmap IsNot Nothing AndAlso HeaderBitmap.Width = width_i AndAlso HeaderBitmap.Height = height_i Then
+            If hasTabs AndAlso Not Collapse Then
+                If TabsBitmap Is Nothing OrElse TabsBitmap.Width <> width_i OrElse TabsBitmap.Height <> height_i Then
+                    If TabsBitmap IsNot Nothing Then TabsBitmap.Dispose()
+                    TabsBitmap = New Bitmap(width_i, height_i)
+                End If
+                bmp = TabsBitmap
+            ElseIf HeaderBitmap IsNot Nothing AndAlso HeaderBitmap.Width = width_i AndAlso HeaderBitmap.Height = height_i Then
                 bmp = HeaderBitmap
                 If .highlight = highlight AndAlso .close_highlight = close_highlight AndAlso (Not hasTabs Or Collapse) AndAlso .hasTabs = hasTabs Then Return bmp
                 If Collapse AndAlso .highlight = highlight AndAlso .close_highlight = close_highlight Then Return bmp
@@ -1503,7 +1516,9 @@ Partial Public Class fly_panel
                     End If
                 Next
                 Dim RCstroke = New Rectangle(0, height_i - 1, width_i, 1)
-                MS.FillRectangle(New SolidBrush(HeaderColor), RCstroke)
+                Using stroke_brush As New SolidBrush(HeaderColor)
+                    MS.FillRectangle(stroke_brush, RCstroke)
+                End Using
             Else
                 IsHighlight = highlight
                 IsCloseHighlight = close_highlight
@@ -1520,6 +1535,7 @@ Partial Public Class fly_panel
                 Dim header_rect = New Rectangle(0, 0, width_i, height_i)
 
                 MS.FillRectangle(CLR_Brush, header_rect)
+                CLR_Brush.Dispose()
 
                 If Rounds_ii IsNot Nothing AndAlso myIsRounded And drawTabs Then
                     FromRect = New Rectangle(new_padd.Left - 1, new_padd.Top - 1, header_height_overwrite, header_height_overwrite)
@@ -1547,7 +1563,9 @@ Partial Public Class fly_panel
                 Dim CH As Point = New Point(4 + new_padd.Left, (header_height_normal - text_height) \ 2 + new_padd.Top)
                 If Collapse Then CH.Y -= 1 : CH.X += 4
                 If highlight Then
-                    MS.DrawString(img_text, Font, New SolidBrush(ActiveHeaderTextColor), CH)
+                    Using text_brush As New SolidBrush(ActiveHeaderTextColor)
+                        MS.DrawString(img_text, Font, text_brush, CH)
+                    End Using
                     If CanClose AndAlso Collapse = False Then
                         If close_1 Is Nothing Then FlyPanel_ForeColorChanged(Me, New System.EventArgs())
                         If close_highlight Then
@@ -1558,13 +1576,15 @@ Partial Public Class fly_panel
 
                     End If
                 Else
-                    MS.DrawString(img_text, Font, New SolidBrush(HeaderTextColor), CH)
+                    Using text_brush As New SolidBrush(HeaderTextColor)
+                        MS.DrawString(img_text, Font, text_brush, CH)
+                    End Using
                 End If
             End If
             .hasTabs = hasTabs
             MS.Dispose()
-            ' A tab strip is never cached, because its highlight depends on the mouse position. It
-            ' is rebuilt on every paint.
+            ' A tab strip is never returned from the header cache, because its highlight depends on
+            ' the mouse position. It is redrawn on every paint.
             If hasTabs = False OrElse Collapse Then
                 HeaderBitmap = bmp
                 .highlight = highlight : .close_highlight = close_highlight
@@ -1843,7 +1863,7 @@ Partial Public Class fly_panel
             ' close only hides it, so the panel and its layout survive.
             If e.CloseReason = CloseReason.FormOwnerClosing Then
                 Owner = Nothing
-                e.Cancel = True
+                e.Cancel = False
             ElseIf e.CloseReason = CloseReason.UserClosing Then
                 e.Cancel = True
                 Hide()
