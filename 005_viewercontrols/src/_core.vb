@@ -112,6 +112,7 @@ Public Class _core
 
     Private Sub use_custom_recycle_bin_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles use_custom_recycle_bin.check_change
         recycle_bin_path.Enabled = Me.use_custom_recycle_bin.checked
+        viewer_core.IOS.shell.try_set_custom_recycle_bin(If(Me.use_custom_recycle_bin.checked, Me.recycle_bin_path.path, Nothing))
     End Sub
 
     Private Sub save_thumbs_to_cache_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
