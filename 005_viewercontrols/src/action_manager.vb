@@ -193,9 +193,9 @@ Public Class action_manager
                (act.activate_keys.Count = 3 AndAlso act.activate_keys(2) = e.KeyCode AndAlso is_func_key_present({act.activate_keys(0), act.activate_keys(1)}, e)) Then
                act.invoke(sender)
                e.SuppressKeyPress = True
-               ' Stops key_up from running the same combination again. It is cleared only when a
-               ' key outside func_keys is released, so letting go of the modifiers afterwards
-               ' keeps it set.
+               ' Stops key_up from running the same combination again. It is cleared when a key
+               ' outside func_keys is released or focus is lost, so letting go of the modifiers
+               ' afterwards keeps it set.
                suppress_key_up = True
                lst_key_down.Clear()
             End If
@@ -222,6 +222,7 @@ Public Class action_manager
    Private Shared Function is_func_key_present(kkey() As Keys, e As KeyEventArgs) As Boolean
       ' One slot each for Alt, Ctrl and Shift. A group named in kkey must be held, and a group not
       ' named must not be held. So {ControlKey} fails when Ctrl+Shift is down.
+      If kkey.Any(Function(k) Not func_keys.Contains(k)) Then Return False
       Dim res((kkeys.GetUpperBound(0))) As Boolean
       For i = 0 To kkeys.GetUpperBound(0)
          If kkey.contains_someone_of(kkeys(i)) Then
@@ -258,6 +259,7 @@ Public Class action_manager
    End Sub
    Private Sub lost_focus(sender As Object, e As EventArgs)
       lst_key_down.Clear()
+      suppress_key_up = False
    End Sub
    Private Shared Function compare_arrays(arr1() As Keys, arr2() As Keys) As Integer
       ' The result is 0 only when both arrays are non-empty and equal, and key_up uses only that
