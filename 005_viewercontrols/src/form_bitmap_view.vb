@@ -17,6 +17,7 @@ Public Class form_bitmap_view
     ''' </summary>
     Private Sub bitmap_view_form_Closed(sender As Object, e As System.EventArgs) Handles Me.Closed
         Me.view_control.Dispose
+        Me.make_menu.Dispose()
     End Sub
     Public Shared Sub open(file As file, owner As Windows.Forms.IWin32Window)
         Dim new_form As New form_bitmap_view
@@ -39,6 +40,7 @@ Public Class form_bitmap_view
         End With
 
         buffer.manager.remove(new_form)
+        new_form.Dispose()
     End Sub
     Private Declare Function ReleaseCapture Lib "user32" Alias "ReleaseCapture" () As Integer
     Private Declare Auto Function SendMessage Lib "user32.dll" (hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
