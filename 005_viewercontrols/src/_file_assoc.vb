@@ -390,7 +390,7 @@ Partial Public Class _file_assoc
 		Else
 			' Spaces become wildcards. For example, "jp eg" becomes "*.*jp*eg*". Blank text resets
 			' the filter to "*".
-			assoc_list_view.filter = "*.*" & Replace(filter.Text, " ", "*") & "*"
+			assoc_list_view.filter = "*." & form_list_view_search.PrepareSearchString(filter.Text)
 			filter_cancel_action.Enabled = True
 		End If
 	End Sub

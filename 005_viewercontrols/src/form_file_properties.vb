@@ -137,7 +137,7 @@ Public Class form_file_properties
             filter_cancel_action.Enabled = False
         Else
             filter_cancel_action.Enabled = True
-            fpv.filter = "*" + sfilter + "*"
+            fpv.filter = "*" + Replace(Replace(sfilter, "[", "[[]"), "#", "[#]") + "*"
         End If
     End Sub
 

@@ -96,7 +96,7 @@ Public Class form_list_view_search
     Public Shared Function PrepareSearchString(S As String) As String
         ' Spaces become wildcards for Like, e.g. "red car" gives "*red*car*", which matches "my
         ' red sports car.jpg".
-        Return "*" & Replace(S, " ", "*") & "*"
+        Return "*" & Replace(Replace(Replace(S, "[", "[[]"), "#", "[#]"), " ", "*") & "*"
     End Function
     Public Shared Function PrepareSearchString(S() As String) As String()
         '****************************************
@@ -109,7 +109,7 @@ Public Class form_list_view_search
     Public Function ProcessSearch(StartPosition As viewer_core.queue.store.element, Text As String, Optional OnlyNames As Boolean = True, Optional back As Boolean = False) As viewer_core.queue.store.element
         '****************************************
         Dim Txt As String = Trim(Text)
-        If Len(Text) = 0 Then Return Nothing
+        If Len(Txt) = 0 Then Return Nothing
         Dim SS As String = PrepareSearchString(Txt)
         Dim P As viewer_core.queue.store.element = StartPosition
         ' Steps one element at a time. The start element itself is never tested, so pressing
