@@ -61,6 +61,7 @@ Partial Friend MustInherit Class form_notify
 											 .image = image
 										 }
 										 ff.ShowDialog()
+										 ff.Dispose()
 									 End Sub)
 	End Sub
 	Public Class mouse_follow
@@ -76,12 +77,18 @@ Partial Friend MustInherit Class form_notify
 			StartPosition = FormStartPosition.Manual
 		End Sub
 
+		Protected Overrides Sub Dispose(disposing As Boolean)
+			If disposing Then follow_timer.Dispose()
+			MyBase.Dispose(disposing)
+		End Sub
+
 		Private Declare Function GetCursorPos Lib "user32" (ByRef lpPoint As Point) As Int32
 
 		Private Sub follow_timer_Tick(sender As Object, e As EventArgs) Handles follow_timer.Tick
 			GetCursorPos(current_cursor)
 			' Only moves or rescales when the cursor has moved since the last tick.
 			If current_cursor <> last_cursor Then
+				last_cursor = current_cursor
 				If dpi_per_monitor Then
 					Dim dpi = dpi_scale(Screen.FromPoint(current_cursor))
 					' Factor is the target DPI over the scale already applied, e.g. 1.5 / 1.0
@@ -170,6 +177,7 @@ Partial Friend MustInherit Class form_notify
 			Dim m = current
 			m.update_data_and_show(text, in_bounds, pause_in_ms)
 			m.ShowDialog()
+			m.Dispose()
 		End Sub
 
 
@@ -178,8 +186,13 @@ Partial Friend MustInherit Class form_notify
 			' A message already on screen is updated on its own thread rather than opening a
 			' second form; current may be cleared before the invoke runs, hence the null
 			' check.
-			If current IsNot Nothing AndAlso current.IsHandleCreated AndAlso Not current.IsDisposed Then
-				current.BeginInvoke(Sub() current?.update_data_and_show(text, in_bounds, pause_in_ms))
+			Dim c = current
+			If c IsNot Nothing AndAlso c.IsHandleCreated AndAlso Not c.IsDisposed Then
+				If String.IsNullOrWhiteSpace(text) Then
+					c.BeginInvoke(Sub() c.time_off = Now)
+				Else
+					c.BeginInvoke(Sub() c.update_data_and_show(text, in_bounds, pause_in_ms))
+				End If
 			Else
 				show_form.run({text, in_bounds, pause_in_ms})
 			End If
@@ -260,14 +273,16 @@ Partial Friend MustInherit Class form_notify
 	Private Shared Function make_font_for_size(text As String, size As Size) As Font
 		If String.IsNullOrEmpty(text) Then Return Control.DefaultFont
 		Dim fsize = 8
-		While fsize <= 300
-			Dim test = measure_graph.MeasureString(text, inter_font(fsize), Int32.MaxValue)
-			If test.Width > size.Width OrElse test.Height > size.Height Then
-				fsize -= 1
-				Exit While
-			End If
-			fsize += 1
-		End While
+		SyncLock measure_graph
+			While fsize <= 300
+				Dim test = measure_graph.MeasureString(text, inter_font(fsize), Int32.MaxValue)
+				If test.Width > size.Width OrElse test.Height > size.Height Then
+					fsize -= 1
+					Exit While
+				End If
+				fsize += 1
+			End While
+		End SyncLock
 		Return inter_font(fsize)
 	End Function
 	''' <summary>
@@ -275,8 +290,10 @@ Partial Friend MustInherit Class form_notify
 	''' </summary>
 	Private Shared Function calc_size(ByVal text As String, in_size As Size, padding As Padding, font As Font) As Size
 		If Not String.IsNullOrEmpty(text) Then
-			Dim t As Size = CType(measure_graph.MeasureString(text, font, in_size.Width - padding.Horizontal).ToSize, Size) + padding.Size
-			Return t
+			SyncLock measure_graph
+				Dim t As Size = CType(measure_graph.MeasureString(text, font, in_size.Width - padding.Horizontal).ToSize, Size) + padding.Size
+				Return t
+			End SyncLock
 		End If
 	End Function
 	Private Sub notify_screen_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
