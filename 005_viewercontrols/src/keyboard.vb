@@ -321,25 +321,35 @@ Public Class keyboard
         rc.Offset(-3, -3)
         ' Fills are layered: disabled, then the action colour, then hover and pressed on top.
         If Key.Disable Then
-            g.FillRectangle(New SolidBrush(Color.FromArgb(&H30000000)), rc)
+            Using b As New SolidBrush(Color.FromArgb(&H30000000))
+                g.FillRectangle(b, rc)
+            End Using
         End If
         If Not DesignMode Then
             If DownKey.Count = 0 Then
                 If Key.Action IsNot Nothing AndAlso Key.Action.HasData Then
-                    g.FillRectangle(New SolidBrush(GetColorForAction(Key.Action)), rc)
+                    Using b As New SolidBrush(GetColorForAction(Key.Action))
+                        g.FillRectangle(b, rc)
+                    End Using
                 End If
             Else
                 Dim c As ComboAction = GetCombo(DownKey, Key, False)
                 If c IsNot Nothing AndAlso c.Action IsNot Nothing AndAlso c.Action.HasData Then
-                    g.FillRectangle(New SolidBrush(GetColorForAction(c.Action)), rc)
+                    Using b As New SolidBrush(GetColorForAction(c.Action))
+                        g.FillRectangle(b, rc)
+                    End Using
                 End If
             End If
         End If
         If HoveredButton Is Key Then
-            g.FillRectangle(New SolidBrush(Color.FromArgb(KeyHover)), rc)
+            Using b As New SolidBrush(Color.FromArgb(KeyHover))
+                g.FillRectangle(b, rc)
+            End Using
         End If
         If DownKey.Contains(Key) Then
-            g.FillRectangle(New SolidBrush(Color.FromArgb(KeyHover)), rc)
+            Using b As New SolidBrush(Color.FromArgb(KeyHover))
+                g.FillRectangle(b, rc)
+            End Using
         End If
         g.DrawRectangle(Pens.Black, rc)
         Dim flags As TextFormatFlags = TextFormatFlags.EndEllipsis Or TextFormatFlags.WordBreak Or TextFormatFlags.NoPrefix
@@ -372,20 +382,19 @@ Public Class keyboard
 
     ''' <summary>
     ''' Writes Key:"name" or Combo:final|held1|held2, each followed by the script on the next lines,
-    ''' with entries joined by blank lines. Every key and combo is expected to have an Action,
-    ''' because HasData is read without a Nothing check.
+    ''' with entries joined by blank lines. Keys and combos without an Action are skipped.
     ''' </summary>
     Public Function GetActions() As String
         Dim result(Keyboard.Count + Combos.Count - 1) As String
         Dim i As Integer = 0
         For Each kvp In Keyboard
-            If kvp.Value.Action.HasData Then
+            If kvp.Value.Action IsNot Nothing AndAlso kvp.Value.Action.HasData Then
                 result(i) += "Key:""" & kvp.Value.Name & """" & vbCrLf & kvp.Value.Action.GetString()
                 i += 1
             End If
         Next
         For Each combo In Combos
-            If combo.Action.HasData Then
+            If combo.Action IsNot Nothing AndAlso combo.Action.HasData Then
                 Dim l(combo.ListOfKeys.Count - 1) As String
                 For j = 0 To l.GetUpperBound(0)
                     l(j) = combo.ListOfKeys(j).Name
