@@ -496,7 +496,7 @@ Public Class list_view_checks
         showed_items.Clear()
         Dim item_index As Integer = 0
         If all_items Is Nothing OrElse all_items.Count = 0 Then
-            groups_list = Nothing
+            groups_list = New List(Of group)
         Else
             For Each itm In all_items
                 If is_filtred(itm) Then itm.attach()
@@ -591,7 +591,13 @@ Public Class list_view_checks
         ' The loop stops one row past the row that overflowed, so i + 2 is the first row that fits
         ' whole. Example: height 100 and rows of 30 from index 9: rows 9, 8 and 7 leave 10, row 6
         ' overflows, i ends at 5, and top is 7.
-        If h > 0 Then top = 0 Else top = i + 2
+        If h > 0 Then
+            top = 0
+        ElseIf h = 0 Then
+            top = i + 1
+        Else
+            top = i + 2
+        End If
         Return top
     End Function
     Protected Function find_bottom(top_item_index As Integer) As Integer
@@ -632,6 +638,7 @@ Public Class list_view_checks
                 viewed_items.Clear()
                 mouse_hover_item = Nothing
                 selected_item = Nothing
+                _selection.Clear()
                 TextRenderer.DrawText(.graphics, core.globals.resources.get_text("no_elements_to_view"), Me.Font, New Rectangle(Point.Empty, size),
                                       colors.group_text, colors.back.Color,
                                       TextFormatFlags.WordBreak Or TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
@@ -745,19 +752,20 @@ Public Class list_view_checks
         ' ancestor, alpha is forced to 255 and RGB is kept.
         If BackColor.A < 255 AndAlso Not DesignMode Then
             Dim tmp As Control = Parent
-            Do
+            Do While tmp IsNot Nothing
                 If tmp.BackColor.A = 255 Then
                     Me.BackColor = tmp.BackColor
                     Exit Sub
                 Else
                     tmp = tmp.Parent
                 End If
-            Loop While tmp IsNot Nothing
+            Loop
             Me.BackColor = Drawing.Color.FromArgb(&HFF000000 Or BackColor.ToArgb)
             Exit Sub
         End If
         ' A dark opaque background or light text selects lighter shades; otherwise the shades
         ' darken.
+        dispose_colors()
         If (BackColor.A > 128 AndAlso BackColor.GetBrightness < 0.5) OrElse ForeColor.GetBrightness > 0.5 Then
             With colors
                 .back = New SolidBrush(BackColor)
@@ -808,6 +816,18 @@ Public Class list_view_checks
         ' The check images take the text colours so ticks match the row text.
         _gfx.overlay_color(check_image, colors.item_text)
         _gfx.overlay_color(selected_check_image, colors.item_selected_text)
+    End Sub
+    Private Sub dispose_colors()
+        With colors
+            If .back IsNot Nothing Then .back.Dispose()
+            If .group_underline IsNot Nothing Then .group_underline.Dispose()
+            If .item_alter_back IsNot Nothing Then .item_alter_back.Dispose()
+            If .item_checked_back IsNot Nothing Then .item_checked_back.Dispose()
+            If .item_hover_back IsNot Nothing Then .item_hover_back.Dispose()
+            If .item_selected_back IsNot Nothing Then .item_selected_back.Dispose()
+            If .item_selected_value_up_back IsNot Nothing Then .item_selected_value_up_back.Dispose()
+            If .item_selected_value_down_back IsNot Nothing Then .item_selected_value_down_back.Dispose()
+        End With
     End Sub
     Private Sub list_view_checks_GotFocus(sender As Object, e As EventArgs) Handles Me.GotFocus
         face.Focus()
@@ -1083,7 +1103,7 @@ Public Class list_view_checks
                     Else
                         select_item(showed_items.Last)
                     End If
-                Else
+                ElseIf showed_items.Count > 0 Then
                     select_item(showed_items.Last)
                 End If
             Case Keys.Down
@@ -1095,7 +1115,7 @@ Public Class list_view_checks
                     Else
                         select_item(showed_items.First)
                     End If
-                Else
+                ElseIf showed_items.Count > 0 Then
                     select_item(showed_items.First)
                 End If
             Case Keys.Next
