@@ -81,9 +81,15 @@ Public Class slide_show
         Loop
         ' Stop only if no restart has replaced this loop's token; otherwise the old loop would
         ' stop the new show.
-        If slide_show_token IsNot Nothing AndAlso
-            slide_show_token.Token =
-             token Then [stop]()
+        Dim cts = slide_show_token
+        If cts IsNot Nothing AndAlso
+            cts.Token =
+             token AndAlso
+            Threading.Interlocked.CompareExchange(slide_show_token, Nothing, cts) Is cts Then
+            cts.Cancel()
+            display_required_off()
+            RaiseEvent stopped(Me, New EventArgs())
+        End If
     End Sub
     Public Sub start()
         ' The new source is swapped in and the previous loop is cancelled, so only one loop
