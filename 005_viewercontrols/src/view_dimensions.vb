@@ -30,9 +30,13 @@ Module view_dimensions
         ' The two fillers differ only in alpha. &HA5 is 165/255, about 65% black, and &H45 is
         ' 69/255, about 27% black.
         If extended_black Then
-            output.graphics.FillRectangle(New SolidBrush(Color.FromArgb(&HA5000000)), New Rectangle(Point.Empty, output.size))
+            Using filler As New SolidBrush(Color.FromArgb(&HA5000000))
+                output.graphics.FillRectangle(filler, New Rectangle(Point.Empty, output.size))
+            End Using
         Else
-            output.graphics.FillRectangle(New SolidBrush(Color.FromArgb(&H45000000)), New Rectangle(Point.Empty, output.size))
+            Using filler As New SolidBrush(Color.FromArgb(&H45000000))
+                output.graphics.FillRectangle(filler, New Rectangle(Point.Empty, output.size))
+            End Using
         End If
     End Sub
 
