@@ -19,8 +19,11 @@ Namespace COM
         ' Creates the key when it is absent; both paths give a writable key.
         If clsid_key_mtask Is Nothing Then clsid_key_mtask = Registry.ClassesRoot.CreateSubKey("CLSID\" & t.GUID.ToString("B"), RegistryKeyPermissionCheck.ReadWriteSubTree)
 
-        If clsid_key_mtask.OpenSubKey(LocalServer32) IsNot Nothing Then
+        Dim old_server_key As RegistryKey = clsid_key_mtask.OpenSubKey(LocalServer32)
 
+        If old_server_key IsNot Nothing Then
+
+            old_server_key.Close()
             clsid_key_mtask.DeleteSubKeyTree(LocalServer32)
 
         End If
@@ -36,6 +39,8 @@ Namespace COM
             inprocserver_key.SetValue("ThreadingModel", "Both", RegistryValueKind.String)
 
         End Using
+
+        clsid_key_mtask.Close()
 
         ' In a 64-bit process the 32-bit registry view gets the same entries under Wow6432Node.
         If IntPtr.Size > 4 Then register_InprocServer32WOW64(t)
@@ -57,6 +62,8 @@ Namespace COM
 
         End Using
 
+        k_x64.Close()
+
     End Sub
 
 #End Region
@@ -73,8 +80,11 @@ Namespace COM
 
         If clsid_key_mtask Is Nothing Then clsid_key_mtask = Registry.ClassesRoot.CreateSubKey("CLSID\" & t.GUID.ToString("B"), RegistryKeyPermissionCheck.ReadWriteSubTree)
 
-        If clsid_key_mtask.OpenSubKey(InprocServer32) IsNot Nothing Then
+        Dim old_server_key As RegistryKey = clsid_key_mtask.OpenSubKey(InprocServer32)
 
+        If old_server_key IsNot Nothing Then
+
+            old_server_key.Close()
             clsid_key_mtask.DeleteSubKeyTree(InprocServer32)
 
         End If
@@ -86,6 +96,8 @@ Namespace COM
             localserver_key.SetValue("ServerExecutable", exe_file_path, RegistryValueKind.String)
 
         End Using
+
+        clsid_key_mtask.Close()
 
     End Sub
 
@@ -103,6 +115,8 @@ Namespace COM
 
         End Using
 
+        k64.Close()
+
     End Sub
 
 #End Region
@@ -116,11 +130,7 @@ Namespace COM
 
         Dim clsid_key As String = "CLSID\" & t.GUID.ToString("B")
 
-        If Registry.ClassesRoot.OpenSubKey(clsid_key) IsNot Nothing Then
-
-            Registry.ClassesRoot.DeleteSubKeyTree(clsid_key)
-
-        End If
+        Registry.ClassesRoot.DeleteSubKeyTree(clsid_key, False)
 
         ' Decided by core.globals.memory_mode_x64, whereas register_InprocServer32 checks
         ' IntPtr.Size.
@@ -132,11 +142,7 @@ Namespace COM
 
         Dim k64 As String = "Wow6432Node\CLSID\" & t.GUID.ToString("B")
 
-        If Registry.ClassesRoot.OpenSubKey(k64) IsNot Nothing Then
-
-            Registry.ClassesRoot.DeleteSubKeyTree(k64)
-
-        End If
+        Registry.ClassesRoot.DeleteSubKeyTree(k64, False)
 
     End Sub
 
@@ -158,9 +164,13 @@ Namespace COM
 
         class_root_key.SetValue(Nothing, t.Name)
 
-        class_root_key = class_root_key.CreateSubKey("CLSID\", RegistryKeyPermissionCheck.ReadWriteSubTree)
+        Using clsid_sub_key As RegistryKey = class_root_key.CreateSubKey("CLSID\", RegistryKeyPermissionCheck.ReadWriteSubTree)
 
-        class_root_key.SetValue(Nothing, t.GUID.ToString("B"))
+            clsid_sub_key.SetValue(Nothing, t.GUID.ToString("B"))
+
+        End Using
+
+        class_root_key.Close()
 
     End Sub
 
@@ -168,11 +178,7 @@ Namespace COM
 
         Dim class_key As String = t.FullName
 
-        If Registry.ClassesRoot.OpenSubKey(class_key) IsNot Nothing Then
-
-            Registry.ClassesRoot.DeleteSubKeyTree(class_key)
-
-        End If
+        Registry.ClassesRoot.DeleteSubKeyTree(class_key, False)
 
     End Sub
 
