@@ -2,7 +2,7 @@ Imports System.Runtime.InteropServices
 
 Namespace COM
 ''' <summary>
-''' Creates instances of t through its parameterless constructor and returns their IUnknown pointer.
+''' Creates instances of t through its parameterless constructor and returns the requested interface pointer.
 ''' </summary>
 <ComVisible(False)> Public Class TypeClassFactory(Of t)
     Implements exe_server.IClassFactory
@@ -31,6 +31,12 @@ Namespace COM
 
             Dim obj = Activator.CreateInstance(class_type)
             ppvObject = Marshal.GetIUnknownForObject(obj)
+            If riid <> New Guid(IID_IUnknown) Then
+                Dim punk As IntPtr = ppvObject
+                Dim hr As Integer = Marshal.QueryInterface(punk, New Guid(IID_IDispatch), ppvObject)
+                Marshal.Release(punk)
+                If hr <> 0 Then Marshal.ThrowExceptionForHR(hr)
+            End If
 
         Else
 
