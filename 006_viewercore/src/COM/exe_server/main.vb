@@ -103,11 +103,21 @@ Namespace COM.exe_server
 
     Friend Sub prepare_loop()
 
-        For Each kvp In _factories
+        Try
 
-            register_localserver_class_factory(kvp.Key, kvp.Value)
+            For Each kvp In _factories
 
-        Next kvp
+                register_localserver_class_factory(kvp.Key, kvp.Value)
+
+            Next kvp
+
+        Catch
+
+            ' Withdraw the registrations made before the failure.
+            revoke_registrations()
+            Throw
+
+        End Try
 
         ' Resume only when something was registered.
         If _cookie_objects.Count > 0 Then
@@ -190,6 +200,7 @@ Namespace COM.exe_server
 
         ' Throws if no factory was added through register_localserver_factory.
         If _factories.Count = 0 Then
+            _running = False
             Throw New Exception("Не заданы классы хостится")
         End If
 
