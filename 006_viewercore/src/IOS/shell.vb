@@ -87,7 +87,7 @@ Namespace IOS
 			Dim result As New Dictionary(Of String, String)
 
 			Select Case os_type
-				Case windows_version.XP, windows_version.Vista
+				Case windows_version.XP
 					Dim recycle_path As String = _path_root.with_slash() + "RECYCLER\" + Security.Principal.WindowsIdentity.GetCurrent.User.Value.with_slash()
 					Dim info_file_full_path = recycle_path + "INFO2"
 
@@ -147,7 +147,7 @@ Namespace IOS
 							End If
 						Loop
 					End If
-				Case Is >= windows_version.W7
+				Case windows_version.Vista, Is >= windows_version.W7
 					Dim recycle_path As String = _path_root.with_slash() + "$RECYCLE.BIN\" + Security.Principal.WindowsIdentity.GetCurrent.User.Value
 					If Directory.Exists(recycle_path) Then
 						' With the default filter the pattern is "$I*.*".
@@ -442,7 +442,7 @@ Namespace IOS
 
 					If successful_dest.Count > 0 Then
 						Select Case os_type
-							Case windows_version.XP, windows_version.Vista
+							Case windows_version.XP
 								Dim desto As New Dictionary(Of String, List(Of String))
 
 								' Names are grouped by folder, so each INFO2 file is opened once
@@ -465,7 +465,7 @@ Namespace IOS
 
 									xp_remove_from_bin_files(kvp.Key, kvp.Value.ToArray)
 								Next
-							Case Is >= windows_version.W7
+							Case windows_version.Vista, Is >= windows_version.W7
 								Dim files_to_delete As New List(Of String)
 
 								For Each dst In successful_dest
@@ -657,6 +657,11 @@ Namespace IOS
 
 			For i = 0 To files.GetUpperBound(0)
 				dst(i) = core.IOF.common.file.detect_free_name(custom_path, core.IOF.common.path.get_file_name(files(i)))
+				Dim n As Integer = 1
+				Do While name_taken(dst, i, dst(i))
+					dst(i) = core.IOF.common.file.detect_free_name(custom_path, core.IOF.common.path.get_file_name_without_extension(files(i)) & " (" & n & ")", core.IOF.common.path.get_extension(files(i)))
+					n += 1
+				Loop
 			Next
 
 			' save_operation False keeps the inner move from pushing its own entry, so only the
@@ -680,6 +685,15 @@ Namespace IOS
 			End If
 
 			Return result
+		End Function
+		Private Shared Function name_taken(names As String(), count As Integer, name As String) As Boolean
+			For j = 0 To count - 1
+				If names(j) = name Then
+					Return True
+				End If
+			Next
+
+			Return False
 		End Function
 		Private Shared Function internal_delete_to_system_recycle_bin(file As String(), Optional save_operation As Boolean = True) As Boolean
 			Dim focused As IntPtr = GetFocus()
@@ -757,7 +771,7 @@ Namespace IOS
 					' For example, "DC5.txt" gives Val("5.txt") = 5, so byte 20 + 800 * 4 = 3220
 					' is written, the first byte of the fifth record.
 					fs.Seek(20 + (800 * (index - 1)), SeekOrigin.Begin)
-					fs.WriteByte(11)
+					fs.WriteByte(0)
 				Next
 
 				fs.Close()
