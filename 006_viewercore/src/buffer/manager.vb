@@ -45,8 +45,9 @@ Public NotInheritable Class manager
 				Dim max_width As Integer = 0, max_height As Integer = 0
 				SyncLock h
 					For Each wr As WeakReference In h
-						If Not wr.IsAlive Then Continue For
-						With DirectCast(wr.Target, holder_data)
+						Dim d As holder_data = TryCast(wr.Target, holder_data)
+						If d Is Nothing Then Continue For
+						With d
 							If max_width < .max_width Then max_width = .max_width
 							If max_height < .max_height Then max_height = .max_height
 						End With
@@ -118,14 +119,14 @@ Public NotInheritable Class manager
 				to_remove = hd.files.Except(files)
 				If is_change_size Then file_out.AddRange(hd.files.Intersect(files))
 			ElseIf hd.files Is Nothing Then
-				to_add = files
+				If files IsNot Nothing Then to_add = files
 			Else
 				to_remove = hd.files
 			End If
 			file_out.AddRange(to_remove)
 			' Except captured the old hd.files when it was called, so this assignment does not
 			' change to_add or to_remove.
-			hd.files = files
+			hd.files = If(files Is Nothing, Nothing, New List(Of [file])(files))
 			For Each f As [file] In to_add
 				get_holders(f).append(hd)
 			Next
