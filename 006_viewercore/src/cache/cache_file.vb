@@ -121,13 +121,21 @@ Public Class cache_file
         make_not_empty(key)
 
         Dim r As record, e As entry
+        Dim x As Dictionary(Of Integer, write_one_entry)
+        Dim y As write_one_entry
 
         ' Slots of four bytes or less count as absent here, while get_bytes returns any slot
         ' longer than zero.
-        Return master.indexer.try_get_record(key, r) AndAlso
+        SyncLock Me
+            If write_data.TryGetValue(key, x) AndAlso x.TryGetValue(object_index, y) Then
+                Return (Not y.data Is Nothing) AndAlso y.data.Length > 4
+            End If
+            Return Not scheduled_to_delete(key, object_index) AndAlso
+                master.indexer.try_get_record(key, r) AndAlso
                 r.try_get_entry(object_index, e) AndAlso
                 e.start_position > 0 AndAlso
                 e.length > 4
+        End SyncLock
 
     End Function
 
@@ -267,8 +275,17 @@ Public Class cache_file
                  i.Contains(object_index))
     End Function
     Private Function remove_from_plan_to_delete(key As String, object_index As record_object_index) As Boolean
-        keys_to_delete.Remove(key)
         Dim d As List(Of Integer) = Nothing
+        If keys_to_delete.Remove(key) Then
+            d = New List(Of Integer)
+            For i = 0 To 2
+                If i <> object_index Then
+                    d.Add(i)
+                End If
+            Next
+            objects_to_delete(key) = d
+            Return True
+        End If
         If objects_to_delete.TryGetValue(key, d) Then
             If d.Contains(object_index) Then
                 d.Remove(object_index)
@@ -306,8 +323,8 @@ Public Class cache_file
         End If
 
         SyncLock Me
-            ' Writing a slot takes the whole key off keys_to_delete and this slot off
-            ' objects_to_delete, so the new data is both visible and saved.
+            ' Writing a slot takes the key off keys_to_delete, keeping its other slots scheduled,
+            ' and this slot off objects_to_delete, so the new data is both visible and saved.
             remove_from_plan_to_delete(key, object_index)
             Dim d As Dictionary(Of Integer, write_one_entry)
 
@@ -824,7 +841,7 @@ Public Class cache_file
             insert_bytes(indexer_length, bytes, indexer_length_position)
             ' Copies the whole 128 × 2 free map, 2048 bytes, straight after the 24 bytes of fixed
             ' fields.
-            Marshal.Copy(Marshal.UnsafeAddrOfPinnedArrayElement(data_map, 0), bytes, data_map_index, data_map_array_size)
+            System.Buffer.BlockCopy(data_map, 0, bytes, data_map_index, data_map_array_size)
             Return bytes
         End Function
 
@@ -835,7 +852,7 @@ Public Class cache_file
                     SyncLock Me
                         indexer_start = bytes.get_uint64(indexer_start_position)
                         indexer_length = bytes.get_uint64(indexer_length_position)
-                        Marshal.Copy(bytes, data_map_index, Marshal.UnsafeAddrOfPinnedArrayElement(data_map, 0), data_map_array_size)
+                        System.Buffer.BlockCopy(bytes, data_map_index, data_map, 0, data_map_array_size)
                     End SyncLock
                     Return True
                 ElseIf old_versions.Contains(CLng(version)) Then
@@ -944,7 +961,9 @@ Public Class cache_file
                             Exit Sub
                         End If
                         If start + length >= data_map(i, 0) AndAlso start + length <= data_map(i, 0) + data_map(i, 1) Then
+                            Dim slot_end As ULong = data_map(i, 0) + data_map(i, 1)
                             data_map(i, 0) = Math.Min(data_map(i, 0), start)
+                            data_map(i, 1) = slot_end - data_map(i, 0)
                             Exit Sub
                         End If
                         If data_map(i, 1) < min_length Then
