@@ -9,7 +9,9 @@ Namespace cache
 Friend Class cache_mnemo
 	Shared mnemos As Concurrent.ConcurrentDictionary(Of String, String)
 	Shared mnemo_file As String = with_slash(Application.CommonAppDataPath) & "temp_caches1.dict"
+	Private Shared ReadOnly load_lock As New Object
 	Private Shared Sub load_mnemo()
+		SyncLock load_lock
 		If mnemos Is Nothing Then
 			Try
 				' If loading fails, the map starts empty. It is loaded once per process.
@@ -18,6 +20,7 @@ Friend Class cache_mnemo
 			End Try
 			If mnemos Is Nothing Then mnemos = New Concurrent.ConcurrentDictionary(Of String, String)
 		End If
+		End SyncLock
 	End Sub
 	Public Shared Function make_mnemo(original_file_name As String) As String
 		load_mnemo()
