@@ -17,6 +17,7 @@ Friend Class camera_profile_editor
         ' Nothing is fine.
         inst.mimes_box_TextChanged(Nothing, Nothing)
         inst.ShowDialog()
+        inst.Dispose()
     End Sub
 
 #End Region
@@ -43,7 +44,7 @@ Friend Class camera_profile_editor
         cameras_box.Items.Clear()
         ' Like pattern for a substring match. For example, "jpeg" becomes "*jpeg*", which matches
         ' "image/jpeg". A blank box matches every mime type.
-        Dim s = "*" & mimes_box.Text & "*"
+        Dim s = "*" & like_literal(mimes_box.Text) & "*"
         If String.IsNullOrWhiteSpace(mimes_box.Text) Then s = "*"
 
         For Each File In camera.camera_profiles
@@ -57,6 +58,14 @@ Friend Class camera_profile_editor
         Next 'mime type
     End Sub
 
+    Private Shared Function like_literal(t As String) As String
+        Dim sb As New System.Text.StringBuilder
+        For Each ch In t
+            If "[?*#".IndexOf(ch) >= 0 Then sb.Append("[" & ch & "]") Else sb.Append(ch)
+        Next
+        Return sb.ToString()
+    End Function
+
 #End Region
 
 #Region "mimes box"
@@ -64,7 +73,7 @@ Friend Class camera_profile_editor
     'collection to get new mimes if available
     Private Sub mimes_box_DropDown(sender As Object, e As EventArgs) Handles mimes_box.DropDown
         mimes_box.Items.Clear()
-        Dim s = "*" & cameras_box.Text & "*"
+        Dim s = "*" & like_literal(cameras_box.Text) & "*"
         If String.IsNullOrWhiteSpace(cameras_box.Text) Then s = "*"
         For Each File In camera.camera_profiles
             ' Each mime type is added once, on the first camera that matches.
@@ -96,6 +105,7 @@ Friend Class camera_profile_editor
         newval_cor.Text = ""
         tag_val.Text = ""
         val_val.Text = ""
+        camera_profile = New Dictionary(Of String, String)
         'camera changed
         Dim cam = cameras_box.Text
         If String.IsNullOrWhiteSpace(cam) Then Exit Sub
