@@ -1,5 +1,6 @@
 Imports System.Runtime.InteropServices
 Imports System.Runtime.InteropServices.ComTypes
+Imports System.Text
 Imports core.File
 
 Namespace explorer
@@ -19,10 +20,10 @@ Namespace explorer
         ''' it for failure.
         ''' </summary>
         <PreserveSig()>
-        Function GetIconLocation(uFlags As IExtractIconuFlags, <MarshalAs(UnmanagedType.LPStr)> <Out()> ByRef szIconFile As String, cchMax As Integer, <Out()> ByRef piIndex As Integer, <Out()> ByRef pwFlags As IExtractIconpwFlags) As Integer
+        Function GetIconLocation(uFlags As IExtractIconuFlags, <MarshalAs(UnmanagedType.LPStr)> <Out()> szIconFile As StringBuilder, cchMax As Integer, <Out()> ByRef piIndex As Integer, <Out()> ByRef pwFlags As IExtractIconpwFlags) As Integer
 
         <PreserveSig()>
-        Function Extract(<MarshalAs(UnmanagedType.LPWStr)> pszFile As String, nIconIndex As Integer, <Out()> ByRef phiconLarge As IntPtr, <Out()> ByRef phiconSmall As IntPtr, nIconSize As UInteger) As Integer
+        Function Extract(<MarshalAs(UnmanagedType.LPStr)> pszFile As String, nIconIndex As Integer, <Out()> ByRef phiconLarge As IntPtr, <Out()> ByRef phiconSmall As IntPtr, nIconSize As UInteger) As Integer
 
     End Interface
 
@@ -84,7 +85,7 @@ Namespace explorer
     <InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>
     Friend Interface IExtractImage
 
-        Sub GetLocation(<MarshalAs(UnmanagedType.LPWStr)> <Out()> ByRef pszPathBuffer As String, cch As Integer, ByRef pdwPriority As Integer, <Out()> ByRef prgSize As iSIZE, dwRecClrDepth As Integer, <Out()> ByRef pdwFlags As IExtractImageFlags)
+        Sub GetLocation(<MarshalAs(UnmanagedType.LPWStr)> <Out()> pszPathBuffer As StringBuilder, cch As Integer, ByRef pdwPriority As Integer, <Out()> ByRef prgSize As iSIZE, dwRecClrDepth As Integer, <Out()> ByRef pdwFlags As IExtractImageFlags)
 
         ''' <summary>
         ''' The caller owns the returned bitmap handle and must release it.

@@ -192,13 +192,13 @@ Public MustInherit Class universal_thumbnail_handler_base
 
 #Region "IExtractImage"
 
-    Public Sub GetLocation(<System.Runtime.InteropServices.MarshalAs(UnmanagedType.LPWStr), System.Runtime.InteropServices.Out()> ByRef pszPathBuffer As String, cchMax As Integer, ByRef pdwPriority As Integer, ByRef prgSize As iSIZE, dwRecClrDepth As Integer, <System.Runtime.InteropServices.Out()> ByRef _flags As IExtractImageFlags) Implements IExtractImage.GetLocation
+    Public Sub GetLocation(<System.Runtime.InteropServices.MarshalAs(UnmanagedType.LPWStr), System.Runtime.InteropServices.Out()> pszPathBuffer As Text.StringBuilder, cchMax As Integer, ByRef pdwPriority As Integer, ByRef prgSize As iSIZE, dwRecClrDepth As Integer, <System.Runtime.InteropServices.Out()> ByRef _flags As IExtractImageFlags) Implements IExtractImage.GetLocation
         ' Loads eagerly at the requested size. prgSize is replaced by the real bitmap size, and
         ' the path buffer is set only when a bitmap exists.
         load_image_x(prgSize.get_size)
 
         If bmp IsNot Nothing Then prgSize = New iSIZE(bmp.Width, bmp.Height)
-        If bmp IsNot Nothing Then pszPathBuffer = _file_name & ControlChars.NullChar & ControlChars.NullChar
+        If bmp IsNot Nothing Then pszPathBuffer.Clear().Append(_file_name, 0, Math.Min(_file_name.Length, cchMax - 1))
 
         _flags = IExtractImageFlags.NoBorder Or IExtractImageFlags.NoStamp Or IExtractImageFlags.OriginalSize
     End Sub
