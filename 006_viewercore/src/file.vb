@@ -402,6 +402,8 @@ load_other_method:
                     Return try_apply_pic(img, "meta")
                 ElseIf selected_mi.type > 1 AndAlso images.max_side < Math.Max(actual_size.Width, actual_size.Height) Then 'bad match but bigger
                     try_apply_pic(img, "meta")
+                Else
+                    img.dispose()
                 End If
             End If
         End If
