@@ -17,15 +17,15 @@ Public Class file_properties
     Public Event saved As EventHandler
     Public Event filled As EventHandler
     Private is_size_updated As Boolean = False
+    Private old_h As Integer = 0
+    Private old_w As Integer = 0
+    Private old_o As Integer = 0
     ''' <summary>
     ''' Raises size_updated only when width, height or orientation differ from the values last
-    ''' raised. Static locals in an instance method are kept per instance, so each file tracks its
-    ''' own last values.
+    ''' raised. The last values are kept in instance fields, so each file tracks its own last
+    ''' values, and clear resets them.
     ''' </summary>
     Friend Sub call_size_updated()
-        Static old_h As Integer = 0
-        Static old_w As Integer = 0
-        Static old_o As Integer = 0
         Dim new_w, new_h As Integer
         If try_get_int_value("viewer_general.image_width", new_w) AndAlso
             try_get_int_value("viewer_general.image_height", new_h) Then
@@ -170,8 +170,8 @@ Public Class file_properties
         With write_to
             .write_uinteger32(encode_key.Length)
             .Write(encode_key, 0, encode_key.Length)
-            ' A Nothing value is stored as length 0. The reader treats a zero length as the end of
-            ' data.
+            ' A Nothing value is stored as length 0. The reader reads a zero-length value back as an
+            ' empty string.
             If value Is Nothing Then .write_uinteger32(0) : Exit Sub
             Dim encode_value = string_encoder.GetBytes(value)
             .write_uinteger32(encode_value.Length)
@@ -212,8 +212,8 @@ Public Class file_properties
     Private Shared Function read_property_from_byte_array(data As Byte(), ByRef position As Integer, ByRef key As String, ByRef value As String) As Boolean
         Dim byteCount = data.read_uint32(position)
 
-        ' A length of zero, or one running past the end of data, ends the import. An empty key or
-        ' value therefore drops that record and every record after it.
+        ' A key length of zero, or a length running past the end of data, ends the import. An
+        ' empty key therefore drops that record and every record after it.
         If data.Length < position + byteCount OrElse byteCount <= 0 Then Return False
         key = string_encoder.GetString(data, position, byteCount)
 
@@ -221,7 +221,7 @@ Public Class file_properties
 
         byteCount = data.read_uint32(position)
 
-        If data.Length < position + byteCount OrElse byteCount <= 0 Then Return False
+        If data.Length < position + byteCount Then Return False
         value = string_encoder.GetString(data, position, byteCount)
 
         position += byteCount
@@ -333,6 +333,9 @@ Public Class file_properties
         props.Clear()
         meta_images.clear()
         is_size_updated = False
+        old_h = 0
+        old_w = 0
+        old_o = 0
         With parent
             .originalWidth = 0
             .originalHeight = 0
