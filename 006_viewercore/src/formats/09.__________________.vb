@@ -200,7 +200,11 @@ Public Class file_associations
 					End Using
 					on_remove_ext(New file_associations_ext_event(ext, skey))
 					' Under Mono, the handler closing its own handle of this key closes skey too: the key is opened again.
-					If Not has_registry_values(Registry.ClassesRoot.OpenSubKey(app_ext_skey)) AndAlso Not has_registry_subkeys(Registry.ClassesRoot.OpenSubKey(app_ext_skey)) Then
+					Dim in_use As Boolean
+					Using k As RegistryKey = Registry.ClassesRoot.OpenSubKey(app_ext_skey)
+						in_use = has_registry_values(k) OrElse has_registry_subkeys(k)
+					End Using
+					If Not in_use Then
 						skey.Close()
 						Registry.ClassesRoot.DeleteSubKeyTree(app_ext_skey)
 						is_deleted = True
@@ -256,6 +260,7 @@ Public Class file_associations
 					append_support_type(ext)
 					all_associated(ext) = app_class_type
 					on_append_ext(New file_associations_ext_event(ext, skey))
+					Return True
 				End If
 			End Using
 		End If
@@ -423,9 +428,11 @@ Public Class file_associations
 
 	Private Shared Function has_registry_subkeys(i As RegistryKey) As Boolean
 		For Each sk In i.GetSubKeyNames()
-			If has_registry_values(i.OpenSubKey(sk)) Then
-				Return True
-			End If
+			Using ssk As RegistryKey = i.OpenSubKey(sk)
+				If has_registry_values(ssk) Then
+					Return True
+				End If
+			End Using
 		Next
 		Return False
 	End Function
