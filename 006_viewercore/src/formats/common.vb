@@ -89,7 +89,8 @@ Public Module common
     ''' <param name="extension">Расширение файла</param>
     ''' <returns>Специальное расширение файла</returns>
     Public Function extension_format_name(ByVal [extension] As String) As String
-        extension_format_name().TryGetValue(extension, extension)
+        Dim name As String = Nothing
+        If extension_format_name().TryGetValue(extension, name) Then Return name
         Return extension
     End Function
 
@@ -123,8 +124,10 @@ Public Module common
                             If try_prepare_extension(ext) Then be.Add(ext)
                         Next
                     End If
+                    c.Close()
                 End If
             Next
+            k.Close()
         End If
         Return be
     End Function
@@ -147,7 +150,7 @@ Public Module common
     ''' XMP exif property.
     ''' </summary>
     Public GPS_System_Extract_Code(,) As String = { _
- {"/app1/ifd/gps/{ushort=6}", "/xmp/exif: GPSAltitude"}, _
+ {"/app1/ifd/gps/{ushort=6}", "/xmp/exif:GPSAltitude"}, _
  {"/app1/ifd/gps/{ushort=5}", "/xmp/exif:GPSAltitudeRef"}, _
  {"/app1/ifd/gps/{ushort=28}", "/xmp/exif:GPSAreaInformation"}, _
  {"/app1/ifd/gps/{ushort=29}", "/xmp/exif:GPSTimeStamp"}, _
@@ -164,7 +167,7 @@ Public Module common
  {"/app1/ifd/gps/{ushort=17}", "/xmp/exif:GPSImgDirection"}, _
  {"/app1/ifd/gps/{ushort=16}", "/xmp/exif:GPSImgDirectionRef"}, _
  {"/app1/ifd/gps/{ushort=2}", "/xmp/exif:GPSLatitude"}, _
- {"/xmp/exif:GPSLatitudeRef", "/app1/ifd/Gps/subifd:{uint=1}"}, _
+ {"/xmp/exif:GPSLatitudeRef", "/app1/ifd/gps/{ushort=1}"}, _
  {"/app1/ifd/gps/{ushort=4}", "/xmp/exif:GPSLongitude"}, _
  {"/xmp/exif:GPSLongitudeRef", "/app1/ifd/gps/{ushort=3}"}, _
  {"/xmp/exif:GPSMapDatum", "/app1/ifd/gps/{ushort=18}"}, _
