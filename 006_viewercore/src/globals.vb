@@ -83,7 +83,7 @@ Public Module globals
                                            """" & Join(files, """ """) & """",
                                            "",
                                            "",
-                                           core.globals.show_commands.SW_SHOWDEFAULT)) > 33 Then Return True
+                                           core.globals.show_commands.SW_SHOWDEFAULT)) > 32 Then Return True
 
         If Not is_image_file AndAlso
             CInt(core.globals.shell_execute(core.globals.desktop_window,
@@ -91,7 +91,7 @@ Public Module globals
                                             """" & Join(files, """ """) & """",
                                             "",
                                             "",
-                                            core.globals.show_commands.SW_SHOWDEFAULT)) > 33 Then Return True
+                                            core.globals.show_commands.SW_SHOWDEFAULT)) > 32 Then Return True
         Return False
     End Function
 
