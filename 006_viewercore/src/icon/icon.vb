@@ -85,6 +85,7 @@ Namespace icon
             Dim Result As Int32 = SHGetImageList(SHIL_JUMBO, guid, hIml)
             ' Get the large icon 
             Result = ImageList_GetIcon(hIml, iIcon, ILD_TRANSPARENT)
+            If hIml <> IntPtr.Zero Then Marshal.Release(hIml)
             ' Check if we got a valid icon handle  
 
             If Result <> 0 Then
