@@ -159,11 +159,13 @@ Namespace image
         ''' </summary>
         Friend Sub __init()
             Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
-            CachedBitmap_type = GetType(CachedBitmap)
-            _wicSource_field = CachedBitmap_type.GetField("_wicSource", flags)
+            Dim cached_type = GetType(CachedBitmap)
+            _wicSource_field = cached_type.GetField("_wicSource", flags)
             BitmapSourceSafeMILHandle_type = _wicSource_field.FieldType
             BitmapSourceSafeMILHandle_constructor = BitmapSourceSafeMILHandle_type.GetConstructor(flags, Nothing, New Type() {GetType(System.IntPtr)}, Nothing)
-            cached_bitmap_constructor = CachedBitmap_type.GetConstructor(flags, Nothing, New Type() {BitmapSourceSafeMILHandle_type}, Nothing)
+            cached_bitmap_constructor = cached_type.GetConstructor(flags, Nothing, New Type() {BitmapSourceSafeMILHandle_type}, Nothing)
+            System.Threading.Thread.MemoryBarrier()
+            CachedBitmap_type = cached_type
         End Sub
         ''' <summary>
         ''' Scales image to new_width x new_height through an IWICBitmapScaler and wraps the result
@@ -180,6 +182,7 @@ Namespace image
             ' GetValue only accepts an object that has this CachedBitmap field. Any other
             ' BitmapSource type makes reflection throw ArgumentException before WIC is called.
             Dim wic_source = CType(_wicSource_field.GetValue(image), SafeHandle)
+            Try
             hr = create_bitmap_scaler(wic_image_factory, scaler)
             If hr <> 0 Then Throw Marshal.GetExceptionForHR(hr)
             hr = bitmap_scaler_do(scaler, wic_source, new_width, new_height, quality)
@@ -194,10 +197,12 @@ Namespace image
             ' is the only argument the private CachedBitmap constructor takes.
             Dim real_handle = BitmapSourceSafeMILHandle_constructor.Invoke(New Object() {new_bitmap})
             Dim cached_bitmap = cached_bitmap_constructor.Invoke(New Object() {real_handle})
-            ' The scaler is released only after the cached bitmap is built from it.
-            release(scaler)
-            release_factories()
             Return cached_bitmap
+            Finally
+            ' The scaler is released only after the cached bitmap is built from it.
+            If scaler <> IntPtr.Zero Then release(scaler)
+            release_factories()
+            End Try
         End Function
         ''' <summary>
         ''' Flips or rotates through an IWICBitmapFlipRotator and wraps the result in a new
@@ -211,6 +216,7 @@ Namespace image
             Dim scaler As IntPtr
             Dim hr As Integer
             Dim wic_source = CType(_wicSource_field.GetValue(image), SafeHandle)
+            Try
             hr = create_bitmapfliprotator(wic_image_factory, scaler)
             If hr <> 0 Then Throw Marshal.GetExceptionForHR(hr)
             hr = bitmapfliprotator_do(scaler, wic_source, rotate_type)
@@ -221,9 +227,11 @@ Namespace image
             If new_bitmap = IntPtr.Zero Then Throw New Exception("Не получается повернуть %-(")
             Dim real_handle = BitmapSourceSafeMILHandle_constructor.Invoke(New Object() {new_bitmap})
             Dim cached_bitmap = cached_bitmap_constructor.Invoke(New Object() {real_handle})
-            release(scaler)
-            release_factories()
             Return cached_bitmap
+            Finally
+            If scaler <> IntPtr.Zero Then release(scaler)
+            release_factories()
+            End Try
         End Function
         ''' <summary>
         ''' Converts image to the WIC pixel format to_format, for example one of the WICPixelFormat
@@ -238,6 +246,7 @@ Namespace image
             Dim scaler As IntPtr
             Dim hr As Integer
             Dim wic_source = CType(_wicSource_field.GetValue(image), SafeHandle)
+            Try
             hr = create_formatconverter(wic_image_factory, scaler)
             If hr <> 0 Then Throw Marshal.GetExceptionForHR(hr)
             ' No dithering, no palette and a zero alpha threshold. WIC uses these only when the
@@ -250,9 +259,11 @@ Namespace image
             If new_bitmap = IntPtr.Zero Then Throw New Exception("Не получается повернуть %-(")
             Dim real_handle = BitmapSourceSafeMILHandle_constructor.Invoke(New Object() {new_bitmap})
             Dim cached_bitmap = cached_bitmap_constructor.Invoke(New Object() {real_handle})
-            release(scaler)
-            release_factories()
             Return cached_bitmap
+            Finally
+            If scaler <> IntPtr.Zero Then release(scaler)
+            release_factories()
+            End Try
 
         End Function
 
