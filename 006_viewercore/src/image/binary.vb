@@ -22,13 +22,13 @@ Public Class binary
     End Property
     Public Function convert_to_bytes() As Byte()
         Dim result(data_offset + Length - 1) As Byte
-        Dim pos = Marshal.UnsafeAddrOfPinnedArrayElement(result, 0)
-        Marshal.WriteInt32(pos, width) : pos += 4
-        Marshal.WriteInt32(pos, height) : pos += 4
-        Marshal.WriteInt32(pos, stride) : pos += 4
-        Marshal.WriteInt32(pos, pixel_format) : pos += 4
-        Marshal.WriteInt32(pos, resample_from) : pos += 4
-        Marshal.WriteInt32(pos, Length) : pos += 4
+        Dim pos As Int32 = 0
+        BitConverter.GetBytes(width).CopyTo(result, pos) : pos += 4
+        BitConverter.GetBytes(height).CopyTo(result, pos) : pos += 4
+        BitConverter.GetBytes(stride).CopyTo(result, pos) : pos += 4
+        BitConverter.GetBytes(CInt(pixel_format)).CopyTo(result, pos) : pos += 4
+        BitConverter.GetBytes(resample_from).CopyTo(result, pos) : pos += 4
+        BitConverter.GetBytes(Length).CopyTo(result, pos) : pos += 4
         ' scan0 must point to at least Length readable bytes.
         Marshal.Copy(scan0, result, data_offset, Length)
         Return result
@@ -37,17 +37,19 @@ Public Class binary
         Return New raw_bitmap With {.Width = width, .Height = height, .Stride = CUInt(stride), .Scan0 = scan0}
     End Function
     Public Sub New(ByVal bytes As Byte())
-        Dim pos As IntPtr = Marshal.UnsafeAddrOfPinnedArrayElement(bytes, 0)
-        width = Marshal.ReadInt32(pos) : pos += 4
-        height = Marshal.ReadInt32(pos) : pos += 4
-        stride = Marshal.ReadInt32(pos) : pos += 4
-        pixel_format = Marshal.ReadInt32(pos) : pos += 4
-        resample_from = Marshal.ReadInt32(pos) : pos += 4
-        Dim l = Marshal.ReadInt32(pos) : pos += 4
-        ' The buffer is accepted only when its stated data length matches the buffer size exactly.
+        If bytes.Length < data_offset Then disposedValue = True : Return
+        Dim pos As Int32 = 0
+        width = BitConverter.ToInt32(bytes, pos) : pos += 4
+        height = BitConverter.ToInt32(bytes, pos) : pos += 4
+        stride = BitConverter.ToInt32(bytes, pos) : pos += 4
+        pixel_format = BitConverter.ToInt32(bytes, pos) : pos += 4
+        resample_from = BitConverter.ToInt32(bytes, pos) : pos += 4
+        Dim l = BitConverter.ToInt32(bytes, pos) : pos += 4
+        ' The buffer is accepted only when its stated data length matches the buffer size exactly
+        ' and equals height times the absolute stride.
         ' Otherwise the object stays empty and is already marked disposed, so Dispose frees
         ' nothing.
-        If data_offset + l = bytes.Length Then
+        If data_offset + l = bytes.Length AndAlso CLng(height) * Math.Abs(CLng(stride)) = l Then
             scan0 = Marshal.AllocHGlobal(l)
             Marshal.Copy(bytes, data_offset, scan0, l)
             ' Only this constructor allocates scan0, so only here may Dispose free it.
