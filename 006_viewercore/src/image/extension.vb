@@ -303,7 +303,7 @@ Public Module [extension]
                     Dim deltaX As UShort() = New UInt16(Math.Max(src_rect.Width, src_rect.Height) - 1) {}
                     Dim dest_delta As Single = 1 / dx
                     Dim start As Single = 0
-                    For i As Int32 = 0 To Math.Max(dst_rect.Width, dst_rect.Height)
+                    For i As Int32 = 0 To Math.Max(dst_rect.Width, dst_rect.Height) - 1
                         deltaX(CInt(Math.Floor(start))) += CType(1, UInt16)
                         start += dest_delta
                     Next
@@ -357,15 +357,17 @@ Public Module [extension]
             Dim src_raw As raw_bitmap = common.get_native_data(source)
             If src_raw.rect_copy(common.get_native_data(destination), source_rect, destination_rect) Then Exit Sub
         End If
-        With If(destination_graphics, Graphics.FromImage(destination))
-            If core.extensions._gfx.can_use(source) Then
-                ' GDI+ bitmaps cannot be used from two threads at once, so drawing holds a lock on
-                ' the source.
-                SyncLock source
-                    .DrawImage(source, destination_rect, source_rect, GraphicsUnit.Pixel)
-                End SyncLock
-            End If
-        End With
+        Using own_graphics As Graphics = If(destination_graphics Is Nothing, Graphics.FromImage(destination), Nothing)
+            With If(destination_graphics, own_graphics)
+                If core.extensions._gfx.can_use(source) Then
+                    ' GDI+ bitmaps cannot be used from two threads at once, so drawing holds a lock on
+                    ' the source.
+                    SyncLock source
+                        .DrawImage(source, destination_rect, source_rect, GraphicsUnit.Pixel)
+                    End SyncLock
+                End If
+            End With
+        End Using
     End Sub
 
     ''' <summary>
@@ -377,7 +379,7 @@ Public Module [extension]
     <DllImport("kernel32.dll", EntryPoint:="RtlMoveMemory", BestFitMapping:=False, CallingConvention:=CallingConvention.StdCall, ThrowOnUnmappableChar:=False)>
     Private Sub MoveMemory(dest As IntPtr, src As IntPtr, size As Int32)
     End Sub
-    <DllImport("msvcrt.dll", EntryPoint:="memcpy", CallingConvention:=CallingConvention.StdCall)>
+    <DllImport("msvcrt.dll", EntryPoint:="memcpy", CallingConvention:=CallingConvention.Cdecl)>
     Private Sub CopyMemory_crt(dest As IntPtr, src As IntPtr, count As Int32)
     End Sub
     <DllImport("kernel32.dll", EntryPoint:="RtlZeroMemory", BestFitMapping:=False, CallingConvention:=CallingConvention.StdCall, ThrowOnUnmappableChar:=False)>
