@@ -64,6 +64,9 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
         End Get
     End Property
     Private Shared instances As Integer
+    Private registered As Boolean
+    Private registered_pixels As Long
+    Private ReadOnly bitmap_build_sync As New Object
     Public Shared Function surfaces_count() As Integer
         Return instances
     End Function
@@ -77,13 +80,18 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
     Protected Shared Sub register_instance(ByVal Bitmap As universal)
         If Bitmap.can_use Then
             Threading.Interlocked.Increment(instances)
-            Threading.Interlocked.Add(pixels_used, Bitmap.width * Bitmap.height)
+            Bitmap.registered_pixels = Bitmap.width * Bitmap.height
+            Threading.Interlocked.Add(pixels_used, Bitmap.registered_pixels)
+            Bitmap.registered = True
             Bitmap.info.create_time = Now
         End If
     End Sub
     Protected Shared Sub unregister_instance(ByVal Bitmap As universal)
-        Threading.Interlocked.Decrement(instances)
-        Threading.Interlocked.Add(pixels_used, -Bitmap.width * Bitmap.height)
+        If Bitmap.registered Then
+            Threading.Interlocked.Decrement(instances)
+            Threading.Interlocked.Add(pixels_used, -Bitmap.registered_pixels)
+            Bitmap.registered = False
+        End If
     End Sub
     ''' <summary>
     ''' Each init makes the given object the only form held: the other forms are disposed and
@@ -187,8 +195,8 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
     Sub Dispose(ByVal disposing As Boolean)
         If Not disposedValue Then
             If disposing Then
-                ' Unregister before full_free, because full_free sets width and height to zero and
-                ' the pixel total is reduced by width times height.
+                ' Unregister before full_free; the pixel total is reduced by the amount recorded
+                ' at registration.
                 unregister_instance(Me)
                 full_free()
             End If
@@ -202,15 +210,19 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
         ' The GDI+ form is built from raw_data and the other forms are kept, so several forms may
         ' then be held at once.
         If Not joint_bitmap.can_use AndAlso lock_for_read() Then
-            If raw_data.can_use Then
-                joint_bitmap = raw_data.make_join_bitmap(format)
-            ElseIf joint_binary.can_use Then
-                raw_data = joint_binary.get_native_data
-                joint_bitmap = raw_data.make_join_bitmap(format)
-            ElseIf joint_bitmap_source IsNot Nothing Then
-                raw_data = joint_bitmap_source.get_native_data
-                joint_bitmap = raw_data.make_join_bitmap(format)
-            End If
+            SyncLock bitmap_build_sync
+                If Not joint_bitmap.can_use Then
+                    If raw_data.can_use Then
+                        joint_bitmap = raw_data.make_join_bitmap(format)
+                    ElseIf joint_binary.can_use Then
+                        raw_data = joint_binary.get_native_data
+                        joint_bitmap = raw_data.make_join_bitmap(format)
+                    ElseIf joint_bitmap_source IsNot Nothing Then
+                        raw_data = joint_bitmap_source.get_native_data
+                        joint_bitmap = raw_data.make_join_bitmap(format)
+                    End If
+                End If
+            End SyncLock
             unlock_for_read()
         End If
         Return joint_bitmap
@@ -406,6 +418,8 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
         unlock_for_read()
         copy.info = info
         copy.frame = frame
+        copy.width = width
+        copy.height = height
     End Function
 
 
@@ -418,7 +432,7 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
         ' stays blank.
         If a.length = b.length Then copy_memory(b.Scan0, a.Scan0, a.length)
         unlock_for_read()
-        Return New universal(bmp) With {.info = info, .frame = frame}
+        Return New universal(bmp) With {.info = info, .frame = frame, .width = width, .height = height}
     End Function
 
 
@@ -457,6 +471,7 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
 
         ' init reads the new width and height from the rotated bitmap, so rotations by 90 or 270
         ' degrees swap them.
+        rotate_offsets(type)
         init(bmp)
 
     End Sub
@@ -482,7 +497,20 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
             Case RotateFlipType.RotateNoneFlipNone
                 Return
         End Select
+        rotate_offsets(type)
         init(WIC.rotate(BitmapSource, t))
+    End Sub
+
+    Private Sub rotate_offsets(ByVal type As RotateFlipType)
+        With frame.offsets
+            For i As Integer = 1 To (CInt(type) And 3)
+                Dim old_top As Integer = .top
+                .top = .left : .left = .bottom : .bottom = .right : .right = old_top
+            Next
+            If (CInt(type) And 4) <> 0 Then
+                Dim old_left As Integer = .left : .left = .right : .right = old_left
+            End If
+        End With
     End Sub
 
     Private Sub apply_transform(ByVal t As Transform)
@@ -588,7 +616,7 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
                     ' of the string.
                     Return Text.Encoding.ASCII.GetString(.Value, 0, .Value.Length - 1)
                 Case 3
-                    Return BitConverter.ToInt16(.Value, 0)
+                    Return BitConverter.ToUInt16(.Value, 0)
                 Case 4
                     Return BitConverter.ToInt32(.Value, 0)
                 Case 5
@@ -784,6 +812,7 @@ Public Class universal : Inherits core.background.read_write_lock_object : Imple
                 End Try
                 unlock_for_read()
             End If
+            If destination_graphics Is Nothing Then canvas.Dispose()
             canvas = Nothing
         End If
         Return result
