@@ -38,8 +38,10 @@ Public Module object_threading_inject
             If _thread Is Thread.CurrentThread Then
                 _thread_locks += 1
             Else
-                _lock.WaitOne()
-                _lock_state = 1
+                ' Claims the lock atomically, only when the state is 0; otherwise waits for a Set.
+                Do While Interlocked.CompareExchange(_lock_state, 1, 0) <> 0
+                    _lock.WaitOne()
+                Loop
                 _thread = Thread.CurrentThread
                 _thread_locks = 1
             End If
@@ -213,9 +215,9 @@ Public Module object_threading_inject
 
     Private Function unlock(ByVal tpiece As thread_port) As Boolean
         If tpiece.thread_unlock() Then
-            ' On success the entry is removed, so a later call with the same name creates a fresh
-            ' one.
-            [delete](tpiece)
+            ' Once fully released the entry is removed, so a later call with the same name creates
+            ' a fresh one.
+            If Not tpiece.locked() Then [delete](tpiece)
             Return True
         End If
         Return False
