@@ -192,7 +192,7 @@ Public Class meta_images
             End If
             Call try_detect_meta_image_data(mimg, i.Key, i.Value)
         Next
-        Call add(mimg)
+        If Not (mimg Is Nothing) Then Call add(mimg)
     End Sub
     ''' <summary>
     ''' Only the first matching tag list applies per property. The start tag's name sets the type,
