@@ -19,7 +19,7 @@ Namespace path_watcher
             Public delay As delay
             Public wait_time As Integer
             Public watch_list As String()
-            Public changed_list As List(Of String)
+            Public changed_list As List(Of String) = New List(Of String)
         End Class
 
         ''' <summary>
@@ -76,9 +76,15 @@ Namespace path_watcher
                             Exit Sub
                         End If
                     Else
+                        Dim removed As Boolean
                         SyncLock base_list
-                            base_list.Remove(list)
+                            removed = base_list.Remove(list)
                         End SyncLock
+                        If removed Then
+                            For Each watched_path In .watch_list
+                                If watched_path <> path Then check_remove_watcher(watched_path)
+                            Next
+                        End If
                     End If
                 End With
             Next
@@ -131,6 +137,9 @@ Namespace path_watcher
                         SyncLock base_list
                             base_list.Remove(list)
                         End SyncLock
+                        For Each watched_path In .watch_list
+                            check_remove_watcher(watched_path)
+                        Next
                     End If
                 End With
             Next
