@@ -63,6 +63,7 @@ Namespace plug_in
         Public Sub refresh()
             SyncLock all
                 Call reload(path)
+                loaded = True
             End SyncLock
         End Sub
 
