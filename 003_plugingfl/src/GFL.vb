@@ -59,7 +59,7 @@ Public Class GFL
         Const lens_make As String = "ExifIFD.LensMake"
         Const lens_model As String = "ExifIFD.LensModel"
         Const make As String = "ExifIFD.Make"
-        Const exposure_compensation As String = ".ExposureCompensation"
+        Const exposure_compensation As String = "ExifIFD.ExposureCompensation"
         Const model As String = "ExifIFD.Model"
     End Structure
 

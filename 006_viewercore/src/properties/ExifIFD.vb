@@ -17,7 +17,7 @@ Namespace properties
         Public Const lens_make As String = "ExifIFD.LensMake"
         Public Const lens_model As String = "ExifIFD.LensModel"
         Public Const make As String = "ExifIFD.Make"
-        Public Const exposure_compensation As String = ".ExposureCompensation"
+        Public Const exposure_compensation As String = "ExifIFD.ExposureCompensation"
         Public Const model As String = "ExifIFD.Model"
 
     End Structure
