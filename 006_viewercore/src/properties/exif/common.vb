@@ -17,6 +17,7 @@ Namespace properties.exif
             Dim result As New Dictionary(Of exif_data_group, exif_tag_enum())
             'http://www.exiv2.org/tags.html
             result(exif_data_group.IFD) = {exif_tag_enum.SubIFDs, exif_tag_enum.ExifOffset, exif_tag_enum.GPSInfo, exif_tag_enum.ExifInteroperabilityOffset}
+            result(exif_data_group.Exif) = {exif_tag_enum.ExifInteroperabilityOffset}
             result(exif_data_group.MakerNote) = {CType(exif_data_group.NikonPreviewIFD, exif_tag_enum)}
             Return result
         End Function
@@ -62,6 +63,7 @@ Namespace properties.exif
             'FF DA 0C Start Of Scan (SOS) table
             'FF C0 0011 Start Of Frame (SOF) table
 
+            Try
             If core.IOF.common.file.try_open_read_with_write_wait(file.path, stream) Then
 
                 Dim _file_sign As New file_sign
@@ -136,7 +138,7 @@ Namespace properties.exif
 
                                 stream.Seek(cur_pos + data_length, IO.SeekOrigin.Begin)
 
-                            Case &HE0, &HE3 To &HEF, &HDB 'APPs
+                            Case &HE0, &HE3 To &HEF, &HDB, &HC4, &HFE 'APPs, tables, comments
                                 stream.Seek(cur_pos + data_length, IO.SeekOrigin.Begin)
 
 
@@ -164,6 +166,14 @@ Namespace properties.exif
 
 
             End If
+            Catch
+                If result IsNot Nothing Then
+                    result.Dispose()
+                ElseIf stream IsNot Nothing Then
+                    stream.Dispose()
+                End If
+                Throw
+            End Try
 
 no_exif_end:
             If result IsNot Nothing AndAlso result.valid Then
@@ -185,10 +195,10 @@ exit_read:
 
         Private Function read_null_terminated_string(stream As IO.FileStream) As String
             Dim result As String = ""
-            Dim b As Byte
+            Dim b As Int32
             Do '00 = null terminator
-                b = CByte(stream.ReadByte)
-                If b = 0 Then Exit Do
+                b = stream.ReadByte
+                If b <= 0 Then Exit Do
                 result &= Chr(b)
             Loop
             Return result
@@ -540,15 +550,23 @@ exit_read:
                         If IsNothing(value) OrElse TypeOf value Is String Then
                             Select Case xd.format
                                 Case exif_format_enum.efUNDEF, exif_format_enum.efBYTE, exif_format_enum.efSBYTE
-                                    Dim t() As Byte = xd.read_value
-                                    value = Text.Encoding.UTF8.GetString(t)
+                                    Dim t As Object = xd.read_value
+                                    If TypeOf t Is Byte() Then
+                                        value = Text.Encoding.UTF8.GetString(t)
+                                    Else
+                                        value = CStr(t)
+                                    End If
                                 Case Else
                                     Dim t As Object = xd.read_value
                                     If IsArray(t) Then
                                         If TypeOf t Is Byte() Then
                                             value = Text.Encoding.UTF8.GetString(t)
                                         Else
-                                            value = t.ToString
+                                            Dim parts As New List(Of String)
+                                            For Each o As Object In CType(t, Array)
+                                                parts.Add(CStr(o))
+                                            Next
+                                            value = Join(parts.ToArray, " ")
                                         End If
                                     Else
                                         value = CStr(t)
@@ -574,10 +592,13 @@ exit_read:
                         End If
 
                         If IsNumeric(value) Then
-                            If xd.counter > 1 Then
-                                xd.counter = 1
+                            Dim t As Object = xd.read_value
+                            If xd.counter > 1 AndAlso IsArray(t) Then
+                                If CType(t, Array).Length = 0 Then Return False
+                                value = CType(t, Array).GetValue(0)
+                            Else
+                                value = t
                             End If
-                            value = xd.read_value
                             Return True
                         End If
 
@@ -624,6 +645,7 @@ exit_read:
             Public ReadOnly is_invert As Boolean
             Public ReadOnly groups As New List(Of exif_group)
             Private sub_table_points As New List(Of sub_table_points_struct)
+            Private visited_offsets As New HashSet(Of UInt32)
 
             Private read_uint_32 As _read_uint_32
             Private read_uint_16 As _read_uint_16
@@ -706,6 +728,7 @@ exit_read:
 
             Public Sub read_tags(Optional ByRef limit_load_groups As Int32 = Int32.MaxValue, Optional group As exif_data_group = exif_data_group.IFD)
                 groups.Clear()
+                visited_offsets.Clear()
                 buffer_position = buffer_offset + 4
                 process_read(read_uint_32.Invoke, group, limit_load_groups)
 
@@ -755,6 +778,7 @@ exit_read:
 
             Private Sub process_read(next_offset As UInt32, group_code As exif_data_group, ByRef limit_load_groups As Int32, Optional process_next_offset As Boolean = True)
                 If next_offset = 0 Then Exit Sub
+                If Not visited_offsets.Add(next_offset) Then Exit Sub
 
                 If limit_load_groups <= 0 Then
                     Exit Sub
@@ -951,10 +975,10 @@ exit_read:
                                         aa(i) = t(i)
                                     Next
                                 Else
-                                    copy_memory_from_var_to_intptr(Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(aa, 0), xd.offset_or_value, xd.counter)
+                                    Array.Copy(BitConverter.GetBytes(xd.offset_or_value), aa, xd.counter)
                                 End If
                             Else
-                                Runtime.InteropServices.Marshal.Copy(Me.file_io_buffer, buffer_offset + xd.offset_or_value, Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(aa, 0), xd.counter)
+                                Array.Copy(Me.file_io_buffer, buffer_offset + xd.offset_or_value, aa, 0, xd.counter)
                             End If
                             Return aa
                         End If
@@ -999,24 +1023,24 @@ exit_read:
                             If xd.counter <= 2 Then
                                 If is_big_endian Then
                                     Dim t1(1) As UInt16
-                                    copy_memory_from_var_to_intptr(Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(t1, 0), xd.offset_or_value, 4)
+                                    System.Buffer.BlockCopy(BitConverter.GetBytes(xd.offset_or_value), 0, t1, 0, 4)
                                     Array.Reverse(t1)
                                     aa = t1
                                 Else
-                                    copy_memory_from_var_to_intptr(Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(aa, 0), xd.offset_or_value, xd.counter * 2)
+                                    System.Buffer.BlockCopy(BitConverter.GetBytes(xd.offset_or_value), 0, aa, 0, xd.counter * 2)
                                 End If
                             Else
                                 If is_invert Then
                                     Dim t(xd.counter * 2 - 1) As Byte
-                                    Runtime.InteropServices.Marshal.Copy(Me.file_io_buffer, buffer_offset + xd.offset_or_value, Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(t, 0), xd.counter * 2)
+                                    Array.Copy(Me.file_io_buffer, buffer_offset + xd.offset_or_value, t, 0, xd.counter * 2)
                                     For i As Int32 = 0 To xd.counter * 2 - 2 Step 2
                                         Dim tbb As Byte = t(i)
                                         t(i) = t(i + 1)
                                         t(i + 1) = tbb
                                     Next
-                                    copy_memory_from_intptr_to_intptr(Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(aa, 0), Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(t, 0), xd.counter * 2)
+                                    System.Buffer.BlockCopy(t, 0, aa, 0, xd.counter * 2)
                                 Else
-                                    Runtime.InteropServices.Marshal.Copy(Me.file_io_buffer, buffer_offset + xd.offset_or_value, Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(aa, 0), xd.counter * 2)
+                                    System.Buffer.BlockCopy(Me.file_io_buffer, buffer_offset + xd.offset_or_value, aa, 0, xd.counter * 2)
                                 End If
                             End If
 
