@@ -236,10 +236,10 @@ init:
                 Else
                     tag = format_fraction(array.First, array(1))
                 End If
-                current.properties("ExifIFD.ExposureProgram") = tag
+                current.properties("ExifIFD.ExposureCompensation") = tag
                 If tag = "0" Then tag = "" Else If tag.Length > 0 Then tag = " " & tag
             Else
-                current.properties("ExifIFD.ExposureProgram") = CType(it_value.read_value(), Integer)
+                current.properties("ExifIFD.ExposureCompensation") = CType(it_value.read_value(), Integer)
             End If
         End If
         If g.tags.TryGetValue(34850, it_value) Then
