@@ -119,7 +119,7 @@ Public MustInherit Class queue
     End Sub
 
     Public Shared Sub get_sort(ByRef criteria As String, ByRef direction As SByte)
-        direction = CSByte(globals.settings.files_sort_direction = -1)
+        direction = If(globals.settings.files_sort_direction = -1, CSByte(-1), CSByte(1))
         criteria = globals.settings.files_sort_criteria
     End Sub
 #End Region
