@@ -229,7 +229,7 @@ Friend Class queue_cache
         Dim sub_paths As String() = Me.get_directories(parent_path)
         If sub_paths.Length > 0 Then
             Dim idx As Integer = index_of_path(sub_paths, path) - 1
-            Do While idx > 0 AndAlso skip_path_names.Contains(core.IOF.common.path.without_root(sub_paths(idx)))
+            Do While idx >= 0 AndAlso skip_path_names.Contains(core.IOF.common.path.without_root(sub_paths(idx)))
                 idx -= 1
             Loop
             If idx = -1 Then Return parent_path
