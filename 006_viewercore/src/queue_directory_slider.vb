@@ -219,6 +219,9 @@ Partial Public Class queue_directory_slider
     ''' </summary>
     Private Function _recreate_queue(Optional near_file_name As String = Nothing, Optional no_send_event As Boolean = False) As store.element
         _recreate_queue_list_lock.WaitOne()
+        Dim old_priority = Threading.Thread.CurrentThread.Priority
+        Dim need_close_unused_caches As Boolean
+        Try
 
         Dim prev_file As store.element = caret
         ' With no name given, caret must be non-null here.
@@ -233,7 +236,7 @@ Partial Public Class queue_directory_slider
         If Threading.Thread.CurrentThread.IsBackground Then Threading.Thread.CurrentThread.Priority = Threading.ThreadPriority.BelowNormal
 
         ' Compared before last_sync_directory is overwritten on the next line.
-        Dim need_close_unused_caches = last_sync_directory <> current_path
+        need_close_unused_caches = last_sync_directory <> current_path
         last_sync_directory = current_path
         Dim new_dirs As New List(Of String)
         Dim totall_items As Integer = 0
@@ -338,6 +341,13 @@ Partial Public Class queue_directory_slider
         path_watcher.static_path_watcher.watch(Me, new_dirs.ToArray, 500)
         _recreate_queue_list_lock.Release()
         im_not_busy()
+        Catch
+            _recreate_queue_list_lock.Release()
+            im_not_busy()
+            Throw
+        Finally
+            Threading.Thread.CurrentThread.Priority = old_priority
+        End Try
 
         ' Runs after the lock is released, and only when the centre folder changed.
         If need_close_unused_caches Then Global.viewer_core.cache.common.close_unused_caches()
