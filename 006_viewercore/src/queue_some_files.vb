@@ -41,7 +41,7 @@ Public Class queue_some_files
                 Dim caret_item_index As Integer = 0
                 Dim offset As Integer = 0
                 ' Math.Max keeps the index at 0 when the current file is not in the list.
-                If current_item IsNot Nothing Then caret_item_index = Math.Max(files.IndexOf(current_item.top), 0)
+                If new_caret IsNot Nothing Then caret_item_index = Math.Max(files.IndexOf(new_caret.top), 0)
                 Do While caret_item_index - offset >= 0 OrElse caret_item_index + offset < files.Count
                     If caret_item_index - offset >= 0 Then
                         Dim f = files(caret_item_index - offset)
@@ -158,7 +158,7 @@ Public Class queue_some_files
             If Not exif_internal.is_metadata_readed(itm) Then exif_internal.read_metadata(itm)
         Next
 
-        Dim selected_queue_file = l.First.parent
+        Dim selected_queue_file = If(l.Count > 0, l.First.parent, Nothing)
         If selected_queue_file IsNot Nothing Then
             MyClass.current_item = selected_queue_file
             MyBase.on_refresh(New EventArgs)
