@@ -75,6 +75,9 @@ Public Class file_properties_tests
             Assert.Contains("viewer_general.image_width", shown)
             Assert.Contains("ExifIFD.ImageWidth", shown)
             Assert.DoesNotContain("viewer_general.image_height", shown)
+            ' Other characters are matched as typed: "[" opens no character list.
+            host.form.Controls.Find("filter", True).Single.Text = "TC-1[0"
+            Assert.Empty(host.shown)
             host.form.Controls.Find("filter", True).Single.Text = ""
 
             ' A check is kept by key in the saved settings, shared by every window.

@@ -67,6 +67,46 @@ Public Class viewer_core_tests
     End Sub
 
     ''' <summary>
+    ''' A comment segment (FF FE) between the start marker and the frame header, as scanners write.
+    ''' </summary>
+    <Fact>
+    Public Sub read_metadata_reads_the_size_after_a_comment()
+        Dim jpg = write_picture(new_folder(), "commented.jpg", 24, 12, Color.Gray)
+        Dim data = File.ReadAllBytes(jpg)
+        Dim comment = Text.Encoding.ASCII.GetBytes("scanned")
+        Using output As New FileStream(jpg, FileMode.Create)
+            output.Write(data, 0, 2)
+            output.Write({&HFF, &HFE, 0, CByte(2 + comment.Length)}, 0, 4)
+            output.Write(comment, 0, comment.Length)
+            output.Write(data, 2, data.Length - 2)
+        End Using
+        Dim f = viewer_core.file.from_file(jpg)
+        viewer_core.properties.exif_internal.read_metadata(f)
+        Assert.Equal("24", f.properties("ExifIFD.ImageWidth"))
+        Assert.Equal("12", f.properties("ExifIFD.ImageHeight"))
+    End Sub
+
+    ''' <summary>
+    ''' Properties go to the folder cache and back as bytes; an empty value is kept with the rest.
+    ''' </summary>
+    <Fact>
+    Public Sub empty_values_survive_the_byte_round_trip_with_the_properties_after_them()
+        Dim jpg = write_picture(new_folder(), "p.jpg", 4, 4, Color.Red)
+        Dim f = viewer_core.file.from_file(jpg)
+        Dim values As New Dictionary(Of String, String) From {
+            {"ExifIFD.Model", "TC-100"}, {"ExifIFD.Artist", ""}, {"ExifIFD.ISO", "400"},
+            {"ExifIFD.Copyright", ""}, {"ExifIFD.Make", "Canon"}, {"ExifIFD.UserComment", ""}}
+        For Each kvp In values
+            f.properties(kvp.Key) = kvp.Value
+        Next
+        Dim again = viewer_core.file.from_file(jpg)
+        again.properties.update_from_byte_array(f.properties.convert_data_to_bytes(), 0)
+        For Each kvp In values
+            Assert.Equal(kvp.Value, again.properties(kvp.Key))
+        Next
+    End Sub
+
+    ''' <summary>
     ''' The editor as open_camera_profile_editor shows it for a camera with no profile yet (the
     ''' shipped table is empty): SAVE of a value stores it for the shown MIME type and camera and lists it.
     ''' </summary>
@@ -190,6 +230,29 @@ Public Class viewer_core_tests
             Assert.True(viewer_core.IOS.shell.get_last_operation.undo)
             Assert.True(File.Exists(pic))
             Assert.False(File.Exists(Path.Combine(bin, "p.png")))
+        Finally
+            viewer_core.globals.settings.recycle_bin = was
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub same_names_from_two_folders_are_both_kept_in_the_custom_bin_and_restored()
+        Dim folder = new_folder()
+        Dim bin = Directory.CreateDirectory(Path.Combine(folder, "bin")).FullName
+        Dim red = write_picture(Directory.CreateDirectory(Path.Combine(folder, "a")).FullName, "p.png", 4, 4, Color.Red)
+        Dim blue = write_picture(Directory.CreateDirectory(Path.Combine(folder, "b")).FullName, "p.png", 4, 4, Color.Blue)
+        Dim was = viewer_core.globals.settings.recycle_bin
+        Try
+            Assert.True(viewer_core.IOS.shell.try_set_custom_recycle_bin(bin))
+            Assert.True(viewer_core.IOS.shell.delete_to_recycle_bin({red, blue}))
+            Assert.False(File.Exists(red) OrElse File.Exists(blue))
+            Assert.Equal(2, Directory.GetFiles(bin, "*.png").Length)
+            Assert.True(viewer_core.IOS.shell.get_last_operation.undo)
+            For Each restored In {red, blue}
+                Using bmp As New Bitmap(restored)
+                    Assert.Equal(If(restored = red, Color.Red, Color.Blue).ToArgb, bmp.GetPixel(2, 2).ToArgb)
+                End Using
+            Next
         Finally
             viewer_core.globals.settings.recycle_bin = was
         End Try
