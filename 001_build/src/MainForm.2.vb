@@ -134,18 +134,18 @@ Public Class MainForm
         ' opened inside the existing queue, or a new folder queue is created for it.
         If files.Count > 1 Then
             If files IsNot MainForm.init_files Then MainForm.init_files.AddRange(files)
-            ququ = New viewer_core.queue_some_files(MainForm.init_files)
+            file_queue = New viewer_core.queue_some_files(MainForm.init_files)
             MainForm.init_files.Clear()
-            open(ququ.current_item.top)
+            open(file_queue.current_item.top)
             Return
         ElseIf files.Count = 1 Then
             Dim item = core.IOF.common.file.get_fs_name(files(0))
             ' A list of several files is left like no queue at all: the file opens in its own folder.
-            If Not ququ Is Nothing AndAlso Not ququ.GetType Is GetType(viewer_core.queue_some_files) Then
-                If TypeOf (ququ) Is viewer_core.queue_directory_slider Then
-                    DirectCast(ququ, viewer_core.queue_directory_slider).open(item, False)
-                ElseIf TypeOf (ququ) Is viewer_core.queue_some_files.directory Then
-                    DirectCast(ququ, viewer_core.queue_some_files.directory).open(item)
+            If Not file_queue Is Nothing AndAlso Not file_queue.GetType Is GetType(viewer_core.queue_some_files) Then
+                If TypeOf (file_queue) Is viewer_core.queue_directory_slider Then
+                    DirectCast(file_queue, viewer_core.queue_directory_slider).open(item, False)
+                ElseIf TypeOf (file_queue) Is viewer_core.queue_some_files.directory Then
+                    DirectCast(file_queue, viewer_core.queue_some_files.directory).open(item)
                 Else
                     Throw New Exception("Неизвестный тип очереди")
                 End If
@@ -154,11 +154,11 @@ Public Class MainForm
                 If use_slider Then
                     Dim tmp = New viewer_core.queue_directory_slider()
                     tmp.open(item, False)
-                    ququ = tmp
+                    file_queue = tmp
                 Else
                     Dim tmp = New viewer_core.queue_some_files.directory()
                     tmp.open(item)
-                    ququ = tmp
+                    file_queue = tmp
                 End If
             End If
             MainForm.init_files.Clear()
@@ -167,12 +167,12 @@ Public Class MainForm
             viewer_core.bookmarks.common.root.get_or_create_child_node(core.globals.localize("history")).add_bookmark_to_top(view.file.path, view.file.path, 20)
         End If
     End Sub
-    Private WithEvents ququ As viewer_core.queue
+    Private WithEvents file_queue As viewer_core.queue
 
     '############################################################################################################################################################################################
     Public ReadOnly Property active_queue As viewer_core.queue
         Get
-            Return ququ
+            Return file_queue
         End Get
     End Property
     ''' <summary>
@@ -211,7 +211,7 @@ Public Class MainForm
     ''' </summary>
     Public Sub view_scroll_wheel_Up(ByVal sender As Object, ByVal e As EventArgs) Handles view.mouse_wheel_up
         slide_show.stop()
-        If ququ Is Nothing Then Return
+        If file_queue Is Nothing Then Return
         Dim target As viewer_core.file = previous_file()
         If target Is Nothing Then
             show_message(core.globals.resources.get_text("get_edge_of_list"), 1000)
@@ -222,7 +222,7 @@ Public Class MainForm
     End Sub
     Public Sub view_scroll_wheel_down(ByVal sender As Object, ByVal e As EventArgs) Handles view.mouse_wheel_down
         slide_show.stop()
-        If ququ Is Nothing Then Return
+        If file_queue Is Nothing Then Return
         Dim target As viewer_core.file = next_file(Nothing)
         If target Is Nothing Then
             show_message(core.globals.resources.get_text("get_edge_of_list"), 1000)
@@ -237,14 +237,14 @@ Public Class MainForm
     ''' </summary>
     Public Function next_file(Optional ByVal over As viewer_core.file = Nothing) As viewer_core.file
         If over Is Nothing Then over = view.file
-        If ququ Is Nothing Then Return Nothing
-        Dim items = ququ.next_items(over.parent, 1, False)
+        If file_queue Is Nothing Then Return Nothing
+        Dim items = file_queue.next_items(over.parent, 1, False)
         If Not items Is Nothing AndAlso items.Count > 0 Then Return items.First.top
         Return Nothing
     End Function
     Public Function previous_file() As viewer_core.file
-        If ququ Is Nothing Then Return Nothing
-        Dim items = ququ.previous_items(view.file.parent, 1, False)
+        If file_queue Is Nothing Then Return Nothing
+        Dim items = file_queue.previous_items(view.file.parent, 1, False)
         If Not items Is Nothing AndAlso items.Count > 0 Then Return items.First.top
         Return Nothing
     End Function
@@ -285,7 +285,7 @@ Public Class MainForm
             ' When browsing, up to previews_round_up neighbours plus the file itself are pushed.
             ' Each is sized to get_max of the view size and preview_hd_size. The list kept for the
             ' HD preview conveyor is cut to previews_count.
-            Dim files As List(Of viewer_core.file) = viewer_core.queue_common.to_files_list(ququ.roundup(Nothing, previews_round_up, file.parent))
+            Dim files As List(Of viewer_core.file) = viewer_core.queue_common.to_files_list(file_queue.roundup(Nothing, previews_round_up, file.parent))
             files.Add(file)
             Dim s = core.extensions._size.get_max(view.image_box.Size, viewer_core.image.extension.preview_hd_size)
             viewer_core.buffer.manager.push(Me, files, s.Width, s.Height)
@@ -304,20 +304,20 @@ Public Class MainForm
         ' compares against the previous item's folder and shows only when the grandparent folder
         ' name changes.
         If Not String.IsNullOrEmpty(opened_file?.parent?.parent?.name) Then
-            If ququ.current_item?.parent?.name <> opened_file?.parent?.parent?.name Then
+            If file_queue.current_item?.parent?.name <> opened_file?.parent?.parent?.name Then
                 show_top_message(String.Format(core.globals.localize("open_directory"), opened_file.parent.parent.name), 3000)
             End If
         End If
-        ququ.current_item = opened_file.parent
+        file_queue.current_item = opened_file.parent
         view.set_round_up(Nothing, Nothing, Nothing, previous_file(), Nothing, next_file(Nothing))
         ' Caption "name - counter - folder - app" when the folder has more than one element. The
         ' index is 1-based, so the third of 10 elements passes 3 and 10 to the path_counter
         ' format.
-        If Not ququ.current_item Is Nothing AndAlso ququ.current_item.parent.elements.Count > 1 Then
-            Dim items = ququ.current_item.parent.elements
-            Dim current_item_index = items.IndexOf(ququ.current_item) + 1
+        If Not file_queue.current_item Is Nothing AndAlso file_queue.current_item.parent.elements.Count > 1 Then
+            Dim items = file_queue.current_item.parent.elements
+            Dim current_item_index = items.IndexOf(file_queue.current_item) + 1
             Dim remote_folder_counter = String.Format(core.globals.resources.get_text("path_counter"), current_item_index, items.Count)
-            Text = opened_file.file_info.name & app_caption_sep & remote_folder_counter & app_caption_sep & ququ.current_item.parent.name & app_caption_sep & app_name
+            Text = opened_file.file_info.name & app_caption_sep & remote_folder_counter & app_caption_sep & file_queue.current_item.parent.name & app_caption_sep & app_name
         Else
             Text = opened_file.file_info.name & app_caption_sep & app_name
         End If
@@ -387,18 +387,18 @@ Public Class MainForm
     ''' </summary>
     Public Sub last_file()
         slide_show.stop()
-        If ququ Is Nothing Then Return
-        Dim ce = ququ.last_item(ququ.current_item)
-        If ce Is ququ.current_item Then Return
-        ququ.current_item = ce
+        If file_queue Is Nothing Then Return
+        Dim ce = file_queue.last_item(file_queue.current_item)
+        If ce Is file_queue.current_item Then Return
+        file_queue.current_item = ce
         open(ce.top)
     End Sub
     Public Sub first_file()
         slide_show.stop()
-        If ququ Is Nothing Then Return
-        Dim ce = ququ.first_item(ququ.current_item)
-        If ce Is ququ.current_item Then Return
-        ququ.current_item = ce
+        If file_queue Is Nothing Then Return
+        Dim ce = file_queue.first_item(file_queue.current_item)
+        If ce Is file_queue.current_item Then Return
+        file_queue.current_item = ce
         open(ce.top)
     End Sub
     Public Sub copy_path()
@@ -509,16 +509,16 @@ Public Class MainForm
     ''' current_item is left unchanged.
     ''' </summary>
     Public Sub action_image_delete()
-        If Not ququ Is Nothing Then
-            Dim new_item = ququ.next_items(ququ.current_item, 1, False)
-            If new_item.Count = 0 Then new_item = ququ.previous_items(ququ.current_item, 1, False)
+        If Not file_queue Is Nothing Then
+            Dim new_item = file_queue.next_items(file_queue.current_item, 1, False)
+            If new_item.Count = 0 Then new_item = file_queue.previous_items(file_queue.current_item, 1, False)
             Dim new_current_item As viewer_core.queue.store.element = Nothing
             If new_item.Count > 0 Then new_current_item = new_item.First()
             If Not view.file Is Nothing Then
                 show_top_message(String.Format(core.globals.resources.get_text("deleting_file"), view.file.file_info.name), 3000)
 
                 If viewer_core.ios.shell.delete_to_recycle_bin({view.file.path}, True) Then
-                    If Not new_current_item Is Nothing Then ququ.current_item = new_current_item
+                    If Not new_current_item Is Nothing Then file_queue.current_item = new_current_item
                 End If
             End If
         End If
@@ -606,17 +606,17 @@ Public Class MainForm
     ''' </summary>
     Private Sub slide_show_next_slide(sender As Object, e As viewer_controls.slide_show.next_slide_event_argument) Handles slide_show.next_slide
         core.extensions._control.try_invoke(Me, Sub()
-                                                      If Visible AndAlso Not ququ Is Nothing AndAlso Not view.file Is Nothing Then
+                                                      If Visible AndAlso Not file_queue Is Nothing AndAlso Not view.file Is Nothing Then
 
                                                           If app.wview_c_app.settings.ss_loop Then
-                                                              If Not Me.ququ Is Nothing Then
-                                                                  Dim items = ququ.current_item.parent.elements
+                                                              If Not Me.file_queue Is Nothing Then
+                                                                  Dim items = file_queue.current_item.parent.elements
                                                                   If app.wview_c_app.settings.ss_random Then
                                                                       ' Random mode picks from every element of the
                                                                       ' current folder, possibly the one already shown.
                                                                       open(items(random_generator.Next(0, items.Count)).top)
                                                                   Else
-                                                                      Dim index = items.IndexOf(Me.ququ.current_item)
+                                                                      Dim index = items.IndexOf(Me.file_queue.current_item)
                                                                       index += 1
                                                                       ' Loop mode wraps from the last element back to
                                                                       ' index 0. Without looping, the show stops after the
@@ -689,15 +689,15 @@ Public Class MainForm
     ''' Skips the case where the queue already points at the shown file. BeginInvoke defers the open
     ''' to the UI thread.
     ''' </summary>
-    Private Sub ququ_current_item_changed(sender As Object, e As EventArgs) Handles ququ.current_item_changed
-        If ququ.current_item?.top Is view.file Then Return
+    Private Sub file_queue_current_item_changed(sender As Object, e As EventArgs) Handles file_queue.current_item_changed
+        If file_queue.current_item?.top Is view.file Then Return
         BeginInvoke(Sub() update_current_caret())
     End Sub
 
     Private Sub update_current_caret()
         ' Checked again because the current item may have changed before this queued call ran.
-        If ququ.current_item Is Nothing OrElse ququ.current_item.top Is view.file Then Return
-        open(ququ.current_item.top)
+        If file_queue.current_item Is Nothing OrElse file_queue.current_item.top Is view.file Then Return
+        open(file_queue.current_item.top)
     End Sub
     ''' <summary>
     ''' Empty text is ignored here and does not clear anything. The static renderer is reused, and

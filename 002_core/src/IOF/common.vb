@@ -269,7 +269,7 @@ Partial Module common
         Public Shared Function get_extension(ByVal file_name As String) As String
             ' The result keeps the dot and is lowercased: "a\b.TXT" gives ".txt". A dot before the
             ' last separator, or at index 0, gives "".
-            Return LCase(get_right_string_of_right_symbol_or_null(file_name, New Char() {"."c}, path_separators_with_lf))
+            Return LCase(get_right_string_of_right_symbol_or_empty(file_name, New Char() {"."c}, path_separators_with_lf))
         End Function
 
         ''' <summary>
@@ -331,10 +331,10 @@ Partial Module common
         ''' <summary>
         ''' Вернуть строку справа от последнего вхождения символа, но только, если правые "исключающие" символы находятся левее нужного. В противном случае вернуть пустую строку
         ''' </summary>
-        Private Shared Function get_right_string_of_right_symbol_or_null(ByVal value As String, ByVal symbols As Char(), ByVal off_symbols As Char()) As String
+        Private Shared Function get_right_string_of_right_symbol_or_empty(ByVal value As String, ByVal symbols As Char(), ByVal off_symbols As Char()) As String
             Dim index As Int32 = value.LastIndexOfAny(symbols)
-            Dim iff As Int32 = value.LastIndexOfAny(off_symbols)
-            If index > 0 AndAlso index > iff Then
+            Dim off_index As Int32 = value.LastIndexOfAny(off_symbols)
+            If index > 0 AndAlso index > off_index Then
                 Return Mid(value, index + 1)
             Else
                 Return ""

@@ -38,7 +38,7 @@ Public Class delay
     End Class
 #End Region
 #Region "declarations"
-    Protected ag As System.Action
+    Protected action_to_run As System.Action
 
     Protected _pause_time As Integer
     Private last_kid As delay_kid
@@ -47,7 +47,7 @@ Public Class delay
 
     Public Sub New(delay_ms As Integer, action As System.Action)
         _pause_time = delay_ms
-        Me.ag = action
+        Me.action_to_run = action
     End Sub
 
     Public Overridable Sub start()
@@ -74,7 +74,7 @@ Public Class delay
     End Property
 
     Protected Overridable Sub invoke_action()
-        ag.Invoke
+        action_to_run.Invoke
     End Sub
 
     Protected Overridable Sub tmr_call_back(state As Object)

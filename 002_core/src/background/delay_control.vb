@@ -22,7 +22,7 @@ Public Class delay_control
         If ctl Is Nothing OrElse ctl.IsHandleCreated = False Then Exit Sub
 
         ' The action runs later on the control's UI thread, not on the timer thread.
-        ctl.BeginInvoke(ag, New Object() {})
+        ctl.BeginInvoke(action_to_run, New Object() {})
     End Sub
 
 

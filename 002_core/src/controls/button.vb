@@ -336,19 +336,19 @@ Public Class button
     <Description("Кнопка нажимается правой клавишей мышки, и соответственно событие right_click")>
     Public Property mouse_right_click() As Boolean = False
 
-    Private _ttt As String = Nothing
+    Private _tool_tip_text As String = Nothing
     <Category("Custom")>
     <Browsable(True)>
     <Description("Всплывающая подсказка")>
     <DefaultValue(CStr(Nothing))>
     Public Property tool_tip_text As String
         Get
-            Return _ttt
+            Return _tool_tip_text
         End Get
         Set(value As String)
             Static tt = tool_tip.instance
             tt.SetToolTip(Me, value)
-            _ttt = value
+            _tool_tip_text = value
         End Set
     End Property
 

@@ -11,7 +11,7 @@ Public Class form_dpi_aware_per_monitor
 
     Public current_scale As SizeF = New SizeF(1.0F, 1.0F)
     Private Declare Function EnableNonClientDpiScaling Lib "user32.dll" (ByVal hwnd As IntPtr) As IntPtr
-    Private Shared ENCDS As Boolean = _win_api.is_api_present("user32.dll", "EnableNonClientDpiScaling")
+    Private Shared has_EnableNonClientDpiScaling As Boolean = _win_api.is_api_present("user32.dll", "EnableNonClientDpiScaling")
 
     ''' <summary>
     ''' Shadows the base property, so callers and the designer see Dpi while setting it does
@@ -32,7 +32,7 @@ Public Class form_dpi_aware_per_monitor
 
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         ' The guard means the Declare is never bound on systems whose user32 lacks the function.
-        If m.Msg = 129 AndAlso ENCDS Then
+        If m.Msg = 129 AndAlso has_EnableNonClientDpiScaling Then
             EnableNonClientDpiScaling(m.HWnd)
             MyBase.WndProc(m)
         ElseIf m.Msg = 736 Then
