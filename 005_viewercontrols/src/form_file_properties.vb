@@ -21,7 +21,7 @@ Public Class form_file_properties
 
 
     Shared Sub New()
-        nope()
+        ensure_loaded()
     End Sub
 
     Public Event preview_dbl_click As EventHandler

@@ -6,7 +6,7 @@ Friend Class form_list_view_filter
     Public list As list_view
     '==========================================================================
     Shared Sub New()
-        viewer_controls_globals.nope()
+        viewer_controls_globals.ensure_loaded()
     End Sub
     Public Sub New()
         InitializeComponent()

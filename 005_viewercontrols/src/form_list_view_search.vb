@@ -4,7 +4,7 @@ Imports core.extensions
 Public Class form_list_view_search
     Public list As list_view
     Shared Sub New()
-        viewer_controls_globals.nope()
+        viewer_controls_globals.ensure_loaded()
     End Sub
     Private Sub Search_Activated(sender As Object, e As System.EventArgs) Handles Me.Activated
         Me.SearchText.Focus()

@@ -101,7 +101,7 @@ Public Class list_view_checks
     Private _start_selection As item
 
     Shared Sub New()
-        viewer_controls_globals.nope()
+        viewer_controls_globals.ensure_loaded()
     End Sub
 
     Public Sub New()

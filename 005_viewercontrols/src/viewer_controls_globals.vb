@@ -11,7 +11,7 @@ Public Module viewer_controls_globals
         settings.load()
     End Sub
 
-    Friend Sub nope()
+    Friend Sub ensure_loaded()
 
     End Sub
 

@@ -19,7 +19,7 @@ Public Module globals
         settings.load()
     End Sub
 
-    Public Sub nope()
+    Public Sub ensure_loaded()
     End Sub
 
     Public Sub viewer_core_soft_unload()

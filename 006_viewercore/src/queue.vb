@@ -204,7 +204,7 @@ Public MustInherit Class queue
 #Region "constructor"
 
     Shared Sub New()
-        globals.nope()
+        globals.ensure_loaded()
     End Sub
 
     Protected Sub New()

@@ -10,7 +10,7 @@ Namespace IOS
 		Private Const custom_recycle_bin_info_file_extension = ".txt"
 
 		Shared Sub New()
-			globals.nope()
+			globals.ensure_loaded()
 		End Sub
 
 		Public Shared ReadOnly Property is_custom_recycle_bin As Boolean

@@ -7,7 +7,7 @@ Imports core.extensions
 Namespace image
 Public Class stack
     Shared Sub New()
-        nope()
+        ensure_loaded()
     End Sub
     Public ReadOnly parent As viewer_core.file
     Public Event maximum_size_image_update As EventHandler(Of image_stack_event_arguments)

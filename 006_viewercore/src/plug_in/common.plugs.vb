@@ -43,7 +43,7 @@ Namespace plug_in
         Private loaded As Boolean = False
 
         Sub New()
-            Call globals.nope()
+            Call globals.ensure_loaded()
             ' loaded turns true only after this first reload, so get_load_images returns Nothing
             ' until then.
             Call reload(path)
