@@ -1188,14 +1188,14 @@ Partial Public Class fly_panel
     ''' </summary>
     Private Shared Sub SetColorToImage(ByRef img As Bitmap, ByVal ForeColor As Color, Optional ByVal BackColor As Color = Nothing)
         Dim imageLock As System.Drawing.Imaging.BitmapData = img.LockBits(New Rectangle(Point.Empty, img.Size), Drawing.Imaging.ImageLockMode.ReadWrite, Imaging.PixelFormat.Format32bppArgb)
-        Dim CLR_W As Boolean = BackColor.A = 0
+        Dim back_is_transparent As Boolean = BackColor.A = 0
         Dim ptr As IntPtr, alpha As Byte, newColor As Color
 
         ptr = imageLock.Scan0
         Dim ptr_end As IntPtr = imageLock.Scan0 + imageLock.Height * imageLock.Stride - 1
         Do While ptr.ToInt64 < ptr_end.ToInt64
 
-            If CLR_W Then
+            If back_is_transparent Then
                 System.Runtime.InteropServices.Marshal.WriteByte(ptr + 2, ForeColor.R)
                 System.Runtime.InteropServices.Marshal.WriteByte(ptr + 1, ForeColor.G)
                 System.Runtime.InteropServices.Marshal.WriteByte(ptr + 0, ForeColor.B)
@@ -1328,7 +1328,7 @@ Partial Public Class fly_panel
         Dim myState As System.Windows.Forms.FormWindowState
         Dim myVisible As Boolean = aVisible
 
-        Dim D_DO As Boolean = Not MyBase.Visible
+        Dim no_need_form As Boolean = Not MyBase.Visible
         If myParent Is Nothing Then myParent = MyBase.Parent
         Dim P As String = GetParentPath(myParent)
         ' RelictDockState None means nothing was recorded. While floating, Dock is always Fill, so
@@ -1349,7 +1349,7 @@ Partial Public Class fly_panel
         End If
         Return Join(New String() {MySaveRect.Left, MySaveRect.Top, MySaveRect.Width, MySaveRect.Height, _
                                   MyFormedRect.Left, MyFormedRect.Top, MyFormedRect.Width, MyFormedRect.Height, _
-                                  myDock, myIndex, myState, myVisible, D_DO, P}, "  ")
+                                  myDock, myIndex, myState, myVisible, no_need_form, P}, "  ")
     End Function
 
     Public Overrides Function ToString() As String

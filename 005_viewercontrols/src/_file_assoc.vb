@@ -147,33 +147,33 @@ Partial Public Class _file_assoc
             ' встроенные декодеры
             category = "embeded_decoder"
             For Each s As String In viewer_core.formats.common.embeded_decoders
-                Dim ett As file_accos_entry = add_extension(category, s, Nothing)
-                If Not ett Is Nothing Then
+                Dim entry As file_accos_entry = add_extension(category, s, Nothing)
+                If Not entry Is Nothing Then
                     ' index is the entry's position in entries. Later code reads and writes list
                     ' checks by this index, so it must match the order in which items are added to
                     ' the list.
-                    ett.index = index
-                    entries.Add(ett)
+                    entry.index = index
+                    entries.Add(entry)
                     index += 1
                 End If
             Next
             ' raw декодеры
             category = "tested_raws"
             For Each s As String In viewer_core.formats.common.tested_raws
-                Dim ett As file_accos_entry = add_extension(category, s, Nothing)
-                If Not ett Is Nothing Then
-                    ett.index = index
-                    entries.Add(ett)
+                Dim entry As file_accos_entry = add_extension(category, s, Nothing)
+                If Not entry Is Nothing Then
+                    entry.index = index
+                    entries.Add(entry)
                     index += 1
                 End If
             Next
             ' виндовые декодеры
             category = "WIC_codecs"
             For Each s As String In viewer_core.formats.common.WIC_codecs
-                Dim ett As file_accos_entry = add_extension(category, s, Nothing)
-                If Not ett Is Nothing Then
-                    ett.index = index
-                    entries.Add(ett)
+                Dim entry As file_accos_entry = add_extension(category, s, Nothing)
+                If Not entry Is Nothing Then
+                    entry.index = index
+                    entries.Add(entry)
                     index += 1
                 End If
             Next
@@ -188,21 +188,21 @@ Partial Public Class _file_assoc
                         ' A missing plug-in name leaves name Nothing, so add_extension falls back
                         ' to the shared format name table.
                         ext_dic.TryGetValue(s, name)
-                        Dim ett As file_accos_entry = add_extension(category, s, name)
-                        If Not ett Is Nothing Then
+                        Dim entry As file_accos_entry = add_extension(category, s, name)
+                        If Not entry Is Nothing Then
                             extensions.Add(s)
-                            ett.index = index
-                            entries.Add(ett)
+                            entry.index = index
+                            entries.Add(entry)
                             index += 1
                         End If
                     Next
                 Else
                     For Each s In pg.file_extensions
-                        Dim ett As file_accos_entry = add_extension(category, s, Nothing)
-                        If Not ett Is Nothing Then
+                        Dim entry As file_accos_entry = add_extension(category, s, Nothing)
+                        If Not entry Is Nothing Then
                             extensions.Add(s)
-                            ett.index = index
-                            entries.Add(ett)
+                            entry.index = index
+                            entries.Add(entry)
                             index += 1
                         End If
                     Next

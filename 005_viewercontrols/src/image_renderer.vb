@@ -465,20 +465,20 @@ Friend Class image_renderer
                     Return Nothing
                 End If
 
-                Dim szsz = front_size
+                Dim target_size = front_size
 
-                SizedImg = ImageToRender.parent.get_image_by_size(szsz)
+                SizedImg = ImageToRender.parent.get_image_by_size(target_size)
 
                 ' The fallback order is the exact size, then a new middle-quality copy (unless
                 ' resizing is blocked, when a smaller copy is taken directly), then a smaller
                 ' copy, then any larger copy, and finally the full image.
                 If SizedImg.can_use = False Then
                     If resize_block Or do_not_resize Then
-                        SizedImg = ImageToRender.parent.get_image_smaller(szsz)
+                        SizedImg = ImageToRender.parent.get_image_smaller(target_size)
                     Else
-                        SizedImg = ImageToRender.parent.make_image(szsz, viewer_core.image.bitmap_resample_quality.Standart)
+                        SizedImg = ImageToRender.parent.make_image(target_size, viewer_core.image.bitmap_resample_quality.Standart)
                         If SizedImg.can_use = False Then
-                            SizedImg = ImageToRender.parent.get_image_smaller(szsz)
+                            SizedImg = ImageToRender.parent.get_image_smaller(target_size)
                         End If
                     End If
 

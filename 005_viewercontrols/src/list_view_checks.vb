@@ -625,7 +625,7 @@ Public Class list_view_checks
     End Sub
     Protected Overridable Sub face_paint(Optional refresh_width As Boolean = False, Optional refresh_height As Boolean = False)
         If face.Width = 0 OrElse face.Height = 0 Then Exit Sub
-        Dim groupz As List(Of group) = groups_list
+        Dim shown_groups As List(Of group) = groups_list
         If groups_list Is Nothing Then Exit Sub
         If Not Monitor.TryEnter(Me) Then Exit Sub
         Dim size As Drawing.Size = face.Size
@@ -634,7 +634,7 @@ Public Class list_view_checks
             If colors.back Is Nothing Then list_view_checks_colors_changed(Me, Nothing)
             .graphics.Clear(colors.back.Color)
 
-            If groupz.Count = 0 Then
+            If shown_groups.Count = 0 Then
                 viewed_items.Clear()
                 mouse_hover_item = Nothing
                 selected_item = Nothing

@@ -293,12 +293,12 @@ Public Class list_view_checks_file_properties
 
           ' The frame size is scaled from the window's DPI to the system DPI and added to the
           ' viewer's minimum size at scale 1.
-          Dim sinw = .view_control.get_min_control_size_with_scale(1) + ssize.multiply(.Handle.dpi_scale).multiply(1 / scale_to_system_dpi)
-          sinw.union(.MinimumSize)
+          Dim window_size = .view_control.get_min_control_size_with_scale(1) + ssize.multiply(.Handle.dpi_scale).multiply(1 / scale_to_system_dpi)
+          window_size.union(.MinimumSize)
           ' The preview opens to the right of the value cell, half its height above the cell's
           ' top, and is then placed within the screen's working area.
-          Dim pos As New Point(bnd.Right, bnd.Top - (sinw.Height \ 2))
-          .Bounds = New Rectangle(pos, sinw).place_to_rect(sa)
+          Dim pos As New Point(bnd.Right, bnd.Top - (window_size.Height \ 2))
+          .Bounds = New Rectangle(pos, window_size).place_to_rect(sa)
           .Show(Me.FindForm)
         End With
       End If

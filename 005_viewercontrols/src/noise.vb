@@ -31,47 +31,47 @@ Public Class noise
         If gen Is Nothing Then gen = New Random
         If mono Then
             If (surface_type And noise_surface_type.bits_24) <> 0 Then
-                Dim i321 = 0
-                For i241 As Integer = 0 To buffer_length - 1
+                Dim offset_3 = 0
+                For pixel As Integer = 0 To buffer_length - 1
                     ' Next's upper bound is exclusive, so values run from low to high-1 (13..26
                     ' for default_noise). The same byte in all three channels gives grey grain.
                     pos_byte = gen.Next(low, high)
-                    noise_buffer_3(i321) = pos_byte
-                    noise_buffer_3(i321 + 1) = pos_byte
-                    noise_buffer_3(i321 + 2) = pos_byte
-                    i321 += 3
+                    noise_buffer_3(offset_3) = pos_byte
+                    noise_buffer_3(offset_3 + 1) = pos_byte
+                    noise_buffer_3(offset_3 + 2) = pos_byte
+                    offset_3 += 3
                 Next
             End If
             If (surface_type And noise_surface_type.bits_32) <> 0 Then
-                Dim i323 = 0
-                For i242 As Integer = 0 To buffer_length - 1
+                Dim offset_4 = 0
+                For pixel As Integer = 0 To buffer_length - 1
                     pos_byte = gen.Next(low, high)
-                    noise_buffer_4(i323) = pos_byte
-                    noise_buffer_4(i323 + 1) = pos_byte
-                    noise_buffer_4(i323 + 2) = pos_byte
+                    noise_buffer_4(offset_4) = pos_byte
+                    noise_buffer_4(offset_4 + 1) = pos_byte
+                    noise_buffer_4(offset_4 + 2) = pos_byte
                     ' Alpha is kept at 255 so the grain fully replaces 32-bit pixels.
-                    noise_buffer_4(i323 + 3) = 255
-                    i323 += 4
+                    noise_buffer_4(offset_4 + 3) = 255
+                    offset_4 += 4
                 Next
             End If
         Else
             If (surface_type And noise_surface_type.bits_24) <> 0 Then
-                Dim i321 = 0
-                For i241 As Integer = 0 To buffer_length - 1
-                    noise_buffer_3(i321) = gen.Next(low, high)
-                    noise_buffer_3(i321 + 1) = gen.Next(low, high)
-                    noise_buffer_3(i321 + 2) = gen.Next(low, high)
-                    i321 += 3
+                Dim offset_3 = 0
+                For pixel As Integer = 0 To buffer_length - 1
+                    noise_buffer_3(offset_3) = gen.Next(low, high)
+                    noise_buffer_3(offset_3 + 1) = gen.Next(low, high)
+                    noise_buffer_3(offset_3 + 2) = gen.Next(low, high)
+                    offset_3 += 3
                 Next
             End If
             If (surface_type And noise_surface_type.bits_32) <> 0 Then
-                Dim i323 = 0
-                For i242 As Integer = 0 To buffer_length - 1
-                    noise_buffer_4(i323) = gen.Next(low, high)
-                    noise_buffer_4(i323 + 1) = gen.Next(low, high)
-                    noise_buffer_4(i323 + 2) = gen.Next(low, high)
-                    noise_buffer_4(i323 + 3) = 255
-                    i323 += 4
+                Dim offset_4 = 0
+                For pixel As Integer = 0 To buffer_length - 1
+                    noise_buffer_4(offset_4) = gen.Next(low, high)
+                    noise_buffer_4(offset_4 + 1) = gen.Next(low, high)
+                    noise_buffer_4(offset_4 + 2) = gen.Next(low, high)
+                    noise_buffer_4(offset_4 + 3) = 255
+                    offset_4 += 4
                 Next
             End If
         End If
@@ -283,9 +283,9 @@ Public Class square_noise
         If gen Is Nothing Then gen = New Random
         If mono Then
             If (surface_type And noise_surface_type.bits_24) <> 0 Then
-                Dim i321 = 0
+                Dim offset_3 = 0
                 Dim sq_count = 0
-                For i241 As Integer = 0 To buffer_length - 1
+                For pixel As Integer = 0 To buffer_length - 1
                     pos_byte = gen.Next(low, high)
                     ' The first square+1 pixels are plain, then square pixels get
                     ' square_light_add, then the count restarts at 1. From then on there are
@@ -298,68 +298,68 @@ Public Class square_noise
                         ' within 255 to fit back into a Byte.
                         pos_byte += square_light_add
                     End If
-                    noise_buffer_3(i321) = pos_byte
-                    noise_buffer_3(i321 + 1) = pos_byte
-                    noise_buffer_3(i321 + 2) = pos_byte
-                    i321 += 3
+                    noise_buffer_3(offset_3) = pos_byte
+                    noise_buffer_3(offset_3 + 1) = pos_byte
+                    noise_buffer_3(offset_3 + 2) = pos_byte
+                    offset_3 += 3
                     sq_count += 1
                 Next
             End If
             If (surface_type And noise_surface_type.bits_32) <> 0 Then
-                Dim i323 = 0
+                Dim offset_4 = 0
                 Dim sq_count = 0
-                For i242 As Integer = 0 To buffer_length - 1
+                For pixel As Integer = 0 To buffer_length - 1
                     pos_byte = gen.Next(low, high)
                     If sq_count > double_square Then
                         sq_count = 1
                     ElseIf sq_count > square Then
                         pos_byte += square_light_add
                     End If
-                    noise_buffer_4(i323) = pos_byte
-                    noise_buffer_4(i323 + 1) = pos_byte
-                    noise_buffer_4(i323 + 2) = pos_byte
-                    noise_buffer_4(i323 + 3) = 255
-                    i323 += 4
+                    noise_buffer_4(offset_4) = pos_byte
+                    noise_buffer_4(offset_4 + 1) = pos_byte
+                    noise_buffer_4(offset_4 + 2) = pos_byte
+                    noise_buffer_4(offset_4 + 3) = 255
+                    offset_4 += 4
                     sq_count += 1
                 Next
             End If
         Else
             If (surface_type And noise_surface_type.bits_24) <> 0 Then
-                Dim i321 = 0
+                Dim offset_3 = 0
                 Dim sq_count = 0
                 ' light_add keeps its value until the period restarts, so a whole light band gets
                 ' the same offset.
                 Dim light_add = 0
-                For i241 As Integer = 0 To buffer_length - 1
+                For pixel As Integer = 0 To buffer_length - 1
                     If sq_count > double_square Then
                         light_add = 0
                         sq_count = 1
                     ElseIf sq_count > square Then
                         light_add = square_light_add
                     End If
-                    noise_buffer_3(i321) = gen.Next(low, high) + light_add
-                    noise_buffer_3(i321 + 1) = gen.Next(low, high) + light_add
-                    noise_buffer_3(i321 + 2) = gen.Next(low, high) + light_add
-                    i321 += 3
+                    noise_buffer_3(offset_3) = gen.Next(low, high) + light_add
+                    noise_buffer_3(offset_3 + 1) = gen.Next(low, high) + light_add
+                    noise_buffer_3(offset_3 + 2) = gen.Next(low, high) + light_add
+                    offset_3 += 3
                     sq_count += 1
                 Next
             End If
             If (surface_type And noise_surface_type.bits_32) <> 0 Then
-                Dim i323 = 0
+                Dim offset_4 = 0
                 Dim sq_count = 0
                 Dim light_add = 0
-                For i242 As Integer = 0 To buffer_length - 1
+                For pixel As Integer = 0 To buffer_length - 1
                     If sq_count > double_square Then
                         light_add = 0
                         sq_count = 1
                     ElseIf sq_count > square Then
                         light_add = square_light_add
                     End If
-                    noise_buffer_4(i323) = gen.Next(low, high) + light_add
-                    noise_buffer_4(i323 + 1) = gen.Next(low, high) + light_add
-                    noise_buffer_4(i323 + 2) = gen.Next(low, high) + light_add
-                    noise_buffer_4(i323 + 3) = 255
-                    i323 += 4
+                    noise_buffer_4(offset_4) = gen.Next(low, high) + light_add
+                    noise_buffer_4(offset_4 + 1) = gen.Next(low, high) + light_add
+                    noise_buffer_4(offset_4 + 2) = gen.Next(low, high) + light_add
+                    noise_buffer_4(offset_4 + 3) = 255
+                    offset_4 += 4
                     sq_count += 1
                 Next
             End If

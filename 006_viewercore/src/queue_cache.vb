@@ -30,8 +30,8 @@ Friend Class queue_cache
         Dim attr As IO.FileAttributes = IO.File.GetAttributes(directory)
         Dim isHidden As Boolean = (attr And IO.FileAttributes.Hidden) > 0
         If isHidden Then Return False
-        Dim with_root As String = core.IOF.common.path.without_root(directory)
-        Dim result As Boolean = Not skip_path_names.Contains(with_root)
+        Dim without_root_path As String = core.IOF.common.path.without_root(directory)
+        Dim result As Boolean = Not skip_path_names.Contains(without_root_path)
         Return result
     End Function
 

@@ -111,15 +111,15 @@ Namespace app
                 Catch ex As Exception
                 End Try
 
-                Dim doutout As New System.Collections.Specialized.NameValueCollection
+                Dim report_info As New System.Collections.Specialized.NameValueCollection
                 For i As Integer = 0 To ar_key.Length - 1
-                    doutout.Add(ar_key(i), ar_value(i))
+                    report_info.Add(ar_key(i), ar_value(i))
                 Next
-                doutout.Add("plugins", viewer_core.plug_in.common.ond.ToString())
+                report_info.Add("plugins", viewer_core.plug_in.common.ond.ToString())
                 Using err As New core._error_report
                     ' The application exits only if the user picks the exit answer in the report
                     ' dialog.
-                    e.ExitApplication = err.ShowDialog(e.Exception, wview_c_app.full_title, True, doutout) = core._error_report.answer.application_exit
+                    e.ExitApplication = err.ShowDialog(e.Exception, wview_c_app.full_title, True, report_info) = core._error_report.answer.application_exit
                 End Using
             End If
         End Sub

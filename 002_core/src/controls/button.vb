@@ -1009,14 +1009,14 @@ Public Class button
 
             If factor.Width <> 1.0F OrElse factor.Height <> 1.0F Then
 
-                Dim mindth = factor.Width
-                Dim minght = factor.Height
+                Dim factor_w = factor.Width
+                Dim factor_h = factor.Height
 
-                _puff *= mindth
+                _puff *= factor_w
 
-                content_p = New Padding(content_p.Left * mindth, content_p.Top * minght, content_p.Right * mindth, content_p.Bottom * minght)
-                image_text_padding *= mindth
-                mini_triangle_edge *= mindth
+                content_p = New Padding(content_p.Left * factor_w, content_p.Top * factor_h, content_p.Right * factor_w, content_p.Bottom * factor_h)
+                image_text_padding *= factor_w
+                mini_triangle_edge *= factor_w
 
             End If
         End If
@@ -1767,10 +1767,10 @@ Public Class button
 
                 If factor.Width <> 1.0F OrElse factor.Height <> 1.0F Then
 
-                    Dim mindth = factor.Width
+                    Dim factor_w = factor.Width
 
                     ' The box scales with DPI and the original image is re-fitted to it.
-                    image_box_size *= mindth
+                    image_box_size *= factor_w
                     image = __image
                     buff_triangle_image = Nothing
                 End If

@@ -145,8 +145,8 @@ Public Module object_threading_inject
         ' rather than blocking.
         If Monitor.TryEnter(tp) Then
             If tp.key IsNot Nothing Then
-                Dim wtf As thread_port = Nothing
-                threading_monitor_collection_string.TryRemove(tp.key, wtf)
+                Dim removed As thread_port = Nothing
+                threading_monitor_collection_string.TryRemove(tp.key, removed)
             Else
                 Monitor.Exit(tp)
                 Exit Sub
