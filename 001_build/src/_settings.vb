@@ -69,9 +69,7 @@ Public Class _settings
     End Sub
 
     Private Function get_ext_from_list(ByVal entry As String) As String
-        Dim ext As String = core.extensions._string.crop_from_brackets(entry, "[.", "]")
-
-        Return ext
+        Return core.extensions._string.crop_from_brackets(entry, "[.", "]")
     End Function
 
     Private Sub _settings_Closed(sender As Object, e As EventArgs) Handles Me.Closed

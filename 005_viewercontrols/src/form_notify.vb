@@ -291,8 +291,7 @@ Partial Friend MustInherit Class form_notify
 	Private Shared Function calc_size(ByVal text As String, in_size As Size, padding As Padding, font As Font) As Size
 		If Not String.IsNullOrEmpty(text) Then
 			SyncLock measure_graph
-				Dim t As Size = CType(measure_graph.MeasureString(text, font, in_size.Width - padding.Horizontal).ToSize, Size) + padding.Size
-				Return t
+				Return measure_graph.MeasureString(text, font, in_size.Width - padding.Horizontal).ToSize + padding.Size
 			End SyncLock
 		End If
 	End Function

@@ -31,8 +31,7 @@ Friend Class queue_cache
         Dim isHidden As Boolean = (attr And IO.FileAttributes.Hidden) > 0
         If isHidden Then Return False
         Dim without_root_path As String = core.IOF.common.path.without_root(directory)
-        Dim result As Boolean = Not skip_path_names.Contains(without_root_path)
-        Return result
+        Return Not skip_path_names.Contains(without_root_path)
     End Function
 
 #Region "Cache Files"

@@ -1928,7 +1928,7 @@ Public Class button
                             bmp = My.Resources.menu_checked
                     End Select
 
-                    check_image = CType(If(image_box_size > 0, resample(bmp, New Size(image_box_size, image_box_size), bitmap_resample_quality.HighQuality), bmp), Bitmap)
+                    check_image = If(image_box_size > 0, resample(bmp, New Size(image_box_size, image_box_size), bitmap_resample_quality.HighQuality), bmp)
                     check_image.Tag = "auto"
                 End If
                 Return check_image
@@ -1945,7 +1945,7 @@ Public Class button
                             bmp = My.Resources.menu_unchecked
                     End Select
 
-                    uncheck_image = CType(If(image_box_size > 0, resample(bmp, New Size(image_box_size, image_box_size), bitmap_resample_quality.HighQuality), bmp), Bitmap)
+                    uncheck_image = If(image_box_size > 0, resample(bmp, New Size(image_box_size, image_box_size), bitmap_resample_quality.HighQuality), bmp)
                     uncheck_image.Tag = "auto"
                 End If
                 Return uncheck_image

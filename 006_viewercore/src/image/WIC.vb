@@ -196,8 +196,7 @@ Namespace image
             ' Wraps the raw pointer in the same handle type WPF keeps in _wicSource, because that
             ' is the only argument the private CachedBitmap constructor takes.
             Dim real_handle = BitmapSourceSafeMILHandle_constructor.Invoke(New Object() {new_bitmap})
-            Dim cached_bitmap = cached_bitmap_constructor.Invoke(New Object() {real_handle})
-            Return cached_bitmap
+            Return cached_bitmap_constructor.Invoke(New Object() {real_handle})
             Finally
             ' The scaler is released only after the cached bitmap is built from it.
             If scaler <> IntPtr.Zero Then release(scaler)
@@ -226,8 +225,7 @@ Namespace image
             If hr <> 0 Then Throw Marshal.GetExceptionForHR(hr)
             If new_bitmap = IntPtr.Zero Then Throw New Exception("Не получается повернуть %-(")
             Dim real_handle = BitmapSourceSafeMILHandle_constructor.Invoke(New Object() {new_bitmap})
-            Dim cached_bitmap = cached_bitmap_constructor.Invoke(New Object() {real_handle})
-            Return cached_bitmap
+            Return cached_bitmap_constructor.Invoke(New Object() {real_handle})
             Finally
             If scaler <> IntPtr.Zero Then release(scaler)
             release_factories()
@@ -258,8 +256,7 @@ Namespace image
             If hr <> 0 Then Throw Marshal.GetExceptionForHR(hr)
             If new_bitmap = IntPtr.Zero Then Throw New Exception("Не получается повернуть %-(")
             Dim real_handle = BitmapSourceSafeMILHandle_constructor.Invoke(New Object() {new_bitmap})
-            Dim cached_bitmap = cached_bitmap_constructor.Invoke(New Object() {real_handle})
-            Return cached_bitmap
+            Return cached_bitmap_constructor.Invoke(New Object() {real_handle})
             Finally
             If scaler <> IntPtr.Zero Then release(scaler)
             release_factories()
