@@ -133,7 +133,7 @@ Friend Class fast_image_output : Inherits Control : Implements ISupportInitializ
                 MyBase.WndProc(m)
             Case gesture.gesture.WM_GESTURE
                 If gesture_enabled AndAlso gesture.gesture.decode_gesture(m, AddressOf gest_proc) Then m.Result = 0 Else MyBase.WndProc(m)
-            Case 576, 577, 578
+            Case gesture.gesture.WM_TOUCH, 577, 578
                 ' These messages go to touch_decode only while touch is enabled. Anything it does
                 ' not accept goes on to the default handling.
                 If _touch_enable AndAlso gesture.gesture.touch_decode(m, AddressOf touch_proc) Then m.Result = 0 Else MyBase.WndProc(m)
@@ -721,7 +721,7 @@ Friend Class fast_image_output : Inherits Control : Implements ISupportInitializ
                     ' If the receiver has no handle, they are dropped, not passed to the base
                     ' handler.
                     If reciver IsNot Nothing AndAlso reciver.IsHandleCreated Then m.Result = send_message(reciver.Handle, m.Msg, m.WParam, m.LParam)
-                Case 70, 71
+                Case WM_WINDOWPOSCHANGING, WM_WINDOWPOSCHANGED
                     Dim wp = m.GetLParam(GetType(WINDOWPOS))
                     Dim rp = If(wp IsNot Nothing, DirectCast(wp, WINDOWPOS), New WINDOWPOS)
                     ' The position and size are overwritten only when neither of the two low flag

@@ -118,13 +118,13 @@ Public Class file
             If (options And load_options.check_buffer_after_full_load) Then
                 Dim current_buffer As Size = buffer.manager.get_max_cached_dimensions(Me)
                 If options And load_options.want_thumbnail Then
-                    If current_buffer.Width < 384 OrElse current_buffer.Height < 256 Then
+                    If current_buffer.Width < thumbnail256_size_width OrElse current_buffer.Height < thumbnail256_size_height Then
                         pic.dispose()
                         options = options Or load_options.is_unload_by_check_buffer
                         Return False
                     End If
                 ElseIf options And load_options.want_preview Then
-                    If current_buffer.Width < 1920 OrElse current_buffer.Height < 1080 Then
+                    If current_buffer.Width < preview_hd_width OrElse current_buffer.Height < preview_hd_height Then
                         pic.dispose()
                         options = options Or load_options.is_unload_by_check_buffer
                         Return False
@@ -242,7 +242,7 @@ load_other_method:
     Private Function check_and_make_thumbnail() As Boolean
         Dim selected As universal
         If images.count > 0 Then
-            selected = images.get_image_by_max_side(384, 256)
+            selected = images.get_image_by_max_side(thumbnail256_size_width, thumbnail256_size_height)
             ' An already resampled image that fits 384x256 is enough.
             If selected.can_use AndAlso selected.info.is_resampled Then
                 Return True
@@ -252,8 +252,8 @@ load_other_method:
                 Dim current_size As Size = current.size
                 ' A current image that is larger on either side is resampled down to thumbnail
                 ' size.
-                If current_size.Width >= 384 OrElse current_size.Height >= 256 Then
-                    selected = images.make_image_in_dimension(384, 256, image.bitmap_resample_quality.HighQuality)
+                If current_size.Width >= thumbnail256_size_width OrElse current_size.Height >= thumbnail256_size_height Then
+                    selected = images.make_image_in_dimension(thumbnail256_size_width, thumbnail256_size_height, image.bitmap_resample_quality.HighQuality)
                     Return selected.can_use
                 ElseIf originalWidth = current_size.Width AndAlso originalHeight = current_size.Height Then
                     Return True
@@ -330,7 +330,7 @@ load_other_method:
         SyncLock image_load_lock
             ' When either side of the original is at or below thumbnail size, or the size is
             ' unknown (0), the full image is loaded directly.
-            If originalWidth <= 384 OrElse originalHeight <= 256 Then
+            If originalWidth <= thumbnail256_size_width OrElse originalHeight <= thumbnail256_size_height Then
                 Return load_full(load_options.want_thumbnail)
             Else
                 'get thumbnail

@@ -141,11 +141,11 @@ Public Class block_refresh : Inherits hook_base
             ' Moves, resizes, style and frame changes are answered with 0 and never reach the
             ' control, so it keeps its place and frame while hooked. WM_PAINT is not listed and
             ' still passes through.
-            Case &H3, &H5, &H46, &H47, &H7C, &H7D, &H83, &H85 'WM_MOVE, WM_SIZE, WM_WINDOWPOSCHANGING, WM_WINDOWPOSCHANGED, WM_STYLECHANGING, WM_STYLECHANGED, WM_NCCALCSIZE, WM_NCPAINT
+            Case &H3, &H5, WM_WINDOWPOSCHANGING, WM_WINDOWPOSCHANGED, &H7C, &H7D, &H83, &H85 'WM_MOVE, WM_SIZE, WM_WINDOWPOSCHANGING, WM_WINDOWPOSCHANGED, WM_STYLECHANGING, WM_STYLECHANGED, WM_NCCALCSIZE, WM_NCPAINT
                 msg.Result = CType(0, IntPtr)
                 Return True
 
-            Case &H14 'WM_ERASEBKGND - перерисовка фона
+            Case WM_ERASEBKGND 'WM_ERASEBKGND - перерисовка фона
                 ' Returning 1 reports the background as already erased, so it is not cleared
                 ' before painting.
                 msg.Result = CType(1, IntPtr)

@@ -632,7 +632,7 @@ Public Class cache_file
 			' The array is always eight bytes. Shorter or missing input leaves it zero, and longer
 			' input is cut to eight.
 			If (Not ext_data Is Nothing) AndAlso (ext_data.Length >= extended_data_length) Then
-				Array.Copy(ext_data, 0, extended_data, 0, 8)
+				Array.Copy(ext_data, 0, extended_data, 0, extended_data_length)
 			End If
 		End Sub
 

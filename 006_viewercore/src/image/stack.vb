@@ -350,7 +350,7 @@ Public Class stack
                 .properties.call_size_updated()
                 ' The cached thumbnail is rebuilt from the rotated largest copy while the write
                 ' mark is still held.
-                cache.common.save_bitmap(make_image(biggest.size.get_size_to_resample(384, 256), bitmap_resample_quality.HighQuality), .path)
+                cache.common.save_bitmap(make_image(biggest.size.get_size_to_resample(thumbnail256_size_width, thumbnail256_size_height), bitmap_resample_quality.HighQuality), .path)
                 cache.common.save_important_properties(Me.parent)
                 cache.common.save_properties(Me.parent)
                 .i_no_more_write_cache()
@@ -422,7 +422,7 @@ Public Class stack
     Private Sub update_thumbnail()
         If Not Threading.Thread.CurrentThread.IsBackground Then wait_UI()
         ' The result is stored through collection_push, and any cache save happens there.
-        Me.make_image_in_dimension(384, 256, bitmap_resample_quality.HighQuality)
+        Me.make_image_in_dimension(thumbnail256_size_width, thumbnail256_size_height, bitmap_resample_quality.HighQuality)
     End Sub
     Public Sub clear()
         Dim mass As ICollection(Of universal)

@@ -10,7 +10,7 @@ Public Module exif_internal
     Const exif_module_version As Integer = 2
 
     Private Function read_hash_code(file As file) As Integer
-        Return 2 Xor file.file_info.last_write_time.GetHashCode
+        Return exif_module_version Xor file.file_info.last_write_time.GetHashCode
     End Function
 
     Public Function find_value(Of tenum As Structure)(x As tenum, name As String) As tenum
