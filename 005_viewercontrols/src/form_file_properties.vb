@@ -137,7 +137,7 @@ Public Class form_file_properties
             filter_cancel_action.Enabled = False
         Else
             filter_cancel_action.Enabled = True
-            fpv.filter = "*" + Replace(Replace(sfilter, "[", "[[]"), "#", "[#]") + "*"
+            fpv.filter = form_list_view_search.PrepareSearchString(sfilter)
         End If
     End Sub
 
