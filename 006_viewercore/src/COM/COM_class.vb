@@ -19,14 +19,7 @@ Namespace COM
         ' Creates the key when it is absent; both paths give a writable key.
         If clsid_key_mtask Is Nothing Then clsid_key_mtask = Registry.ClassesRoot.CreateSubKey("CLSID\" & t.GUID.ToString("B"), RegistryKeyPermissionCheck.ReadWriteSubTree)
 
-        Dim old_server_key As RegistryKey = clsid_key_mtask.OpenSubKey(LocalServer32)
-
-        If old_server_key IsNot Nothing Then
-
-            old_server_key.Close()
-            clsid_key_mtask.DeleteSubKeyTree(LocalServer32)
-
-        End If
+        clsid_key_mtask.DeleteSubKeyTree(LocalServer32, False)
 
         ' File of the assembly that declares t.
         Dim dll_path As String = t.Assembly.Location
@@ -80,14 +73,7 @@ Namespace COM
 
         If clsid_key_mtask Is Nothing Then clsid_key_mtask = Registry.ClassesRoot.CreateSubKey("CLSID\" & t.GUID.ToString("B"), RegistryKeyPermissionCheck.ReadWriteSubTree)
 
-        Dim old_server_key As RegistryKey = clsid_key_mtask.OpenSubKey(InprocServer32)
-
-        If old_server_key IsNot Nothing Then
-
-            old_server_key.Close()
-            clsid_key_mtask.DeleteSubKeyTree(InprocServer32)
-
-        End If
+        clsid_key_mtask.DeleteSubKeyTree(InprocServer32, False)
 
         Using localserver_key As RegistryKey = clsid_key_mtask.CreateSubKey(LocalServer32)
 
