@@ -157,6 +157,9 @@ Public Class noise
 
     Public Overridable Function print_exclude_rect(ByVal image As Bitmap, ByVal clip_rect As Rectangle) As Boolean
         Dim header As raw_bitmap = common.get_native_data(image)
+        ' Only the part of the clip inside the image is kept clear, so the copies stay within the
+        ' pixel data. A clip wholly outside leaves nothing clear.
+        clip_rect.Intersect(New Rectangle(Point.Empty, image.Size))
         ' A clip that covers the whole image leaves nothing to paint.
         If image.Size = clip_rect.Size AndAlso clip_rect.Location = Point.Empty Then Return False
 

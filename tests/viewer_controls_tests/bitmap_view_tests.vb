@@ -101,4 +101,18 @@ Public Class bitmap_view_tests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Noise fills the target around the picture's place; only the part of that place inside the
+    ''' target stays clear.
+    ''' </summary>
+    <Fact>
+    Public Sub noise_fills_around_a_place_that_reaches_past_the_target()
+        Using bmp As New Bitmap(20, 20, Imaging.PixelFormat.Format32bppRgb)
+            Using g = Graphics.FromImage(bmp) : g.Clear(Color.Magenta) : End Using
+            Assert.True(viewer_controls.noise.default_noise.print_exclude_rect(bmp, New Rectangle(-5, -5, 10, 10)))
+            Assert.Equal(Color.Magenta.ToArgb, bmp.GetPixel(2, 2).ToArgb)
+            Assert.NotEqual(Color.Magenta.ToArgb, bmp.GetPixel(10, 10).ToArgb)
+        End Using
+    End Sub
+
 End Class
