@@ -137,6 +137,18 @@ Public Class viewer_core_tests
         Assert.Equal("50mm", viewer_core.db.camera.camera_profiles("image/jpeg")("TC-100")("Lens"))
     End Sub
 
+    ''' <summary>
+    ''' A view that never pushed holds the file it appends at the size it asks for.
+    ''' </summary>
+    <Fact>
+    Public Sub a_view_that_never_pushed_may_append_a_file()
+        Dim f = viewer_core.file.from_file(write_picture(new_folder(), "p.png", 4, 4, Color.Red))
+        Dim owner As New Object
+        viewer_core.buffer.manager.append(owner, f, 640, 480)
+        Assert.Equal(New Size(640, 480), viewer_core.buffer.manager.get_max_cached_dimensions(f))
+        viewer_core.buffer.manager.remove(owner)
+    End Sub
+
     <Fact>
     Public Sub folder_queue_sorts_by_name_and_groups_same_names()
         Dim folder = new_folder()

@@ -16,9 +16,10 @@ Public NotInheritable Class manager
 		Public max_width As Integer, max_height As Integer
 
 		''' <summary>
-		''' False on a duplicate. files must already be set by push.
+		''' False on a duplicate. A view that never pushed, or was removed, starts from no files.
 		''' </summary>
 		Public Function add(file As [file]) As Boolean
+			If files Is Nothing Then files = New List(Of [file])
 			If files.Contains(file) Then Return False
 			Dim l As List(Of [file])
 			If TypeOf files IsNot List(Of [file]) Then l = New List(Of [file])(files) Else l = DirectCast(files, List(Of [file]))
