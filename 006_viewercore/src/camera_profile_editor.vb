@@ -126,6 +126,10 @@ Friend Class camera_profile_editor
                     values.Items.Add(profile_node.Key & sepatrator & profile_node.Value)
                 End If
             Next
+        Else
+            ' A failed lookup of a known MIME type sets the profile to Nothing; the delete buttons
+            ' need an empty one.
+            camera_profile = New Dictionary(Of String, String)
         End If
         corrections.EndUpdate()
         values.EndUpdate()

@@ -125,6 +125,9 @@ Public Class viewer_core_tests
                                    editor.val_val.Text = "50mm"
                                    editor.save_val.PerformClick()
                                    listed = editor.values.Items.Cast(Of String).ToArray
+                                   ' A second camera of the same MIME type has no profile yet.
+                                   editor.cameras_box.Text = "TC-200"
+                                   editor.delete_val.PerformClick()
                                Catch ex As Exception
                                    failure = ex
                                End Try
