@@ -143,6 +143,8 @@ Public Module pic_loader
                         new_ui.frame = frames.Item(i) : new_ui.width = w : new_ui.height = h
                         UI.frames.Add(new_ui)
                     Next
+                    ' Frame 0 is handed over as in the base extract, so dispose leaves it alone.
+                    system_bitmap = Nothing
                     Return {UI}
                 ElseIf bitmap_sources.Count > 1 Then
                     Dim UI As New image.universal.animated(bitmap_source, w, h)
@@ -156,6 +158,7 @@ Public Module pic_loader
                         new_ui.frame = frames.Item(i) : new_ui.width = w : new_ui.height = h
                         UI.frames.Add(new_ui)
                     Next
+                    bitmap_source = Nothing
                     Return {UI}
                 Else
                     Return MyBase.extract
@@ -499,7 +502,7 @@ Public Module pic_loader
 
         Dim F0 As BitmapSource = RBD.Frames(0)
         SaveCodecData(RBD.CodecInfo, properties)
-        reconvert_frame(F0)
+        F0 = reconvert_frame(F0)
         Dim R As BitmapSource = F0
 
         RBD = Nothing

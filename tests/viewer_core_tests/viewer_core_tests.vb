@@ -153,6 +153,19 @@ Public Class viewer_core_tests
     End Sub
 
     <Fact>
+    Public Sub an_extracted_animation_keeps_its_first_frame_after_the_pic_is_disposed()
+        Dim p As New viewer_core.pic_loader.pic.multi_pic(8, 8)
+        For Each c In {Color.Red, Color.Blue}
+            Dim frame As New Bitmap(8, 8)
+            Using g = Graphics.FromImage(frame) : g.Clear(c) : End Using
+            p.add(frame, New viewer_core.image.universal.frame_info_structure)
+        Next
+        Dim animation = p.extract.Single
+        p.dispose()
+        Assert.Equal(Color.Red.ToArgb, animation.Bitmap.GetPixel(4, 4).ToArgb)
+    End Sub
+
+    <Fact>
     Public Sub folder_queue_sorts_by_name_and_groups_same_names()
         Dim folder = new_folder()
         For Each name In {"img10.jpg", "img2.jpg", "img1.png", "img1.jpg"}
