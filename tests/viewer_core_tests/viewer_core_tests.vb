@@ -166,6 +166,16 @@ Public Class viewer_core_tests
     End Sub
 
     <Fact>
+    Public Sub a_cancelled_push_keeps_the_copy_it_would_replace()
+        Dim f = viewer_core.file.from_file(write_picture(new_folder(), "p.png", 40, 30, Color.Red))
+        Dim first As New viewer_core.image.universal(New Bitmap(40, 30))
+        Assert.True(f.images.add(first))
+        AddHandler f.images.image_update, Sub(s, e) e.cancel = True
+        Assert.False(f.images.add(New viewer_core.image.universal(New Bitmap(40, 20))))
+        Assert.Same(first, f.images.image)
+    End Sub
+
+    <Fact>
     Public Sub folder_queue_sorts_by_name_and_groups_same_names()
         Dim folder = new_folder()
         For Each name In {"img10.jpg", "img2.jpg", "img1.png", "img1.jpg"}

@@ -245,8 +245,8 @@ Public Class stack
             If m.size.Width < size.Width Then Return Nothing
             SyncLock Me
                 Dim i = get_image_by_size(size)
-                If i.can_use AndAlso i.info.is_resampled AndAlso m.info.resampled_from >= Math.Max(m.max_side, m.info.resampled_from) Then
-                    Return m
+                If i.can_use AndAlso i.info.is_resampled AndAlso i.info.resampled_from >= Math.Max(m.max_side, m.info.resampled_from) Then
+                    Return i
                 End If
                 ' BitmapSource is called first when the bitmap flag is missing from the source
                 ' content.
@@ -381,9 +381,11 @@ Public Class stack
                 RaiseEvent maximum_size_image_update(Me, a)
             End If
             RaiseEvent image_update(Me, a)
-            ' A handler can cancel, which takes the entry back out and makes push report False.
+            ' A handler can cancel, which puts back the entry it replaced (or takes it out) and
+            ' makes push report False.
             If a.cancel Then
-                _images.TryRemove(n, Nothing)
+                If p Is Nothing Then _images.TryRemove(n, Nothing) Else _images(n) = p
+                _max = Nothing
                 Return False
             End If
             ' The size is captured under the lock for the thumbnail test that runs after the lock
