@@ -175,6 +175,24 @@ Public Class viewer_core_tests
         Assert.Same(first, f.images.image)
     End Sub
 
+    ''' <summary>
+    ''' The cache's read stream closes itself when idle and opens again on the next read; a rename
+    ''' after that still tells its cache file to close.
+    ''' </summary>
+    <Fact>
+    Public Sub a_cache_file_renamed_after_the_idle_close_is_reported()
+        Dim name = write_picture(new_folder(), "viewer.speed_cache", 4, 4, Color.Red)
+        Dim s As New viewer_core.cache.shared_closed_read_stream(name)
+        Dim closed As New Threading.ManualResetEventSlim
+        AddHandler s.need_close, Sub() closed.Set()
+        Dim bytes As Byte() = Nothing
+        Assert.True(s.try_read_bytes(0, bytes, 4))
+        s.status_open = False
+        Assert.True(s.try_read_bytes(0, bytes, 4))
+        File.Move(name, name & ".old")
+        Assert.True(closed.Wait(2000))
+    End Sub
+
     <Fact>
     Public Sub folder_queue_sorts_by_name_and_groups_same_names()
         Dim folder = new_folder()

@@ -103,7 +103,7 @@ error_handler:
 	Dim auto_close_delay As New delay(3000, Sub() status_open = False)
 	Public Function open(Optional reset As Boolean = False) As Boolean
 		' Static in an instance method keeps one flag per instance. Only the first open or a reset
-		' may switch to a temp name and create a watcher.
+		' may switch to a temp name. A reopen after the auto-close creates the watcher again.
 		Static first_open As Boolean = True
 		If first_open OrElse reset Then
 			If Not try_open() Then
@@ -118,7 +118,12 @@ error_handler:
 			first_open = False
 			Return True
 		Else
-			Return try_open()
+			If Not try_open() Then Return False
+			If watcher Is Nothing Then
+				watcher = New IO.FileSystemWatcher(core.IOF.common.path.get_parent(inner_real_file_name), core.IOF.common.path.get_file_name(inner_real_file_name))
+				watcher.EnableRaisingEvents = True
+			End If
+			Return True
 		End If
 	End Function
 	Private Sub new_inner_stream()
@@ -237,7 +242,8 @@ locked_try:
 		End If
 	End Sub
 	Private Sub watcher_deleted(sender As Object, e As IO.FileSystemEventArgs) Handles watcher.Deleted, watcher.Renamed
-		If e.FullPath = inner_real_file_name Then
+		' A rename carries the new name in FullPath, so the old one is compared too.
+		If e.FullPath = inner_real_file_name OrElse (TypeOf e Is IO.RenamedEventArgs AndAlso DirectCast(e, IO.RenamedEventArgs).OldFullPath = inner_real_file_name) Then
 			on_want_close()
 		End If
 	End Sub
