@@ -409,7 +409,7 @@ Partial Public Class queue_directory_slider
 
         If try_get_file(path, a_file) Then
             If a_file.parent IsNot Nothing Then
-                If groups IsNot Nothing AndAlso Not groups.Contains(a_file.parent.parent) Then groups.Add(a_file.parent.parent)
+                If groups IsNot Nothing AndAlso Not groups.Contains(a_file.parent.parent) Then groups = New List(Of store)(groups) From {a_file.parent.parent}
                 Return a_file.parent
             Else
                 For Each g In groups
@@ -442,7 +442,9 @@ Partial Public Class queue_directory_slider
             End If
         Next
         Dim new_group As New store(New [file](-1) {}, path, Me)
-        groups.Add(new_group)
+        ' A rebuild runs off the UI thread, so the list is replaced, not changed, and a reader
+        ' enumerating the old one is not disturbed.
+        groups = New List(Of store)(groups) From {new_group}
         Return new_group
     End Function
 
