@@ -230,10 +230,10 @@ Friend Class fast_image_output : Inherits Control : Implements ISupportInitializ
 
 #Region "export_api"
     Public Structure BLENDFUNCTION
-        Private Shared _BlendOp As Byte = &H0           'AC_SRC_OVER (only option in standard use)
-        Private Shared _BlendFlags As Byte = &H0        'Must be 0
-        Private Shared _SourceConstantAlpha As Byte = &H0
-        Private Shared _AlphaFormat As Byte = &H0
+        Private _BlendOp As Byte           'AC_SRC_OVER (only option in standard use)
+        Private _BlendFlags As Byte        'Must be 0
+        Private _SourceConstantAlpha As Byte
+        Private _AlphaFormat As Byte
         Public Property BlendOp() As Byte
             Get
                 Return _BlendOp
